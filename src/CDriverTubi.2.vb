@@ -1,0 +1,6 @@
+Imports Common
+
+Partial Public Class CDriverTubi
+    Implements IDriverTubi
+
+End Class
