@@ -425,7 +425,7 @@ Public Class CGestDatabase
         End Select
     End Function
 
-    Public Function ListaTipoDisposizioneTubi(TipoDisposizione As CFascioTubieroElettrico.EDisposizione) As Integer
+    Public Function ListaTipoDisposizioneTubi(TipoDisposizione As CFascioTubieroElettrico.EDisposizione) As Object
         Select Case TipoDisposizione
             Case CFascioTubieroElettrico.EDisposizione.Triangolare30
                 Return 7000

@@ -1,0 +1,65 @@
+' Stand-in for the enums of the outside Common assembly (its module Tipi), written from the
+' callers in src/. The numbers of CategorieDiDatabase are the slots of the registry (0-24), in the
+' order of CGestDatabase.ListaCategorieDB; every other name the drivers use is an alias of a slot.
+Namespace Global.Common
+
+    Public Module Tipi
+
+        Public Enum CategorieDiDatabase
+            AirElements = 0
+            Batterie = 1
+            Compressori = 2
+            ScambiatoreCalore = 3
+            Idraulico = 4
+            Materiali = 5
+            NonImpostata = 6
+            Piastre = 7
+            Pompa = 8
+            ScambiatoreUniversale = 9
+            Tubi = 10
+            TubiInTubo = 11
+            Ventilatori = 12
+            FascioTubieroElettrico = 13
+            HeatPipe = 14
+            Drawings = 15
+            Clienti = 16
+            Fluidi = 17
+            Connessioni = 18
+            HeatPipeWA = 19
+            Coax = 20
+            TTnew = 21
+            BatterieElettriche = 22
+            BatterieSmoothElettriche = 23
+            VaporizzatoriElettrici = 24
+
+            DB_MDB = Batterie
+            DB_CLIENTI = Clienti
+            dbMicrodoseimetro = Connessioni
+            Disegni = Drawings
+            Rights2 = ScambiatoreCalore
+            Scambiatori = ScambiatoreCalore
+            ExchangerType = ScambiatoreCalore
+            Scambiatori_Evaporatori = ScambiatoreCalore
+            Scambiatori_Condensatori = ScambiatoreCalore
+            Scambiatori_piastra_tubiera_CE = ScambiatoreCalore
+            DB_up = ScambiatoreCalore
+            FasciTubieri = ScambiatoreCalore
+            cdFasciTubieriESuoiComponeneti = ScambiatoreCalore
+            cdGeometrieFasciTubieriElettrici = FascioTubieroElettrico
+            LISTE_RIFERIMENTO_INTERNO = Fluidi
+            CategoriaDB_Fluidi = Fluidi
+            CatDB_Heatpipe = HeatPipe
+            DB_Materiali = Materiali
+        End Enum
+
+        Public Enum TipoFluidoConst
+            Umido = 10
+        End Enum
+
+        Public Enum Revisori
+            Nessuno = 0
+        End Enum
+
+    End Module
+
+End Namespace
