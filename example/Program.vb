@@ -4,7 +4,8 @@ Imports DBDriverMDB
 
 ''' <summary>
 ''' Does the host program's part: creates the registry, sets the program folder from its argument,
-''' registers each (Category).mdb found there under that category and prints what it registered.
+''' registers each (Category).mdb found there under that category, connects them and prints,
+''' per database, whether it is connected.
 ''' </summary>
 Module Program
 
@@ -22,10 +23,15 @@ Module Program
             End If
         Next
 
+        gestore.ConnettiDatabaseTutti()
+
+        ' DisconnettiDatabaseSpecifico answers whether the database was connected; it is then connected again.
         For categoria As Integer = 0 To 24
             For i As Integer = 0 To gestore.ListaDatabase(categoria).Count - 1
-                Dim db As CDatabaseMDB = gestore.ListaDatabase(categoria).Item(i).Obj
-                Console.WriteLine(gestore.ListaCategorieDB(categoria) & ": " & db.NomeFile)
+                Dim voce As CUniListItem = gestore.ListaDatabase(categoria).Item(i)
+                Dim connesso As Boolean = gestore.DisconnettiDatabaseSpecifico(categoria, voce.ID)
+                If connesso Then gestore.ConnettiDatabaseSpecifico(categoria, voce.ID)
+                Console.WriteLine(gestore.ListaCategorieDB(categoria) & ": " & voce.Text & If(connesso, " connesso", " non connesso"))
             Next
         Next
     End Sub

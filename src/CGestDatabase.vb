@@ -737,8 +737,8 @@ Public Class CGestDatabase
         myDir = RisolviPercorso(myDB)
 
         'Apre la connessione al nuovo e vecchio Database
-        oldCon = Utility.CUtilityDB.ConnettiDatabase(myDB.Percorso & OldFile, RisolviPassword(myDB.TipoDiPassword, myDB.Password))
-        newCon = Utility.CUtilityDB.ConnettiDatabase(myDB.Percorso & myDB.NomeFile, RisolviPassword(myDB.TipoDiPassword, myDB.Password))
+        oldCon = Utility.CUtilityDB.ConnettiDatabase(myDir & OldFile, RisolviPassword(myDB.TipoDiPassword, myDB.Password))
+        newCon = Utility.CUtilityDB.ConnettiDatabase(myDir & myDB.NomeFile, RisolviPassword(myDB.TipoDiPassword, myDB.Password))
         mySet = New DataSet
 
         mySql = New OleDbDataAdapter("SELECT * FROM Tbl_NewFluidi_SFluids;", newCon)

@@ -62,7 +62,8 @@ Namespace Global.System.Data.OleDb
         End Property
 
         ''' <summary>
-        ''' As Jet does, fails on a file that does not exist instead of creating it.
+        ''' As Jet does, fails on a file that does not exist instead of creating it, and on a file
+        ''' that is not a database.
         ''' </summary>
         Public Overrides Sub Open()
             Dim file As String = DataSource
@@ -71,6 +72,7 @@ Namespace Global.System.Data.OleDb
             End If
             Sqlite = New SqliteConnection("Data Source=" & file & ";FailIfMissing=True")
             Sqlite.Open()
+            Call New SqliteCommand("SELECT COUNT(*) FROM sqlite_master", Sqlite).ExecuteScalar()
         End Sub
 
         Public Overrides Sub Close()

@@ -36,7 +36,7 @@ Namespace Global.System.Data.OleDb
         ''' </summary>
         Protected Overrides Sub OnRowUpdating(value As RowUpdatingEventArgs)
             If value.Command Is Nothing AndAlso Builder IsNot Nothing Then
-                value.Command = Builder.GetCommand(value.StatementType, value.Row.Table)
+                value.Command = Builder.GetCommand(value.StatementType, value.Row)
             End If
             MyBase.OnRowUpdating(value)
         End Sub
@@ -61,10 +61,11 @@ Namespace Global.System.Data.OleDb
         End Function
 
         ''' <summary>
-        ''' Builds the command on the columns that both the table and the filled DataTable have. As
-        ''' with Jet, UPDATE and DELETE need the table's primary key among them.
+        ''' Builds the command for the row on the columns that both the table and the filled
+        ''' DataTable have. As with Jet, UPDATE and DELETE need the table's primary key among them.
         ''' </summary>
-        Friend Function GetCommand(ByVal tipo As StatementType, ByVal dati As DataTable) As OleDbCommand
+        Friend Function GetCommand(ByVal tipo As StatementType, ByVal riga As DataRow) As OleDbCommand
+            Dim dati As DataTable = riga.Table
             Dim selezione As OleDbCommand = m_Adapter.SelectCommand
             Dim m As Match = Regex.Match(selezione.CommandText, "\bFROM\s+(\[[^\]]+\]|[^\s;,()]+)", RegexOptions.IgnoreCase)
             If Not m.Success Then Throw New InvalidOperationException("The SELECT names no table.")
@@ -82,24 +83,24 @@ Namespace Global.System.Data.OleDb
                 Case StatementType.Insert
                     cmd.CommandText = "INSERT INTO " & Quota(tabella) & " (" & String.Join(", ", colonne.ConvertAll(AddressOf Quota)) &
                         ") VALUES (" & String.Join(", ", colonne.ConvertAll(Function(c) "?")) & ")"
-                    AggiungiParametri(cmd, colonne, DataRowVersion.Current)
+                    AggiungiParametri(cmd, colonne, riga, DataRowVersion.Current)
                 Case StatementType.Update
                     cmd.CommandText = "UPDATE " & Quota(tabella) & " SET " & String.Join(", ", colonne.ConvertAll(Function(c) Quota(c) & " = ?")) &
                         " WHERE " & String.Join(" AND ", chiave.ConvertAll(Function(c) Quota(c) & " = ?"))
-                    AggiungiParametri(cmd, colonne, DataRowVersion.Current)
-                    AggiungiParametri(cmd, chiave, DataRowVersion.Original)
+                    AggiungiParametri(cmd, colonne, riga, DataRowVersion.Current)
+                    AggiungiParametri(cmd, chiave, riga, DataRowVersion.Original)
                 Case StatementType.Delete
                     cmd.CommandText = "DELETE FROM " & Quota(tabella) & " WHERE " & String.Join(" AND ", chiave.ConvertAll(Function(c) Quota(c) & " = ?"))
-                    AggiungiParametri(cmd, chiave, DataRowVersion.Original)
+                    AggiungiParametri(cmd, chiave, riga, DataRowVersion.Original)
                 Case Else
                     Return Nothing
             End Select
             Return cmd
         End Function
 
-        Private Sub AggiungiParametri(ByVal cmd As OleDbCommand, ByVal colonne As List(Of String), ByVal versione As DataRowVersion)
+        Private Sub AggiungiParametri(ByVal cmd As OleDbCommand, ByVal colonne As List(Of String), ByVal riga As DataRow, ByVal versione As DataRowVersion)
             For Each c As String In colonne
-                cmd.Parameters.Add(New OleDbParameter With {.ParameterName = "?", .SourceColumn = c, .SourceVersion = versione})
+                cmd.Parameters.AddWithValue("?", riga(c, versione))
             Next
         End Sub
 
