@@ -34,6 +34,18 @@ Module Program
                 Console.WriteLine(gestore.ListaCategorieDB(categoria) & ": " & voce.Text & If(connesso, " connesso", " non connesso"))
             Next
         Next
+
+        ' Each driver in the build checks its databases.
+    End Sub
+
+    ''' <summary>
+    ''' Runs a driver's ControllaDatabase on each database of its category, one line per database.
+    ''' </summary>
+    Private Sub Controlla(ByVal gestore As CGestDatabase, ByVal driver As String, ByVal categoria As Tipi.CategorieDiDatabase, ByVal controllaDatabase As Func(Of Integer, Boolean))
+        For i As Integer = 0 To gestore.ListaDatabase(categoria).Count - 1
+            Dim voce As CUniListItem = gestore.ListaDatabase(categoria).Item(i)
+            Console.WriteLine(driver & " " & voce.Text & ": ControllaDatabase " & controllaDatabase(voce.ID))
+        Next
     End Sub
 
 End Module
