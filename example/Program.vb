@@ -36,6 +36,10 @@ Module Program
         Next
 
         ' Each driver in the build checks its databases.
+        Dim batterieElettriche As New CDriverBatterieElettriche
+        Controlla(gestore, "CDriverBatterieElettriche", Tipi.CategorieDiDatabase.BatterieElettriche, Function(i) batterieElettriche.ControllaDatabase(i))
+        Dim fasciTubieriElettrici As New CDriverFasciTubieriElettrici
+        Controlla(gestore, "CDriverFasciTubieriElettrici", Tipi.CategorieDiDatabase.FascioTubieroElettrico, Function(i) fasciTubieriElettrici.ControllaDatabase(i))
     End Sub
 
     ''' <summary>
