@@ -36,6 +36,10 @@ Module Program
         Next
 
         ' Each driver in the build checks its databases.
+        Dim connessioni As New CDriverConnessioni
+        Controlla(gestore, "CDriverConnessioni", Tipi.CategorieDiDatabase.Connessioni, Function(i) connessioni.ControllaDatabase(i))
+        Dim disegni As New CDriverDrawings("")
+        Controlla(gestore, "CDriverDrawings", Tipi.CategorieDiDatabase.Drawings, Function(i) disegni.ControllaDatabase(i))
     End Sub
 
     ''' <summary>

@@ -285,7 +285,7 @@ Public Class CDriverConnessioni
             'Tipologia di connessione
             conn.Guid_Type = "STANDARD"
             If UtilityDB.ControllaEsistenzaCampo(dataConn, "Conn_Type_GUID") Then
-                If (Trim(CType(dataConn.Item("Conn_Type_GUID"), String)) & "") <> "" Then
+                If Trim(dataConn.Item("Conn_Type_GUID") & "") <> "" Then
                     conn.Guid_Type = Trim(CType(dataConn.Item("Conn_Type_GUID"), String))
                 End If
             End If

@@ -10,16 +10,18 @@ Namespace Global.System.Data.OleDb
 
         ''' <summary>
         ''' Rewrites the parts of a Jet statement outside its string literals and [names]:
-        ''' DELETE * FROM, WITH COMPRESSION, a number glued to a keyword (=5AND), True/False (-1/0).
+        ''' DELETE * FROM, WITH COMPRESSION, a number glued to a keyword (=5AND), True/False (-1/0);
+        ''' in CREATE TABLE, text columns compare without case, as Jet's do.
         ''' </summary>
         Public Function Traduci(ByVal sql As String) As String
+            Dim creaTabella As Boolean = Regex.IsMatch(sql, "^\s*CREATE\s+TABLE\b", RegexOptions.IgnoreCase)
             Dim risultato As New StringBuilder
             Dim parte As New StringBuilder
             Dim i As Integer = 0
             While i < sql.Length
                 Dim c As Char = sql(i)
                 If c = "'"c OrElse c = """"c OrElse c = "["c Then
-                    risultato.Append(TraduciParte(parte.ToString()))
+                    risultato.Append(TraduciParte(parte.ToString(), creaTabella))
                     parte.Clear()
                     Dim chiusura As Char = If(c = "["c, "]"c, c)
                     Dim fine As Integer = sql.IndexOf(chiusura, i + 1)
@@ -35,11 +37,14 @@ Namespace Global.System.Data.OleDb
                     i += 1
                 End If
             End While
-            risultato.Append(TraduciParte(parte.ToString()))
+            risultato.Append(TraduciParte(parte.ToString(), creaTabella))
             Return risultato.ToString()
         End Function
 
-        Private Function TraduciParte(ByVal sql As String) As String
+        Private Function TraduciParte(ByVal sql As String, ByVal creaTabella As Boolean) As String
+            If creaTabella Then
+                sql = Regex.Replace(sql, "\b(CHAR|VARCHAR|TEXT|MEMO)(\s*\(\s*\d+\s*\))?(?=\s*(,|\)|NOT\b|NULL\b|PRIMARY\b|DEFAULT\b|UNIQUE\b|$))", "$0 COLLATE NOCASE", RegexOptions.IgnoreCase)
+            End If
             sql = Regex.Replace(sql, "\bDELETE\s+\*\s+FROM\b", "DELETE FROM", RegexOptions.IgnoreCase)
             sql = Regex.Replace(sql, "\bWITH\s+COMPRESSION\b", "", RegexOptions.IgnoreCase)
             sql = Regex.Replace(sql, "(?<![\w.])(\d+(?:\.\d+)?)(AND|OR|ORDER|GROUP)\b", "$1 $2", RegexOptions.IgnoreCase)
