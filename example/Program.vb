@@ -40,6 +40,10 @@ Module Program
         Controlla(gestore, "CDriverBatterieElettriche", Tipi.CategorieDiDatabase.BatterieElettriche, Function(i) batterieElettriche.ControllaDatabase(i))
         Dim fasciTubieriElettrici As New CDriverFasciTubieriElettrici
         Controlla(gestore, "CDriverFasciTubieriElettrici", Tipi.CategorieDiDatabase.FascioTubieroElettrico, Function(i) fasciTubieriElettrici.ControllaDatabase(i))
+        Dim connessioni As New CDriverConnessioni
+        Controlla(gestore, "CDriverConnessioni", Tipi.CategorieDiDatabase.Connessioni, Function(i) connessioni.ControllaDatabase(i))
+        Dim disegni As New CDriverDrawings("")
+        Controlla(gestore, "CDriverDrawings", Tipi.CategorieDiDatabase.Drawings, Function(i) disegni.ControllaDatabase(i))
     End Sub
 
     ''' <summary>
