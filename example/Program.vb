@@ -36,6 +36,10 @@ Module Program
         Next
 
         ' Each driver in the build checks its databases.
+        Dim materiali As New CDriverMateriali
+        Controlla(gestore, "CDriverMateriali", Tipi.CategorieDiDatabase.Materiali, Function(i) materiali.ControllaDatabase(i))
+        Dim clienti As New CDriverClienti
+        Controlla(gestore, "CDriverClienti", Tipi.CategorieDiDatabase.Clienti, Function(i) clienti.ControllaDatabase(i))
     End Sub
 
     ''' <summary>

@@ -2,9 +2,7 @@ Imports Common
 Imports Utility
 Imports System.Data.OleDb
 
-<Global.System.Runtime.InteropServices.Guid("91f83d6f-68f9-425c-8164-54f0b8ed4b9f"),
-Global.System.Runtime.InteropServices.ClassInterface(Global.System.Runtime.InteropServices.ClassInterfaceType.None),
-Global.Microsoft.VisualBasic.ComClass(CDriverMateriali.ClassId, CDriverMateriali.InterfaceId, CDriverMateriali.EventsId)>
+<Global.Microsoft.VisualBasic.ComClass(CDriverMateriali.ClassId, CDriverMateriali.InterfaceId, CDriverMateriali.EventsId)>
 Public Class CDriverMateriali
     Implements Common.IDriverMateriali
 
@@ -488,6 +486,7 @@ Public Class CDriverMateriali
                 .Descrizione(-1) = RS.Item("Description").ToString
                 .Codice = Trim(RS.Item("Codice").ToString)
                 .IdMateriale = RS.Item("MaterialID")
+                .GUID = RS.Item("MaterialUID")
             End With
         End If
         RS.Close()

@@ -56,6 +56,13 @@ Namespace Global.Common
             Umido = 10
         End Enum
 
+        ' The specialisations of a material: the value is stored in Tbl_Materiale_Tipologia.IndiceEnum,
+        ' and the materials driver loops over 0 to ScambiatoreRotido.
+        Public Enum TipologiaMateriale
+            Scambiatore_Circoli = 0
+            ScambiatoreRotido = 6
+        End Enum
+
         Public Enum Revisori
             Nessuno = 0
         End Enum

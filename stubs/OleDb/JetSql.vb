@@ -10,7 +10,8 @@ Namespace Global.System.Data.OleDb
 
         ''' <summary>
         ''' Rewrites the parts of a Jet statement outside its string literals and [names]:
-        ''' DELETE * FROM, WITH COMPRESSION, a number glued to a keyword (=5AND), True/False (-1/0).
+        ''' DELETE * FROM, WITH COMPRESSION, a number glued to a keyword (=5AND), True/False (-1/0);
+        ''' and a [Table.Field] name as [Table].[Field].
         ''' </summary>
         Public Function Traduci(ByVal sql As String) As String
             Dim risultato As New StringBuilder
@@ -28,7 +29,8 @@ Namespace Global.System.Data.OleDb
                         fine = sql.IndexOf(chiusura, fine + 2)
                     End While
                     If fine < 0 Then fine = sql.Length - 1
-                    risultato.Append(sql, i, fine - i + 1)
+                    ' Jet names hold no ".", so [Table.Field] is the field of a table: [Table].[Field].
+                    risultato.Append(If(c = "["c, sql.Substring(i, fine - i + 1).Replace(".", "].["), sql.Substring(i, fine - i + 1)))
                     i = fine + 1
                 Else
                     parte.Append(c)
@@ -70,6 +72,22 @@ Namespace Global.System.Data.OleDb
                 Using reader = cmd.ExecuteReader()
                     While reader.Read()
                         If Not soloChiave OrElse Convert.ToInt64(reader.GetValue(1)) > 0 Then colonne.Add(reader.GetString(0))
+                    End While
+                End Using
+            End Using
+            Return colonne
+        End Function
+
+        ''' <summary>
+        ''' The table's Yes/No (BIT) columns.
+        ''' </summary>
+        Public Function ColonneSiNo(ByVal conn As OleDbConnection, ByVal tabella As String) As List(Of String)
+            Dim colonne As New List(Of String)
+            Using cmd As New SqliteCommand("SELECT name FROM pragma_table_info(?) WHERE upper(type) = 'BIT'", conn.Sqlite)
+                cmd.Parameters.Add(New SqliteParameter() With {.Value = tabella})
+                Using reader = cmd.ExecuteReader()
+                    While reader.Read()
+                        colonne.Add(reader.GetString(0))
                     End While
                 End Using
             End Using

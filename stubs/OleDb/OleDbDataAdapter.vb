@@ -47,6 +47,7 @@ Namespace Global.System.Data.OleDb
         Implements IDisposable
 
         Private ReadOnly m_Adapter As OleDbDataAdapter
+        Private m_SiNo As List(Of String)
 
         Public Property QuotePrefix As String = "["
         Public Property QuoteSuffix As String = "]"
@@ -74,6 +75,7 @@ Namespace Global.System.Data.OleDb
 
             Dim colonne As List(Of String) = JetSql.ListaColonne(conn, tabella, False).FindAll(Function(c) dati.Columns.Contains(c))
             Dim chiave As List(Of String) = JetSql.ListaColonne(conn, tabella, True).FindAll(Function(c) dati.Columns.Contains(c))
+            m_SiNo = JetSql.ColonneSiNo(conn, tabella)
             If tipo <> StatementType.Insert AndAlso chiave.Count = 0 Then
                 Throw New InvalidOperationException("Dynamic SQL generation is not supported against a SelectCommand that does not return any key column information.")
             End If
@@ -100,7 +102,10 @@ Namespace Global.System.Data.OleDb
 
         Private Sub AggiungiParametri(ByVal cmd As OleDbCommand, ByVal colonne As List(Of String), ByVal riga As DataRow, ByVal versione As DataRowVersion)
             For Each c As String In colonne
-                cmd.Parameters.AddWithValue("?", riga(c, versione))
+                Dim valore As Object = riga(c, versione)
+                ' Jet stores a Null written into a Yes/No column as No.
+                If IsDBNull(valore) AndAlso m_SiNo.Contains(c) Then valore = 0
+                cmd.Parameters.AddWithValue("?", valore)
             Next
         End Sub
 

@@ -56,8 +56,15 @@ Namespace Global.Utility
             Return tabelle
         End Function
 
+        ''' <summary>
+        ''' Whether the database has the table; False when it cannot be told (no connection).
+        ''' </summary>
         Public Function ControllaEsistanzaTabella(ByVal NomeTabella As String, ByVal conn As OleDbConnection) As Boolean
-            Return conn.GetOleDbSchemaTable(OleDbSchemaGuid.Tables, New Object() {Nothing, Nothing, NomeTabella, Nothing}).Rows.Count > 0
+            Try
+                Return conn.GetOleDbSchemaTable(OleDbSchemaGuid.Tables, New Object() {Nothing, Nothing, NomeTabella, Nothing}).Rows.Count > 0
+            Catch ex As Exception
+                Return False
+            End Try
         End Function
 
         ''' <summary>
