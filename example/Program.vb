@@ -44,6 +44,10 @@ Module Program
         Controlla(gestore, "CDriverConnessioni", Tipi.CategorieDiDatabase.Connessioni, Function(i) connessioni.ControllaDatabase(i))
         Dim disegni As New CDriverDrawings("")
         Controlla(gestore, "CDriverDrawings", Tipi.CategorieDiDatabase.Drawings, Function(i) disegni.ControllaDatabase(i))
+        Dim materiali As New CDriverMateriali
+        Controlla(gestore, "CDriverMateriali", Tipi.CategorieDiDatabase.Materiali, Function(i) materiali.ControllaDatabase(i))
+        Dim clienti As New CDriverClienti
+        Controlla(gestore, "CDriverClienti", Tipi.CategorieDiDatabase.Clienti, Function(i) clienti.ControllaDatabase(i))
     End Sub
 
     ''' <summary>
