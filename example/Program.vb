@@ -36,6 +36,14 @@ Module Program
         Next
 
         ' Each driver in the build checks its databases.
+
+        ' The language drivers connect their own databases by path: the standard and the customer one.
+        Dim lingue As New CDriverLingue(Path.Combine(args(0), "Lingue.mdb"), Path.Combine(args(0), "Lingue_Cst.mdb"))
+        Console.WriteLine("CDriverLingue Lingue.mdb: " & If(lingue.Cn_Std Is Nothing, "non connesso", "connesso, lingue abilitate: " & String.Join(", ", lingue.ListaLingue())))
+        Console.WriteLine("CDriverLingue Lingue_Cst.mdb: " & If(lingue.Cn_Cst Is Nothing, "non connesso", "connesso, lingue abilitate: " & String.Join(", ", lingue.ListaLingue(True, True))))
+        Dim editor As New CDriverGestioneLingue
+        editor.ConnettiDatabase(Path.Combine(args(0), "Lingue.mdb"), CDriverGestioneLingue.eSorgenteTraduzioni.eTraduzioniStandard)
+        If lingue.Cn_Std IsNot Nothing Then Console.WriteLine("CDriverGestioneLingue Lingue.mdb: programmi: " & String.Join(", ", editor.ListaProgrammi(CDriverGestioneLingue.eSorgenteTraduzioni.eTraduzioniStandard)))
     End Sub
 
     ''' <summary>

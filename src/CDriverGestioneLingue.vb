@@ -399,7 +399,7 @@ Public Class CDriverGestioneLingue
         ' AggiornaTabellaTraduzioni.
         Tab_P = GetTabellaProgramma(Nome_Programma, Tipo_Database)
         AggiornaTabellaTraduzioni(Tipo_Database, ID_Lingua, Tab_P)
-
+        Return ID_Lingua
     End Function
 
     ''' <summary>
@@ -443,23 +443,23 @@ Public Class CDriverGestioneLingue
         DT = DS.Tables(tabella_programma)
 
         If DT.Rows.Count > 0 Then
-            For Cnt = 0 To DT.Rows.Count - 1
+            For Cnt_a = 0 To L_ID_Traduzioni.Count - 1
                 Trovato = False
-                For Cnt_a = 0 To L_ID_Traduzioni.Count - 1
+                For Cnt = 0 To DT.Rows.Count - 1
                     If DT.Rows(Cnt).Item("IdTraduzione") = L_ID_Traduzioni(Cnt_a) Then
                         Trovato = True
                         Exit For
                     End If
-
-                    If Not Trovato Then
-                        DRW = DT.NewRow
-                        DRW.Item("IdTraduzione") = L_ID_Traduzioni(Cnt_a)
-                        DRW.Item("IdLingua") = IdLingua
-                        DRW.Item("Traduzione") = "******"
-
-                        DT.Rows.Add(DRW)
-                    End If
                 Next
+
+                If Not Trovato Then
+                    DRW = DT.NewRow
+                    DRW.Item("IdTraduzione") = L_ID_Traduzioni(Cnt_a)
+                    DRW.Item("IdLingua") = IdLingua
+                    DRW.Item("Traduzione") = "******"
+
+                    DT.Rows.Add(DRW)
+                End If
             Next
         Else
             ' The language has no rows yet, so it gets one placeholder row per existing id. For
@@ -536,7 +536,7 @@ Public Class CDriverGestioneLingue
 
         Dim NCB As New OleDb.OleDbCommandBuilder(DA)
         DA.Update(DS, Tab_Programma)
-
+        Return NewID
     End Function
 
 
@@ -710,13 +710,14 @@ Public Class CDriverGestioneLingue
         End Select
 
         ' The schema here is what the rest of the class reads and writes. Traduzione holds at most
-        ' 255 characters, and the status is kept in two BIT columns.
+        ' 255 characters, and the status is kept in two BIT columns. The key lets SalvaTraduzione's
+        ' command builder update a row.
         sqlString = "CREATE TABLE [" & tabella_programma & "] " & _
         "([IdTraduzione] INT," & _
         "[IdLingua] INT," & _
         "[Traduzione] TEXT(255), " & _
         "[InTraduzione] BIT, " & _
-        "[Tradotto] BIT)"
+        "[Tradotto] BIT, CONSTRAINT PrimaryKey PRIMARY KEY ([IdTraduzione], [IdLingua]))"
 
         CMD = New OleDb.OleDbCommand(sqlString, CN)
         CMD.ExecuteNonQuery()

@@ -723,7 +723,7 @@ Public Class CDriverLingue
         Dim comm As OleDbCommand = New OleDbCommand(sProdotto, cn)
         comm.ExecuteNonQuery()
         comm.Dispose()
-
+        Return IDT
     End Function
 
     ''' <summary>
@@ -803,6 +803,7 @@ Public Class CDriverLingue
     ''' </summary>
     Public Sub SettaDB_Cst(path As String, Optional bServerDSN As Boolean = False, Optional isReadOnly As Boolean = False)
         If path <> Nothing Then
+            mPathCst = path
             myDatabase_Cst = CUtilityDB.ConnettiDatabase(path, "DATABASE_PASSWORD_PLACEHOLDER", bServerDSN, sqlServerParameters, "")
         End If
     End Sub

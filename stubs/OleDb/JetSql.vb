@@ -10,16 +10,18 @@ Namespace Global.System.Data.OleDb
 
         ''' <summary>
         ''' Rewrites the parts of a Jet statement outside its string literals and [names]:
-        ''' DELETE * FROM, WITH COMPRESSION, a number glued to a keyword (=5AND), True/False (-1/0).
+        ''' DELETE * FROM, WITH COMPRESSION, a number glued to a keyword (=5AND), True/False (-1/0),
+        ''' and in CREATE TABLE a BIT column, which for Jet is a Yes/No never null and No by default.
         ''' </summary>
         Public Function Traduci(ByVal sql As String) As String
+            Dim creaTabella As Boolean = Regex.IsMatch(sql, "^\s*CREATE\s+TABLE\b", RegexOptions.IgnoreCase)
             Dim risultato As New StringBuilder
             Dim parte As New StringBuilder
             Dim i As Integer = 0
             While i < sql.Length
                 Dim c As Char = sql(i)
                 If c = "'"c OrElse c = """"c OrElse c = "["c Then
-                    risultato.Append(TraduciParte(parte.ToString()))
+                    risultato.Append(TraduciParte(parte.ToString(), creaTabella))
                     parte.Clear()
                     Dim chiusura As Char = If(c = "["c, "]"c, c)
                     Dim fine As Integer = sql.IndexOf(chiusura, i + 1)
@@ -35,16 +37,17 @@ Namespace Global.System.Data.OleDb
                     i += 1
                 End If
             End While
-            risultato.Append(TraduciParte(parte.ToString()))
+            risultato.Append(TraduciParte(parte.ToString(), creaTabella))
             Return risultato.ToString()
         End Function
 
-        Private Function TraduciParte(ByVal sql As String) As String
+        Private Function TraduciParte(ByVal sql As String, ByVal creaTabella As Boolean) As String
             sql = Regex.Replace(sql, "\bDELETE\s+\*\s+FROM\b", "DELETE FROM", RegexOptions.IgnoreCase)
             sql = Regex.Replace(sql, "\bWITH\s+COMPRESSION\b", "", RegexOptions.IgnoreCase)
             sql = Regex.Replace(sql, "(?<![\w.])(\d+(?:\.\d+)?)(AND|OR|ORDER|GROUP)\b", "$1 $2", RegexOptions.IgnoreCase)
             sql = Regex.Replace(sql, "\bTrue\b", "-1", RegexOptions.IgnoreCase)
             sql = Regex.Replace(sql, "\bFalse\b", "0", RegexOptions.IgnoreCase)
+            If creaTabella Then sql = Regex.Replace(sql, "\bBIT\b(?!\s+NOT\b)", "BIT NOT NULL DEFAULT 0", RegexOptions.IgnoreCase)
             Return sql
         End Function
 
@@ -61,15 +64,15 @@ Namespace Global.System.Data.OleDb
         End Function
 
         ''' <summary>
-        ''' The table's columns in order, or only those of its primary key.
+        ''' The table's columns in order, or only those of its primary key, or only the NOT NULL ones.
         ''' </summary>
-        Public Function ListaColonne(ByVal conn As OleDbConnection, ByVal tabella As String, ByVal soloChiave As Boolean) As List(Of String)
+        Public Function ListaColonne(ByVal conn As OleDbConnection, ByVal tabella As String, ByVal soloChiave As Boolean, Optional ByVal soloNonNulle As Boolean = False) As List(Of String)
             Dim colonne As New List(Of String)
-            Using cmd As New SqliteCommand("SELECT name, pk FROM pragma_table_info(?) ORDER BY cid", conn.Sqlite)
+            Using cmd As New SqliteCommand("SELECT name, pk, [notnull] FROM pragma_table_info(?) ORDER BY cid", conn.Sqlite)
                 cmd.Parameters.Add(New SqliteParameter() With {.Value = tabella})
                 Using reader = cmd.ExecuteReader()
                     While reader.Read()
-                        If Not soloChiave OrElse Convert.ToInt64(reader.GetValue(1)) > 0 Then colonne.Add(reader.GetString(0))
+                        If (Not soloChiave OrElse Convert.ToInt64(reader.GetValue(1)) > 0) AndAlso (Not soloNonNulle OrElse Convert.ToInt64(reader.GetValue(2)) > 0) Then colonne.Add(reader.GetString(0))
                     End While
                 End Using
             End Using

@@ -81,6 +81,9 @@ Namespace Global.System.Data.OleDb
             Dim cmd As New OleDbCommand("", conn)
             Select Case tipo
                 Case StatementType.Insert
+                    ' As ADO.NET's builder does, a NOT NULL column left null is not inserted: it takes its default.
+                    Dim nonNulle As List(Of String) = JetSql.ListaColonne(conn, tabella, False, True)
+                    colonne = colonne.FindAll(Function(c) Not (nonNulle.Contains(c) AndAlso IsDBNull(riga(c))))
                     cmd.CommandText = "INSERT INTO " & Quota(tabella) & " (" & String.Join(", ", colonne.ConvertAll(AddressOf Quota)) &
                         ") VALUES (" & String.Join(", ", colonne.ConvertAll(Function(c) "?")) & ")"
                     AggiungiParametri(cmd, colonne, riga, DataRowVersion.Current)
