@@ -48,6 +48,14 @@ Module Program
         Controlla(gestore, "CDriverMateriali", Tipi.CategorieDiDatabase.Materiali, Function(i) materiali.ControllaDatabase(i))
         Dim clienti As New CDriverClienti
         Controlla(gestore, "CDriverClienti", Tipi.CategorieDiDatabase.Clienti, Function(i) clienti.ControllaDatabase(i))
+
+        ' The language drivers connect their own databases by path: the standard and the customer one.
+        Dim lingue As New CDriverLingue(Path.Combine(args(0), "Lingue.mdb"), Path.Combine(args(0), "Lingue_Cst.mdb"))
+        Console.WriteLine("CDriverLingue Lingue.mdb: " & If(lingue.Cn_Std Is Nothing, "non connesso", "connesso, lingue abilitate: " & String.Join(", ", lingue.ListaLingue())))
+        Console.WriteLine("CDriverLingue Lingue_Cst.mdb: " & If(lingue.Cn_Cst Is Nothing, "non connesso", "connesso, lingue abilitate: " & String.Join(", ", lingue.ListaLingue(True, True))))
+        Dim editor As New CDriverGestioneLingue
+        editor.ConnettiDatabase(Path.Combine(args(0), "Lingue.mdb"), CDriverGestioneLingue.eSorgenteTraduzioni.eTraduzioniStandard)
+        If lingue.Cn_Std IsNot Nothing Then Console.WriteLine("CDriverGestioneLingue Lingue.mdb: programmi: " & String.Join(", ", editor.ListaProgrammi(CDriverGestioneLingue.eSorgenteTraduzioni.eTraduzioniStandard)))
     End Sub
 
     ''' <summary>

@@ -1,26 +1,30 @@
-' Stand-in for the translation table of one language, a class of the outside Common assembly,
-' written from its callers (CDriverLingue fills it, CTabelleLinguaProgramma reads it).
+' Stand-in for one language's translation table of the outside Common assembly, written from its
+' callers: CDriverLingue fills it (the customer database first, the standard one after it) and
+' CTabelleLinguaProgramma reads it.
 Namespace Global.Common
 
     Public Class CTabellaLingua
 
-        Public ReadOnly IdLingua As Integer
-        Public ReadOnly Nome As String
-        Public ReadOnly NomeInternazionale As String
-        Public ReadOnly Icona As String
-        Public ReadOnly Codice As String
-        Public ReadOnly Traduzioni As New Dictionary(Of Integer, String)
+        Public IdLingua As Integer
+        Public Nome As String
+        Public NomeInternazionale As String
+        Public Icona As String
+        Public Codice As String
+        Public Traduzioni As New Dictionary(Of Integer, String)
 
-        Public Sub New(ByVal idLingua As Integer, ByVal nome As String, ByVal nomeInternazionale As String, ByVal icona As String, ByVal codice As String)
-            Me.IdLingua = idLingua
-            Me.Nome = nome
-            Me.NomeInternazionale = nomeInternazionale
-            Me.Icona = icona
-            Me.Codice = codice
+        Public Sub New(ByVal IdLingua As Integer, ByVal Nome As String, ByVal NomeInternazionale As String, ByVal Icona As String, ByVal Codice As String)
+            Me.IdLingua = IdLingua
+            Me.Nome = Nome
+            Me.NomeInternazionale = NomeInternazionale
+            Me.Icona = Icona
+            Me.Codice = Codice
         End Sub
 
-        Public Sub AggTraduzione(ByVal idTraduzione As Integer, ByVal testo As String)
-            Traduzioni(idTraduzione) = testo
+        ''' <summary>
+        ''' The first text given for an id stays: a customer translation overrides the standard one.
+        ''' </summary>
+        Public Sub AggTraduzione(ByVal IdTraduzione As Integer, ByVal Traduzione As String)
+            If Not Traduzioni.ContainsKey(IdTraduzione) Then Traduzioni.Add(IdTraduzione, Traduzione)
         End Sub
 
     End Class

@@ -1,15 +1,17 @@
-' Stand-in for the translation tables of one program, a class of the outside Common assembly,
-' written from its callers: one CTabellaLingua per language, filled by CDriverLingue, and the
-' lookup the drivers call.
+' Stand-in for the per-program translation tables of the outside Common assembly, written from its
+' callers: one CTabellaLingua per language id, filled by CDriverLingue, the settings the driver
+' pushes into them, and the lookup the drivers call.
 Namespace Global.Common
 
     Public Class CTabelleLinguaProgramma
 
         Public TabelleLingua As New Dictionary(Of Integer, CTabellaLingua)
         Public LinguaAttiva As Integer
+        Public IdLinguaAttiva_Stampa As Integer
+        Public bShowIdTraduzione As Boolean
 
-        Public Sub AggTabellaLingua(ByVal idLingua As Integer, ByVal tabella As CTabellaLingua)
-            TabelleLingua(idLingua) = tabella
+        Public Sub AggTabellaLingua(ByVal IdLingua As Integer, ByVal Tabella As CTabellaLingua)
+            TabelleLingua(IdLingua) = Tabella
         End Sub
 
         ''' <summary>

@@ -11,8 +11,8 @@ Namespace Global.System.Data.OleDb
         ''' <summary>
         ''' Rewrites the parts of a Jet statement outside its string literals and [names]:
         ''' DELETE * FROM, WITH COMPRESSION, a number glued to a keyword (=5AND), True/False (-1/0);
-        ''' in CREATE TABLE, text columns compare without case, as Jet's do; and a [Table.Field] name
-        ''' as [Table].[Field].
+        ''' in CREATE TABLE, text columns compare without case and a BIT column is a Yes/No never
+        ''' null and No by default, as Jet's are; and a [Table.Field] name as [Table].[Field].
         ''' </summary>
         Public Function Traduci(ByVal sql As String) As String
             Dim creaTabella As Boolean = Regex.IsMatch(sql, "^\s*CREATE\s+TABLE\b", RegexOptions.IgnoreCase)
@@ -46,6 +46,7 @@ Namespace Global.System.Data.OleDb
         Private Function TraduciParte(ByVal sql As String, ByVal creaTabella As Boolean) As String
             If creaTabella Then
                 sql = Regex.Replace(sql, "\b(CHAR|VARCHAR|TEXT|MEMO)(\s*\(\s*\d+\s*\))?(?=\s*(,|\)|NOT\b|NULL\b|PRIMARY\b|DEFAULT\b|UNIQUE\b|$))", "$0 COLLATE NOCASE", RegexOptions.IgnoreCase)
+                sql = Regex.Replace(sql, "\bBIT\b(?!\s+NOT\b)", "BIT NOT NULL DEFAULT 0", RegexOptions.IgnoreCase)
             End If
             sql = Regex.Replace(sql, "\bDELETE\s+\*\s+FROM\b", "DELETE FROM", RegexOptions.IgnoreCase)
             sql = Regex.Replace(sql, "\bWITH\s+COMPRESSION\b", "", RegexOptions.IgnoreCase)
@@ -68,31 +69,15 @@ Namespace Global.System.Data.OleDb
         End Function
 
         ''' <summary>
-        ''' The table's columns in order, or only those of its primary key.
+        ''' The table's columns in order, or only those of its primary key, or only the NOT NULL ones.
         ''' </summary>
-        Public Function ListaColonne(ByVal conn As OleDbConnection, ByVal tabella As String, ByVal soloChiave As Boolean) As List(Of String)
+        Public Function ListaColonne(ByVal conn As OleDbConnection, ByVal tabella As String, ByVal soloChiave As Boolean, Optional ByVal soloNonNulle As Boolean = False) As List(Of String)
             Dim colonne As New List(Of String)
-            Using cmd As New SqliteCommand("SELECT name, pk FROM pragma_table_info(?) ORDER BY cid", conn.Sqlite)
+            Using cmd As New SqliteCommand("SELECT name, pk, [notnull] FROM pragma_table_info(?) ORDER BY cid", conn.Sqlite)
                 cmd.Parameters.Add(New SqliteParameter() With {.Value = tabella})
                 Using reader = cmd.ExecuteReader()
                     While reader.Read()
-                        If Not soloChiave OrElse Convert.ToInt64(reader.GetValue(1)) > 0 Then colonne.Add(reader.GetString(0))
-                    End While
-                End Using
-            End Using
-            Return colonne
-        End Function
-
-        ''' <summary>
-        ''' The table's Yes/No (BIT) columns.
-        ''' </summary>
-        Public Function ColonneSiNo(ByVal conn As OleDbConnection, ByVal tabella As String) As List(Of String)
-            Dim colonne As New List(Of String)
-            Using cmd As New SqliteCommand("SELECT name FROM pragma_table_info(?) WHERE upper(type) = 'BIT'", conn.Sqlite)
-                cmd.Parameters.Add(New SqliteParameter() With {.Value = tabella})
-                Using reader = cmd.ExecuteReader()
-                    While reader.Read()
-                        colonne.Add(reader.GetString(0))
+                        If (Not soloChiave OrElse Convert.ToInt64(reader.GetValue(1)) > 0) AndAlso (Not soloNonNulle OrElse Convert.ToInt64(reader.GetValue(2)) > 0) Then colonne.Add(reader.GetString(0))
                     End While
                 End Using
             End Using

@@ -47,7 +47,6 @@ Namespace Global.System.Data.OleDb
         Implements IDisposable
 
         Private ReadOnly m_Adapter As OleDbDataAdapter
-        Private m_SiNo As List(Of String)
 
         Public Property QuotePrefix As String = "["
         Public Property QuoteSuffix As String = "]"
@@ -75,7 +74,6 @@ Namespace Global.System.Data.OleDb
 
             Dim colonne As List(Of String) = JetSql.ListaColonne(conn, tabella, False).FindAll(Function(c) dati.Columns.Contains(c))
             Dim chiave As List(Of String) = JetSql.ListaColonne(conn, tabella, True).FindAll(Function(c) dati.Columns.Contains(c))
-            m_SiNo = JetSql.ColonneSiNo(conn, tabella)
             If tipo <> StatementType.Insert AndAlso chiave.Count = 0 Then
                 Throw New InvalidOperationException("Dynamic SQL generation is not supported against a SelectCommand that does not return any key column information.")
             End If
@@ -83,6 +81,9 @@ Namespace Global.System.Data.OleDb
             Dim cmd As New OleDbCommand("", conn)
             Select Case tipo
                 Case StatementType.Insert
+                    ' As ADO.NET's builder does, a NOT NULL column left null is not inserted: it takes its default.
+                    Dim nonNulle As List(Of String) = JetSql.ListaColonne(conn, tabella, False, True)
+                    colonne = colonne.FindAll(Function(c) Not (nonNulle.Contains(c) AndAlso IsDBNull(riga(c))))
                     cmd.CommandText = "INSERT INTO " & Quota(tabella) & " (" & String.Join(", ", colonne.ConvertAll(AddressOf Quota)) &
                         ") VALUES (" & String.Join(", ", colonne.ConvertAll(Function(c) "?")) & ")"
                     AggiungiParametri(cmd, colonne, riga, DataRowVersion.Current)
@@ -102,10 +103,7 @@ Namespace Global.System.Data.OleDb
 
         Private Sub AggiungiParametri(ByVal cmd As OleDbCommand, ByVal colonne As List(Of String), ByVal riga As DataRow, ByVal versione As DataRowVersion)
             For Each c As String In colonne
-                Dim valore As Object = riga(c, versione)
-                ' Jet stores a Null written into a Yes/No column as No.
-                If IsDBNull(valore) AndAlso m_SiNo.Contains(c) Then valore = 0
-                cmd.Parameters.AddWithValue("?", valore)
+                cmd.Parameters.AddWithValue("?", riga(c, versione))
             Next
         End Sub
 
