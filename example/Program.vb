@@ -48,6 +48,10 @@ Module Program
         Controlla(gestore, "CDriverMateriali", Tipi.CategorieDiDatabase.Materiali, Function(i) materiali.ControllaDatabase(i))
         Dim clienti As New CDriverClienti
         Controlla(gestore, "CDriverClienti", Tipi.CategorieDiDatabase.Clienti, Function(i) clienti.ControllaDatabase(i))
+        Dim batterie As New CDriverBatterie
+        Controlla(gestore, "CDriverBatterie", Tipi.CategorieDiDatabase.Batterie, Function(i) batterie.ControllaDatabase(i))
+        Dim heatPipe As New CDriverHeatPipe
+        Controlla(gestore, "CDriverHeatPipe", Tipi.CategorieDiDatabase.HeatPipe, Function(i) heatPipe.ControllaDatabase(i))
     End Sub
 
     ''' <summary>

@@ -850,13 +850,9 @@ Public Class CDriverBatterie
         If dt.Columns.Contains("TipoCorrugazioneAletta") Then
             ' dt was filled with SELECT *, so its columns mirror the table's.
             riga("TipoCorrugazioneAletta") = Geom.FinCorrugationType
-        Else
-            riga("TipoCorrugazioneAletta") = CGeometria.eFinCorrugationType.None
         End If
         If dt.Columns.Contains("TipoCorrugazioneTubo") Then
             riga("TipoCorrugazioneTubo") = Geom.TubeCorrugationType
-        Else
-            riga("TipoCorrugazioneTubo") = CGeometria.eTubeCorrugationType.None
         End If
         riga("Certificata") = Geom.Certificata
         ' fine modifica
@@ -1079,6 +1075,7 @@ Public Class CDriverBatterie
             dr("Spessore") = .SpessoreCollettore.ValD("mm")
             dr("GUIDMateriale") = .MaterialeCollettore.GUID
             dr("TipoBatteria") = tipobatteria
+            newID = dr("GUIDCollettore")
             ' Abilito la modifica
             Dim cmBld As New OleDb.OleDbCommandBuilder(dad)
             ' Aggiorno lo stato della tabella

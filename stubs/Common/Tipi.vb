@@ -63,6 +63,16 @@ Namespace Global.Common
             ScambiatoreRotido = 6
         End Enum
 
+        ' The coil modes: each has its geometry table; the value is stored in Tbl_Collettori.TipoBatteria.
+        Public Enum EModalita
+            Riscaldamento = 0
+            Raffrescamento = 1
+            EspansioneDiretta = 2
+            Condensazione = 3
+            Vapore = 4
+            EvaporatoriaPompa = 5
+        End Enum
+
         Public Enum Revisori
             Nessuno = 0
         End Enum
