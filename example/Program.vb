@@ -48,6 +48,10 @@ Module Program
         Controlla(gestore, "CDriverMateriali", Tipi.CategorieDiDatabase.Materiali, Function(i) materiali.ControllaDatabase(i))
         Dim clienti As New CDriverClienti
         Controlla(gestore, "CDriverClienti", Tipi.CategorieDiDatabase.Clienti, Function(i) clienti.ControllaDatabase(i))
+        Dim batterie As New CDriverBatterie
+        Controlla(gestore, "CDriverBatterie", Tipi.CategorieDiDatabase.Batterie, Function(i) batterie.ControllaDatabase(i))
+        Dim heatPipe As New CDriverHeatPipe
+        Controlla(gestore, "CDriverHeatPipe", Tipi.CategorieDiDatabase.HeatPipe, Function(i) heatPipe.ControllaDatabase(i))
 
         ' The language drivers connect their own databases by path: the standard and the customer one.
         Dim lingue As New CDriverLingue(Path.Combine(args(0), "Lingue.mdb"), Path.Combine(args(0), "Lingue_Cst.mdb"))
