@@ -48,6 +48,8 @@ Module Program
         Controlla(gestore, "CDriverMateriali", Tipi.CategorieDiDatabase.Materiali, Function(i) materiali.ControllaDatabase(i))
         Dim clienti As New CDriverClienti
         Controlla(gestore, "CDriverClienti", Tipi.CategorieDiDatabase.Clienti, Function(i) clienti.ControllaDatabase(i))
+        Dim tubi As New CDriverTubi
+        Controlla(gestore, "CDriverTubi", Tipi.CategorieDiDatabase.Tubi, Function(i) tubi.ControllaDatabase(i))
     End Sub
 
     ''' <summary>

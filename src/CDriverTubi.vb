@@ -349,7 +349,7 @@ Partial Public Class CDriverTubi
                         .MaterialeInterno = m_LoaderMateriali.InizializzaMateriale(index_db_mat, "" & mRs.Item("Material1UID"))
                         .CorrugFactor = "0" & mRs.Item("CorrugFactor")
                         If UtilityDB.ControllaEsistenzaCampo(mRs, "SpessoreUID") Then
-                            If Trim(mRs.Item("SpessoreUID")) <> "" Then
+                            If Trim("" & mRs.Item("SpessoreUID")) <> "" Then
                                 .SpessoreUID = Trim(mRs.Item("SpessoreUID"))
                             Else
                                 .SpessoreUID = "#12#"

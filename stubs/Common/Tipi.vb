@@ -63,6 +63,30 @@ Namespace Global.Common
             ScambiatoreRotido = 6
         End Enum
 
+        ' The application a tube is listed for: the value is Tbl_Applicazioni.IdApplicazione (the tube
+        ' driver writes it into its SQL). No source gives the numbers: these are the stand-in's own.
+        ' Nessuna is the tube lists' "no filter" default; Tutte, like Nessuna, keeps every type.
+        Public Enum CategorieApplicazione
+            Tutte = -1
+            Nessuna = 0
+            Batterie = 1
+            Shell = 2
+            Piastre = 3
+            Coassiali = 4
+            TubeInTube = 5
+        End Enum
+
+        ' The kind of a tube subtype: Tbl_SottoTipologie.IndiceEnumerato, and the IdTipologia of its
+        ' parameters in Tbl_TubiParametri. The tube driver's ControllaDatabase writes the surface factor
+        ' parameter for 1 and 71, the kinds whose tables it gives SurfaceFactor (Tbl_TubiLisci,
+        ' Tbl_TubiGrooved); the other two numbers are the stand-in's own.
+        Public Enum ETipoTubo
+            nRigati = 1
+            Alettati = 2
+            Porosi = 3
+            Grooved = 71
+        End Enum
+
         Public Enum Revisori
             Nessuno = 0
         End Enum
