@@ -36,6 +36,8 @@ Module Program
         Next
 
         ' Each driver in the build checks its databases.
+        Dim fluidi As New CDriverFluidi(args(0))
+        Controlla(gestore, "CDriverFluidi", Tipi.CategorieDiDatabase.Fluidi, Function(i) fluidi.ControllaDatabase(i))
     End Sub
 
     ''' <summary>

@@ -397,6 +397,7 @@ Partial Public Class CDriverFluidi
         ' No matching row returns Nothing.
         If Dt IsNot Nothing AndAlso Dt.Rows.Count > 0 Then
             Liq = New CLiquido
+            Liq.m_IdLiquido = TmpRel
             Liq.m_Pm = Dt.Rows(0).Item("Pm1")
             ' Ten tabulated points are read from columns T1..T10, D1..D10, Cs1..Cs10, Vs1..Vs10
             ' and C1..C10 into m_dbPropTF(1..10).

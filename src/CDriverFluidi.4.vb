@@ -49,7 +49,7 @@ Partial Public Class CDriverFluidi
             IndexDB = index_id
         End Sub
 
-        Default Public Property ListaFluidi(ByVal id As Integer) As String
+        Default Public Property ListaFluidi(ByVal id As Integer) As String Implements Common.IDriverFluidi.IFluido.ListaFluidi
             Get
                 If id >= LBound(m_ListaFluidi) And id <= UBound(m_ListaFluidi) Then
                     Return m_ListaFluidi(id)
@@ -77,7 +77,7 @@ Partial Public Class CDriverFluidi
                 End If
             End Set
         End Property
-        Public ReadOnly Property NFluidi() As Integer
+        Public ReadOnly Property NFluidi() As Integer Implements Common.IDriverFluidi.IFluido.NFluidi
             Get
                 Return m_NFluidi
             End Get
@@ -195,7 +195,7 @@ Partial Public Class CDriverFluidi
             End Set
         End Property
 
-        Public Property NomeFile() As String
+        Public Property NomeFile() As String Implements Common.IDriverFluidi.IFluido.NomeFile
             Get
                 Return m_NomeFile
             End Get
@@ -213,7 +213,7 @@ Partial Public Class CDriverFluidi
             End Set
         End Property
 
-        Public Property IdDescrizione() As Integer
+        Public Property IdDescrizione() As Integer Implements Common.IDriverFluidi.IFluido.IdDescrizione
             Get
                 Return m_IdDescrizione
             End Get
@@ -223,7 +223,7 @@ Partial Public Class CDriverFluidi
         End Property
 
 
-        Public Property FluidoFast() As Boolean
+        Public Property FluidoFast() As Boolean Implements Common.IDriverFluidi.IFluido.FluidoFast
             Get
                 Return m_FluidoFast
             End Get
@@ -233,7 +233,7 @@ Partial Public Class CDriverFluidi
         End Property
 
 
-        Public Property IdFluido() As Integer
+        Public Property IdFluido() As Integer Implements Common.IDriverFluidi.IFluido.IdFluido
             Get
                 Return m_IdFluido
             End Get
@@ -242,7 +242,7 @@ Partial Public Class CDriverFluidi
             End Set
         End Property
 
-        Public Function Carica() As Boolean
+        Public Function Carica() As Boolean Implements Common.IDriverFluidi.IFluido.Carica
 
             Dim dbC As CDatabaseMDB = TrovaDB(c_CategoriaDB, IndexDB, "")
             ' Without a database or an open connection nothing is read and the current values stay
@@ -271,6 +271,7 @@ Partial Public Class CDriverFluidi
 
                 'scarica dei dati dal file       
                 InizializzaDati()
+                Carica = True
             End If
             rs.Close()
             rs = Nothing

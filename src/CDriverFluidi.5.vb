@@ -96,19 +96,19 @@ Partial Public Class CDriverFluidi
                 '****file sfluids
                 Case common.TipoStruttura.Classica
                     ' The native routine receives the first element of the array, so the data must
-                    ' be in the transposed layout at this point. The transposition is stored back
-                    ' into the field.
-                    m_Punti = TrasponiMatrice(m_Punti)
+                    ' be in the transposed layout at this point. The transposition goes into a copy,
+                    ' so the field keeps its layout.
+                    Dim Tabella(,) As Double = TrasponiMatrice(m_Punti)
                     ' A file name longer than 28 characters returns False. The template copy
                     ' already made in SFluids stays there and no row is written.
                     If Len(GetFileName(PathKiller)) > 28 Then
                         Exit Function
                     End If
                     If m_TipoFluidoPuro = common.TipoFluidoConst.LiquidoPuro Then
-                        CREAFLUIDOPUROT(m_Punti(0, 0), m_PM, m_Tmin, m_Tmax, m_Tfreeze, IND(0), Status, PathKiller, l)
+                        CREAFLUIDOPUROT(Tabella(0, 0), m_PM, m_Tmin, m_Tmax, m_Tfreeze, IND(0), Status, PathKiller, l)
                     End If
                     If m_TipoFluidoPuro = common.TipoFluidoConst.GasPuro Then
-                        CREAGASPUROT(m_Punti(0, 0), m_PM, m_Tmin, m_Tmax, m_Tfreeze, IND(0), Status, PathKiller, l)
+                        CREAGASPUROT(Tabella(0, 0), m_PM, m_Tmin, m_Tmax, m_Tfreeze, IND(0), Status, PathKiller, l)
                     End If
                     ' A nonzero Status from the native routine returns False, leaving the partly
                     ' written file in SFluids and the table unchanged.
@@ -116,8 +116,9 @@ Partial Public Class CDriverFluidi
                         Exit Function
                     End If
                     ' The copy into Support happens only after the native routine has filled the
-                    ' file. The replace ignores case, so "\SFluids\" matches "\sfluids\".
-                    FileCopy(PathKiller, Replace(PathKiller, "\sfluids\", "\support\", , , CompareMethod.Text))
+                    ' file. The replace ignores case, so "\SFluids\" matches "\sfluids\"; the separators that
+                    ' GetFullPath gives on Linux are turned back into "\" first.
+                    FileCopy(PathKiller, Replace(Replace(PathKiller, "/", "\"), "\sfluids\", "\support\", , , CompareMethod.Text))
                     CompilaFileTabellaPunti(PathKiller)
                     Dim da As New OleDbDataAdapter("SELECT * From Tbl_NewFluidi_SFluids WHERE FileName=?", DB.Connessione)
                     da.SelectCommand.Parameters.AddWithValue("FileName", If(m_NomeFile, ""))
@@ -162,20 +163,20 @@ Partial Public Class CDriverFluidi
                     Return True
 
                 Case common.TipoStruttura.ConDescrizioneFissa
-                    m_CoeffiPolt = TrasponiMatrice(m_CoeffiPolt)
+                    Dim Coefficienti(,) As Double = TrasponiMatrice(m_CoeffiPolt)
                     If Len(GetFileName(PathKiller)) > 28 Then
                         Exit Function
                     End If
                     If m_TipoFluidoPuro = common.TipoFluidoConst.LiquidoPuro Then
-                        CREAFLUIDOPURO(m_CoeffiPolt(0, 0), m_Tmin, m_Tmax, m_Tfreeze, IND(0), Status, PathKiller, l)
+                        CREAFLUIDOPURO(Coefficienti(0, 0), m_Tmin, m_Tmax, m_Tfreeze, IND(0), Status, PathKiller, l)
                     End If
                     If m_TipoFluidoPuro = common.TipoFluidoConst.GasPuro Then
-                        CREAGASPURO(m_CoeffiPolt(0, 0), m_Tmin, m_Tmax, m_Tfreeze, IND(0), Status, PathKiller, l)
+                        CREAGASPURO(Coefficienti(0, 0), m_Tmin, m_Tmax, m_Tfreeze, IND(0), Status, PathKiller, l)
                     End If
                     If Status Then
                         Exit Function
                     End If
-                    FileCopy(PathKiller, Replace(PathKiller, "\sfluids\", "\support\", , , CompareMethod.Text))
+                    FileCopy(PathKiller, Replace(Replace(PathKiller, "/", "\"), "\sfluids\", "\support\", , , CompareMethod.Text))
                     Dim da As New OleDbDataAdapter("SELECT * From Tbl_NewFluidi_SFluids WHERE FileName=?", DB.Connessione)
                     da.SelectCommand.Parameters.AddWithValue("FileName", If(m_NomeFile, ""))
                     Sql = "Tbl_NewFluidi_SFluids"
@@ -190,6 +191,7 @@ Partial Public Class CDriverFluidi
                         dr("ID") = m_IdFluido
                         dr("OrderID") = MaxID
                         dr("FileName") = m_NomeFile
+                        dr("Attivo") = True
                         If dt.Columns.Contains("Description") Then
                             dr("Description") = m_Descrizione
                         End If
@@ -221,9 +223,6 @@ Partial Public Class CDriverFluidi
                     If Len(m_NomefileProp8) > 50 Then
                         Exit Function
                     End If
-                    ' This runs before the row lookup, so $2$ receives m_IdFluido as it stands on
-                    ' entry. For a new row, MaxID is assigned to m_IdFluido only afterwards.
-                    CompilaFilePuntatoreRefProp8(PathKiller)
 
                     Dim da As New OleDbDataAdapter("SELECT * From Tbl_NewFluidi_SFluids WHERE FileName=?", DB.Connessione)
                     da.SelectCommand.Parameters.AddWithValue("FileName", If(m_NomeFile, ""))
@@ -239,8 +238,11 @@ Partial Public Class CDriverFluidi
                         dr("ID") = m_IdFluido
                         dr("OrderID") = MaxID
                         dr("FileName") = m_NomeFile
+                        dr("Attivo") = True
                         dt.Rows.Add(dr)
                     End If
+                    ' After the row lookup, so that $2$ receives the ID of a new row.
+                    CompilaFilePuntatoreRefProp8(PathKiller)
                     dr("TipoStruttura") = common.TipoStruttura.DerivatoProp8
                     dr("Fast") = m_FluidoFast
                     dr("Tipologia") = m_TipoFluidoPuro
@@ -308,10 +310,10 @@ Partial Public Class CDriverFluidi
             NewInfo(1) = m_IdFluido
             NewInfo(2) = m_IdDescrizione
 
-            '******  sostituisco le cifre leading-0 con punto (per importare file sprops) 
-            NewInfo(3) = Replace(String.Format("0.", m_Tfreeze), String.Format(".", 0), ".")
-            NewInfo(4) = Replace(String.Format("0.", m_Tmin), String.Format(".", 0), ".")
-            NewInfo(5) = Replace(String.Format("0.", m_Tmax), String.Format(".", 0), ".")
+            '******  temperature con il punto come separatore decimale (per importare file sprops)
+            NewInfo(3) = m_Tfreeze.ToString(Globalization.CultureInfo.InvariantCulture)
+            NewInfo(4) = m_Tmin.ToString(Globalization.CultureInfo.InvariantCulture)
+            NewInfo(5) = m_Tmax.ToString(Globalization.CultureInfo.InvariantCulture)
 
 
             SovrascriviInfoFile(FileDestination, KeyWord, NewInfo)
@@ -440,7 +442,7 @@ Partial Public Class CDriverFluidi
             End Set
         End Property
 
-        Public Property TipoDati() As TipoStruttura Implements common.IDriverFluidi.IFluido.TipoDati
+        Public Property TipoDati() As TipoStruttura
             Get
                 TipoDati = m_TipoDati
             End Get
@@ -450,7 +452,7 @@ Partial Public Class CDriverFluidi
         End Property
 
 
-        Public Property TipoPercentuali() As TipoPercentuale Implements common.IDriverFluidi.IFluido.TipoPercentuali
+        Public Property TipoPercentuali() As TipoPercentuale
             Get
                 TipoPercentuali = m_TipoPercentuali
             End Get

@@ -27,7 +27,7 @@ Partial Public Class CDriverFluidi
         ''' Loads the row whose FileName equals m_NomeFile, then reads the composition file that
         ''' matches its structure type.
         ''' </summary>
-        Public Function Carica() As Boolean
+        Public Function Carica() As Boolean Implements Common.IDriverFluidi.IFluido.Carica
             Dim FF As CDatabaseMDB = TrovaDB(c_CategoriaDB, Me.IndexDB, "")
             Dim Rs As OleDbDataReader
 
@@ -66,6 +66,7 @@ Partial Public Class CDriverFluidi
                 CaricaFileClassicMix()
             End If
             Rs = Nothing
+            Return True
 
 
         End Function
@@ -423,7 +424,7 @@ Partial Public Class CDriverFluidi
             End Set
         End Property
 
-        Default Property ListaFluidi(ByVal id As Integer) As String
+        Default Property ListaFluidi(ByVal id As Integer) As String Implements IDriverFluidi.IFluido.ListaFluidi
 
             Get
                 ' Ids out of range read as Nothing, and writes to them are ignored.
@@ -458,14 +459,14 @@ Partial Public Class CDriverFluidi
         End Property
 
 
-        Public ReadOnly Property NFluidi() As Integer
+        Public ReadOnly Property NFluidi() As Integer Implements IDriverFluidi.IFluido.NFluidi
             Get
                 NFluidi = m_NFluidi
             End Get
         End Property
 
 
-        Property NomeFile() As String
+        Property NomeFile() As String Implements IDriverFluidi.IFluido.NomeFile
             Get
                 NomeFile = m_NomeFile
             End Get
@@ -534,7 +535,7 @@ Partial Public Class CDriverFluidi
         ''' <summary>
         ''' Cosatnti che definisce il tipo di fluido
         ''' </summary>
-        Public Property TipoFluido() As TipoFluidoConst Implements IDriverFluidi.IFluido.TipoFluido
+        Public Property TipoFluido() As TipoFluidoConst
             Get
                 TipoFluido = m_TipoFluido
             End Get
@@ -578,7 +579,7 @@ Partial Public Class CDriverFluidi
             DA.Update(DS, TTable)
 
             'cancello i file
-            StrNomefile = Replace(m_NomeFile, ".FGSM", ".MIX", 1, -1, CompareMethod.Text)
+            StrNomefile = Replace(m_NomeFile, ".F8SM", ".MIX", 1, -1, CompareMethod.Text)
             ' The MIX is removed from both Support and mixtures, then the SFluids descriptor;
             ' files that are absent are skipped.
             If FileExists(GestoreCorrente.CartellaFluidi(Me.IndexDB) & "\Support\" & StrNomefile) = True Then FileSystem.Kill(GestoreCorrente.CartellaFluidi(Me.IndexDB) & "\Support\" & StrNomefile)

@@ -48,6 +48,7 @@ Partial Public Class CDriverFluidi
             If m_TipoDati = TipoStruttura.DerivatoProp8 Or m_TipoDati = 0 Then CaricaFileTemporaneoMix()
             If m_TipoDati = TipoStruttura.MiscelaClassica Then CaricaFileClassicMix()
             dtrFluidi = Nothing
+            Return True
         End Function
 
 #Region " Miscele "
@@ -351,7 +352,7 @@ Partial Public Class CDriverFluidi
         ''' The array must already be sized, by ImpostaNrFluidi or a load. An index out of range
         ''' reads as Nothing, and a write to it is ignored.
         ''' </summary>
-        Default Public Property ListaFluidi(ByVal id As Integer) As String
+        Default Public Property ListaFluidi(ByVal id As Integer) As String Implements CM.IDriverFluidi.IFluido.ListaFluidi
             Get
                 If (id >= LBound(m_ListaFluidi) And id <= UBound(m_ListaFluidi)) Then
                     ListaFluidi = m_ListaFluidi(id)
@@ -381,7 +382,7 @@ Partial Public Class CDriverFluidi
             End Set
         End Property
 
-        Public ReadOnly Property NFluidi() As Integer
+        Public ReadOnly Property NFluidi() As Integer Implements CM.IDriverFluidi.IFluido.NFluidi
             Get
                 NFluidi = m_NFluidi
             End Get
@@ -395,7 +396,7 @@ Partial Public Class CDriverFluidi
                 m_NomeFile = Value
             End Set
         End Property
-        Public Property IdFluido() As Integer
+        Public Property IdFluido() As Integer Implements CM.IDriverFluidi.IFluido.IdFluido
             Get
                 IdFluido = m_IdFluido
             End Get
@@ -404,7 +405,7 @@ Partial Public Class CDriverFluidi
             End Set
         End Property
 
-        Public Property IdDescrizione() As Integer
+        Public Property IdDescrizione() As Integer Implements CM.IDriverFluidi.IFluido.IdDescrizione
             Get
                 IdDescrizione = m_IdDescrizione
             End Get
@@ -412,7 +413,7 @@ Partial Public Class CDriverFluidi
                 m_IdDescrizione = Value
             End Set
         End Property
-        Public Property FluidoFast() As Boolean
+        Public Property FluidoFast() As Boolean Implements CM.IDriverFluidi.IFluido.FluidoFast
             Get
                 FluidoFast = m_FluidoFast
             End Get

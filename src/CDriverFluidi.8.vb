@@ -17,7 +17,7 @@ Partial Public Class CDriverFluidi
         ''' file in the fluids or mixtures folder, and the fractions add up to 1. With no components
         ''' the sum is 0 and the result is False. Index 0 is not used.
         ''' </summary>
-        Public Function VerificaCoerenzaDati() As Boolean Implements Common.IDriverFluidi.IFluido.VerificaCoerenzaDati
+        Public Function VerificaCoerenzaDati() As Boolean
             Dim t_sum As Double
             Dim t_i As Integer
 
@@ -177,6 +177,14 @@ ErrExit:
         GasMiscela_Secondario = 14
         Refrigerante_PROP8 = 18
         Fluido_Personalizzato = 99
+        LiquidoPuro_Primario = LiquidoPuro
+        LiquidoMiscela_Primario = LiquidoMiscela
+        SubCritico_Acqua = LiquidoPuro_Primario
+        SubCritico_Freon = LiquidoPuro_Secondario
+        SubCritico_Miscela = LiquidoMiscela_Primario
+        SubCritico_Organico = LiquidoMiscela_Secondario
+        c_FT_LIQ_VAP = LiquidoPuro
+        c_FT_VAPOUR = GasPuro
     End Enum
 
 

@@ -80,43 +80,43 @@ Partial Public Class CDriverFluidi
 
         'NOTA: non aggiungere qua nuovi controlli o modifiche database.
         'implementare sempre il funzionamento del software senza il database.
-        ControllaRichPressionePerDerivatirefProp()
+        ControllaRichPressionePerDerivatirefProp(index_db)
 
         'Aggiunto per aggiungere nuovi fluidi
-        ControllaAggiungiFluidiNuovi()
-
+        ControllaAggiungiFluidiNuovi(index_db)
+        Return True
     End Function
 
-    Private Sub ControllaAggiungiFluidiNuovi()
+    Private Sub ControllaAggiungiFluidiNuovi(ByVal index_db As Integer)
 
         If File.Exists(gAppPath + "\sfluids\SUGAR.FLSM") Then
-            ControllaAggiungiNuovoFluido(TipoFluidoConst.LiquidoMiscela_Secondario, "SUGAR.FLSM", False, False, 0)
+            ControllaAggiungiNuovoFluido(TipoFluidoConst.LiquidoMiscela_Secondario, "SUGAR.FLSM", False, False, 0, index_db)
         End If
 
         If File.Exists(gAppPath + "\sfluids\SULPHURIC_ACID.FLSM") Then
-            ControllaAggiungiNuovoFluido(TipoFluidoConst.LiquidoMiscela_Secondario, "SULPHURIC_ACID.FLSM", False, False, 0)
+            ControllaAggiungiNuovoFluido(TipoFluidoConst.LiquidoMiscela_Secondario, "SULPHURIC_ACID.FLSM", False, False, 0, index_db)
         End If
 
 
         'Aggiunto nuovo per R407F
         If File.Exists(gAppPath + "\UpdateFluids.ini") Then
-            ControllaAggiungiNuovoRefrigerante("R407F.MIX", True, False)
+            ControllaAggiungiNuovoRefrigerante("R407F.MIX", True, False, index_db)
         End If
 
         'Aggiunto nuovo per BEER
         If File.Exists(gAppPath + "\sfluids\BEER_WORT.FLSP") Then
-            ControllaAggiungiNuovoFluido(TipoFluidoConst.LiquidoPuro_Secondario, "BEER_WORT.FLSP", False, False, 0)
+            ControllaAggiungiNuovoFluido(TipoFluidoConst.LiquidoPuro_Secondario, "BEER_WORT.FLSP", False, False, 0, index_db)
         End If
 
         'Aggiunto Oil ISO VG 46 - NEW
         If File.Exists(gAppPath + "\sfluids\OIL ISO VG46 - NEW.FLSP") Then
             ' Both oils are registered with Fast on, unlike the other secondary fluids.
-            ControllaAggiungiNuovoFluido(TipoFluidoConst.LiquidoPuro_Secondario, "OIL ISO VG46 - NEW.FLSP", False, True, 0)
+            ControllaAggiungiNuovoFluido(TipoFluidoConst.LiquidoPuro_Secondario, "OIL ISO VG46 - NEW.FLSP", False, True, 0, index_db)
         End If
 
         'Aggiunto Oil ISO VG 22
         If File.Exists(gAppPath + "\sfluids\OIL ISO VG22.FLSP") Then
-            ControllaAggiungiNuovoFluido(TipoFluidoConst.LiquidoPuro_Secondario, "OIL ISO VG22.FLSP", False, True, 0)
+            ControllaAggiungiNuovoFluido(TipoFluidoConst.LiquidoPuro_Secondario, "OIL ISO VG22.FLSP", False, True, 0, index_db)
         End If
 
     End Sub
@@ -125,9 +125,9 @@ Partial Public Class CDriverFluidi
     ''' mTipoStruttura is stored as given. Value 3 is the structure that
     ''' ControllaRichPressionePerDerivatirefProp later switches to required pressure.
     ''' </summary>
-    Private Sub ControllaAggiungiNuovoFluido(ByVal idtipofluido As CDriverFluidi.TipoFluidoConst, ByVal fluid_filename As String, ByVal bReqPressure As Boolean, ByVal bFast As Boolean, ByVal mTipoStruttura As Integer)
+    Private Sub ControllaAggiungiNuovoFluido(ByVal idtipofluido As CDriverFluidi.TipoFluidoConst, ByVal fluid_filename As String, ByVal bReqPressure As Boolean, ByVal bFast As Boolean, ByVal mTipoStruttura As Integer, ByVal index_db As Integer)
 
-        Dim CDati As CDatabaseMDB = TrovaDB(Me.c_CategoriaDB, Me.IndexDB, "")
+        Dim CDati As CDatabaseMDB = TrovaDB(Me.c_CategoriaDB, index_db, "")
         If CDati Is Nothing Then Exit Sub
         If CDati.Connessione Is Nothing Then Exit Sub
 
@@ -166,9 +166,9 @@ Partial Public Class CDriverFluidi
 
     End Sub
 
-    Private Sub ControllaAggiungiNuovoRefrigerante(ByVal fluid_filename As String, ByVal bReqPressure As Boolean, ByVal bFast As Boolean)
+    Private Sub ControllaAggiungiNuovoRefrigerante(ByVal fluid_filename As String, ByVal bReqPressure As Boolean, ByVal bFast As Boolean, ByVal index_db As Integer)
 
-        Dim CDati As CDatabaseMDB = TrovaDB(Me.c_CategoriaDB, Me.IndexDB, "")
+        Dim CDati As CDatabaseMDB = TrovaDB(Me.c_CategoriaDB, index_db, "")
         If CDati Is Nothing Then Exit Sub
         If CDati.Connessione Is Nothing Then Exit Sub
 
@@ -223,9 +223,9 @@ Partial Public Class CDriverFluidi
 
     End Sub
 
-    Private Sub ControllaRichPressionePerDerivatirefProp()
+    Private Sub ControllaRichPressionePerDerivatirefProp(ByVal index_db As Integer)
 
-        Dim CDati As CDatabaseMDB = TrovaDB(Me.c_CategoriaDB, Me.IndexDB, "")
+        Dim CDati As CDatabaseMDB = TrovaDB(Me.c_CategoriaDB, index_db, "")
         If CDati Is Nothing Then Return
         If CDati.Connessione Is Nothing Then Return
 

@@ -52,8 +52,33 @@ Namespace Global.Common
             DB_Materiali = Materiali
         End Enum
 
+        ' The numbers go into SQL and into Tipologia, and are compared with those of the nested
+        ' CDriverFluidi.TipoFluidoConst: a name in both has the same number. The four SubCritico_*
+        ' play the part of LiquidoPuro_Primario, LiquidoPuro_Secondario, LiquidoMiscela_Primario and
+        ' LiquidoMiscela_Secondario (1, 11, 2, 12); Organico, the custom fluid, differs from them.
         Public Enum TipoFluidoConst
+            LiquidoPuro = 1
+            GasPuro = 3
             Umido = 10
+            Refrigerante_PROP8 = 18
+            Organico = 99
+            SubCritico_Acqua = 1
+            SubCritico_Freon = 11
+            SubCritico_Miscela = 2
+            SubCritico_Organico = 12
+        End Enum
+
+        ' The data structure of a user fluid, stored in Tbl_NewFluidi_SFluids.TipoStruttura: the
+        ' points table, the polynomial coefficients, or a pointer to a PROP8 file (3, as the SQL's
+        ' "TipoStruttura = 3" and the nested enums of the mixtures have it).
+        Public Enum TipoStruttura
+            Classica = 1
+            ConDescrizioneFissa = 2
+            DerivatoProp8 = 3
+            STR_PUNTI = Classica
+            STR_POLTFUN = ConDescrizioneFissa
+            STR_PROP8 = DerivatoProp8
+            UserDefined_PropSingle = DerivatoProp8
         End Enum
 
         Public Enum Revisori

@@ -61,15 +61,15 @@ Namespace Global.System.Data.OleDb
         End Function
 
         ''' <summary>
-        ''' The table's columns in order, or only those of its primary key.
+        ''' The table's columns in order, or only those of its primary key, or only those that take no NULL.
         ''' </summary>
-        Public Function ListaColonne(ByVal conn As OleDbConnection, ByVal tabella As String, ByVal soloChiave As Boolean) As List(Of String)
+        Public Function ListaColonne(ByVal conn As OleDbConnection, ByVal tabella As String, ByVal soloChiave As Boolean, Optional ByVal soloNotNull As Boolean = False) As List(Of String)
             Dim colonne As New List(Of String)
-            Using cmd As New SqliteCommand("SELECT name, pk FROM pragma_table_info(?) ORDER BY cid", conn.Sqlite)
+            Using cmd As New SqliteCommand("SELECT name, pk, ""notnull"" FROM pragma_table_info(?) ORDER BY cid", conn.Sqlite)
                 cmd.Parameters.Add(New SqliteParameter() With {.Value = tabella})
                 Using reader = cmd.ExecuteReader()
                     While reader.Read()
-                        If Not soloChiave OrElse Convert.ToInt64(reader.GetValue(1)) > 0 Then colonne.Add(reader.GetString(0))
+                        If (Not soloChiave OrElse Convert.ToInt64(reader.GetValue(1)) > 0) AndAlso (Not soloNotNull OrElse Convert.ToInt64(reader.GetValue(2)) > 0) Then colonne.Add(reader.GetString(0))
                     End While
                 End Using
             End Using

@@ -81,6 +81,10 @@ Namespace Global.System.Data.OleDb
             Dim cmd As New OleDbCommand("", conn)
             Select Case tipo
                 Case StatementType.Insert
+                    ' As ADO.NET's builder does, a NULL for a column that takes none is left out, so the
+                    ' table's default goes in (Jet's Yes/No columns get No).
+                    Dim notNull As List(Of String) = JetSql.ListaColonne(conn, tabella, False, True)
+                    colonne = colonne.FindAll(Function(c) Not (notNull.Contains(c) AndAlso IsDBNull(riga(c))))
                     cmd.CommandText = "INSERT INTO " & Quota(tabella) & " (" & String.Join(", ", colonne.ConvertAll(AddressOf Quota)) &
                         ") VALUES (" & String.Join(", ", colonne.ConvertAll(Function(c) "?")) & ")"
                     AggiungiParametri(cmd, colonne, riga, DataRowVersion.Current)
