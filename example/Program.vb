@@ -4,8 +4,8 @@ Imports DBDriverMDB
 
 ''' <summary>
 ''' Does the host program's part: creates the registry, sets the program folder from its argument,
-''' registers each (Category).mdb found there under that category, connects them and prints,
-''' per database, whether it is connected.
+''' registers each (Category).mdb and (Category)_1.mdb found there under that category, connects
+''' them and prints, per database, whether it is connected.
 ''' </summary>
 Module Program
 
@@ -13,14 +13,17 @@ Module Program
         Dim gestore As New CGestDatabase
         gestore.CartellaProgramma = args(0)
 
+        ' A second database of a category, (Category)_1.mdb, is registered after the first (id 1).
         For Each nome As String In [Enum].GetNames(GetType(Tipi.CategorieDiDatabase))
-            If File.Exists(Path.Combine(args(0), nome & ".mdb")) Then
-                Dim db As New CDatabaseMDB
-                db.NomeFile = nome & ".mdb"
-                db.Percorso = ""
-                db.TipoDiPercorso = CDatabaseMDB.ETipoDiPercorso.Relativo_CartellaProgramma
-                gestore.AggiungiDatabase([Enum].Parse(GetType(Tipi.CategorieDiDatabase), nome), db)
-            End If
+            For Each nomeFile As String In {nome & ".mdb", nome & "_1.mdb"}
+                If File.Exists(Path.Combine(args(0), nomeFile)) Then
+                    Dim db As New CDatabaseMDB
+                    db.NomeFile = nomeFile
+                    db.Percorso = ""
+                    db.TipoDiPercorso = CDatabaseMDB.ETipoDiPercorso.Relativo_CartellaProgramma
+                    gestore.AggiungiDatabase([Enum].Parse(GetType(Tipi.CategorieDiDatabase), nome), db)
+                End If
+            Next
         Next
 
         gestore.ConnettiDatabaseTutti()
@@ -48,6 +51,8 @@ Module Program
         Controlla(gestore, "CDriverMateriali", Tipi.CategorieDiDatabase.Materiali, Function(i) materiali.ControllaDatabase(i))
         Dim clienti As New CDriverClienti
         Controlla(gestore, "CDriverClienti", Tipi.CategorieDiDatabase.Clienti, Function(i) clienti.ControllaDatabase(i))
+        Dim piastre As New CDriverPiastre
+        Controlla(gestore, "CDriverPiastre", Tipi.CategorieDiDatabase.Piastre, Function(i) piastre.ControllaDatabase(i))
     End Sub
 
     ''' <summary>

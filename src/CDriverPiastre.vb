@@ -914,6 +914,7 @@ Public Class CDriverPiastre
 
 
         myReader.Close() : myReader = Nothing
+        If mPiastra Is Nothing Then Return Nothing
 
         'FATTORI
 
@@ -1094,8 +1095,9 @@ Public Class CDriverPiastre
         X2 = dt.Rows(i2).Item("ANGLE")
 
 
-        ' This is the straight line through (X1, Y1) and (X2, Y2). It needs X2 different from X1,
-        ' which holds when i1 and i2 point at rows with distinct angles.
+        ' This is the straight line through (X1, Y1) and (X2, Y2). When i1 and i2 point at the same
+        ' row, an angle outside the stored range, that row's value holds.
+        If X2 = X1 Then Return Y1
         FUNZ = Y1 + (Angolo - X1) * (Y2 - Y1) / (X2 - X1)
 
     End Function
@@ -1510,7 +1512,7 @@ Public Class CDriverPiastre
         If db.Connessione Is Nothing Then Exit Function
 
         Dim Comando As String
-        Comando = "DELETE * FROM [Tbl_Connections] WHERE ConnectionUID = '" & SqlText(GUID) & "'"
+        Comando = "DELETE * FROM [Tbl_Connessioni] WHERE ConnectionUID = '" & SqlText(GUID) & "'"
         Dim objCommand As New OleDb.OleDbCommand(Comando, db.Connessione)
         objCommand.ExecuteNonQuery()
 
@@ -1572,7 +1574,7 @@ Public Class CDriverPiastre
 
         Dim objDataSet As New DataSet
         ' The row is keyed by IdConnessione rather than by GUID. An id that is not found creates a
-        ' row with a new IdConnessione.
+        ' row with a new IdConnessione and ConnectionUID; the stored ConnectionUID is returned.
         Dim objAdapter As New OleDb.OleDbDataAdapter("SELECT * From  Tbl_Connessioni WHERE IdConnessione = " & Conn.IDConnessione & "", Db.Connessione)
         objAdapter.Fill(objDataSet, "Tbl_Connessioni")
         Dim mTable As DataTable = objDataSet.Tables("Tbl_Connessioni")
@@ -1583,10 +1585,13 @@ Public Class CDriverPiastre
         Else
             mRow = mTable.NewRow()
             mRow("IdConnessione") = UtilityDB.NewId(Db.Connessione, "Tbl_Connessioni", "IdConnessione")
+            mRow("ConnectionUID") = UtilityDB.CreateGUID
             mTable.Rows.Add(mRow)
         End If
 
 
+        SalvaConnessione = mRow("ConnectionUID")
+        mRow("NomeConnessione") = Conn.NomeConnessione
         mRow("IdDescrizione") = Conn.IdDescrizione
         mRow("DiamEsterno") = Conn.DiametroEsterno.ValD("mm")
         mRow("DiamInterno") = Conn.DiametroInterno.ValD("mm")
@@ -1631,7 +1636,7 @@ Public Class CDriverPiastre
         Else
             i = 0
             Do
-                Dim mmlist As Common.CUniList = CaricaTelai(i)
+                Dim mmlist As Common.CUniList = CaricaDatiConnessioni(i, CodicePiastra, idTelaio, conn, Conn1)
                 If mmlist Is Nothing Then
                     Exit Do
                 Else
@@ -1901,7 +1906,7 @@ Public Class CDriverPiastre
         Else
             i = 0
             Do
-                Dim mmlist As Common.CUniList = CaricaTelai(i)
+                Dim mmlist As Common.CUniList = CaricaTelai(i, LivelloAttivazione)
                 If mmlist Is Nothing Then
                     Exit Do
                 Else
@@ -1948,7 +1953,7 @@ Public Class CDriverPiastre
         Else
             i = 0
             Do
-                Dim mmlist As Common.CUniList = CaricaTelai(i)
+                Dim mmlist As Common.CUniList = CaricaTelaiPiastra(i, CodicePiastra)
                 If mmlist Is Nothing Then
                     Exit Do
                 Else
@@ -1998,7 +2003,7 @@ Public Class CDriverPiastre
         Else
             i = 0
             Do
-                Dim mmlist As Common.CUniList = CaricaTelai(i)
+                Dim mmlist As Common.CUniList = CaricaTelaiPiastra(i, CodicePiastra, LivelloAttivazione)
                 If mmlist Is Nothing Then
                     Exit Do
                 Else
@@ -2038,6 +2043,7 @@ Public Class CDriverPiastre
             mTelaio = New Common.CTelaioPiastre
             mTelaio.IdModello = myReader.Item("IdTelaio")
             mTelaio.Modello = "" & myReader.Item("Modello")
+            mTelaio.GUID = "" & myReader.Item("GUID_Telai")
 
 
             ' An empty or null IdDescrizione becomes 0.
@@ -3186,6 +3192,7 @@ Public Class CDriverPiastre
                 Next i
                 Return CInt(tmppiastre(nfil))
             End If
+            Return npiastrereq
 
         Else
             Return npiastrereq

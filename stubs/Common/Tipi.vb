@@ -67,6 +67,34 @@ Namespace Global.Common
             Nessuno = 0
         End Enum
 
+        ' The plate exchanger's modes: stored in Tbl_Fattori, Tbl_Connessioni_Piastre and
+        ' Tbl_Tipologie as IndiceEnumerato and in Tbl_Profiles as IdProfilo. 0 is none of them
+        ' (CaricaListaGeometrie's "no filter") and -1 marks the generic connection rows.
+        Public Enum pTipoPiastre
+            Fixed = 1
+            Expl = 2
+            Clean = 3
+            VapoPure = 4
+        End Enum
+
+        ' The two sides of an exchanger, stored in Tbl_Fattori.Lato; the plate driver reads 2 as
+        ' the secondary.
+        Public Enum iCircuito
+            Primario = 1
+            Secondario = 2
+        End Enum
+
+        ' How a plate's exchange surface is computed, stored in SurfaceCalculationType (added
+        ' with 0, the standard).
+        Public Enum eTipoCalcoloSuperficie
+            StandardTipoArea = 0
+        End Enum
+
+        ' The tube bundle kinds; the plate driver names it only as a parameter type.
+        Public Enum fTipoFascio
+            nessuno = 0
+        End Enum
+
     End Module
 
 End Namespace
