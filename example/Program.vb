@@ -54,6 +54,8 @@ Module Program
         Controlla(gestore, "CDriverHeatPipe", Tipi.CategorieDiDatabase.HeatPipe, Function(i) heatPipe.ControllaDatabase(i))
         Dim tubi As New CDriverTubi
         Controlla(gestore, "CDriverTubi", Tipi.CategorieDiDatabase.Tubi, Function(i) tubi.ControllaDatabase(i))
+        Dim fasciTubieriTT As New CDriverFasciTubieriTT
+        Controlla(gestore, "CDriverFasciTubieriTT", Tipi.CategorieDiDatabase.Tubi, Function(i) fasciTubieriTT.ControllaDatabase(i))
 
         ' The language drivers connect their own databases by path: the standard and the customer one.
         Dim lingue As New CDriverLingue(Path.Combine(args(0), "Lingue.mdb"), Path.Combine(args(0), "Lingue_Cst.mdb"))

@@ -385,8 +385,9 @@ Public Class CDriverFasciTubieriTT
 			Return Nothing
 		End Select
 
-		' The per-kind loaders do not set TipoFascio, so it is set here from the requested kind.
-		Scamb.TipoFascio = tipo_scambiatore
+		' The per-kind loaders do not set TipoFascio, so it is set here from the requested kind,
+		' when the GUID was found.
+		If Scamb IsNot Nothing Then Scamb.TipoFascio = tipo_scambiatore
 		Return Scamb
 	End Function
 
@@ -1779,9 +1780,9 @@ Public Class CDriverFasciTubieriTT
 			RC("LastBaffleDistance") = .DistanzaUltimoSetto.ValD("mm")
 
 			' Tubo, the four connections and PiastraTubiera are read without checks, so each must
-			' be set before saving. Only their GUIDs and the tube type are stored here, not their
+			' be set before saving. Only their GUIDs and the tube subtype are stored here, not their
 			' data.
-			RC("IdTipoTubo") = .Tubo.IdTipologia
+			RC("IdTipoTubo") = .Tubo.IdSottoTipologia
 			RC("TubeUID") = .Tubo.GUID
 
 			RC("FattoreGlobale") = .FattoreResa
@@ -1858,7 +1859,7 @@ Public Class CDriverFasciTubieriTT
 			RC("FirstBaffleDistance") = .DistanzaPrimoSetto.ValD("mm")
 			RC("LastBaffleDistance") = .DistanzaUltimoSetto.ValD("mm")
 
-			RC("IdTipoTubo") = .Tubo.IdTipologia
+			RC("IdTipoTubo") = .Tubo.IdSottoTipologia
 			RC("TubeUID") = .Tubo.GUID
 
 			RC("FattoreGlobale") = .FattoreResa
@@ -1930,7 +1931,7 @@ Public Class CDriverFasciTubieriTT
             RC("FirstBaffleDistance") = .DistanzaPrimoSetto.ValD("mm")
             RC("LastBaffleDistance") = .DistanzaUltimoSetto.ValD("mm")
 
-            RC("IdTipoTubo") = .Tubo.IdTipologia
+            RC("IdTipoTubo") = .Tubo.IdSottoTipologia
             RC("TubeUID") = .Tubo.GUID
 
             RC("FattoreGlobale") = .FattoreResa
@@ -1999,7 +2000,7 @@ Public Class CDriverFasciTubieriTT
             RC("FirstBaffleDistance") = .DistanzaPrimoSetto.ValD("mm")
             RC("LastBaffleDistance") = .DistanzaUltimoSetto.ValD("mm")
 
-            RC("IdTipoTubo") = .Tubo.IdTipologia
+            RC("IdTipoTubo") = .Tubo.IdSottoTipologia
             RC("TubeUID") = .Tubo.GUID
 
             RC("FattoreGlobale") = .FattoreResa
@@ -2067,7 +2068,7 @@ Public Class CDriverFasciTubieriTT
             RC("FirstBaffleDistance") = .DistanzaPrimoSetto.ValD("mm")
             RC("LastBaffleDistance") = .DistanzaUltimoSetto.ValD("mm")
 
-            RC("IdTipoTubo") = .Tubo.IdTipologia
+            RC("IdTipoTubo") = .Tubo.IdSottoTipologia
             RC("TubeUID") = .Tubo.GUID
 
             RC("FattoreGlobale") = .FattoreResa
@@ -2135,7 +2136,7 @@ Public Class CDriverFasciTubieriTT
             RC("FirstBaffleDistance") = .DistanzaPrimoSetto.ValD("mm")
             RC("LastBaffleDistance") = .DistanzaUltimoSetto.ValD("mm")
 
-            RC("IdTipoTubo") = .Tubo.IdTipologia
+            RC("IdTipoTubo") = .Tubo.IdSottoTipologia
             RC("TubeUID") = .Tubo.GUID
 
             RC("FattoreGlobale") = .FattoreResa
@@ -2201,7 +2202,7 @@ Public Class CDriverFasciTubieriTT
 			RC("FirstBaffleDistance") = .DistanzaPrimoSetto.ValD("mm")
 			RC("LastBaffleDistance") = .DistanzaUltimoSetto.ValD("mm")
 
-			RC("IdTipoTubo") = .Tubo.IdTipologia
+			RC("IdTipoTubo") = .Tubo.IdSottoTipologia
 			RC("TubeUID") = .Tubo.GUID
 
 			RC("FattoreGlobale") = .FattoreResa

@@ -170,3 +170,262 @@ CREATE TABLE Tbl_IndiciCalcolo_Parametri (
     Ordine INT,
     Abilitato BIT NOT NULL DEFAULT 0
 );
+CREATE TABLE Tbl_Series (
+    IdSerie INT NOT NULL PRIMARY KEY,
+    IdTipoScambiatore INT,
+    Serie TEXT COLLATE NOCASE,
+    OrderID INT
+);
+CREATE TABLE Tbl_Connections (
+    IdConnessione INT NOT NULL PRIMARY KEY,
+    Descrizione TEXT COLLATE NOCASE,
+    DiamEsterno DOUBLE,
+    DiamInterno DOUBLE,
+    OrderID INT,
+    PressureID INT
+);
+CREATE TABLE Tbl_Plates (
+    IdPiastra INT NOT NULL PRIMARY KEY,
+    OrderID INT,
+    IdTipoPiastra INT,
+    Descrizione TEXT COLLATE NOCASE,
+    DiamCircPiùEst DOUBLE,
+    DiamForoSetto DOUBLE,
+    DiamIntMantello DOUBLE,
+    DiamSetti DOUBLE,
+    DispoTubi INT,
+    FileFinestra INT,
+    NPassaggiMantello INT,
+    NPassaggiTubi INT,
+    NTubi INT,
+    RapPassoDiamEst DOUBLE,
+    TubeLanePartition DOUBLE,
+    TubiFinestra INT,
+    Tracciatura TEXT COLLATE NOCASE,
+    ConfigurazionePiastra INT
+);
+CREATE TABLE Tbl_Exch_FluidFluid (
+    ExchangerID INT NOT NULL PRIMARY KEY,
+    Description TEXT COLLATE NOCASE,
+    TubesLength DOUBLE,
+    BafflesDistance DOUBLE,
+    BafflesCut DOUBLE,
+    FirstBaffleDistance DOUBLE,
+    LastBaffleDistance DOUBLE,
+    SealingStripNo INT,
+    BafflesNumber INT,
+    IdTipoTubo INT,
+    TubeUID TEXT COLLATE NOCASE,
+    FattoreGlobale DOUBLE,
+    SurfaceFactor DOUBLE,
+    RatioR1TubeSide DOUBLE,
+    RatioR2TubeSide DOUBLE,
+    RatioR1ShellSide DOUBLE,
+    RatioR2ShellSide DOUBLE,
+    BocchUID1 TEXT COLLATE NOCASE,
+    BocchUID2 TEXT COLLATE NOCASE,
+    BocchUID3 TEXT COLLATE NOCASE,
+    BocchUID4 TEXT COLLATE NOCASE,
+    PlateGUID TEXT COLLATE NOCASE,
+    IdSerie INT,
+    OrderID INT
+);
+CREATE TABLE Tbl_Exch_Evap_refr_int (
+    ExchangerID INT NOT NULL PRIMARY KEY,
+    Description TEXT COLLATE NOCASE,
+    TubesLength DOUBLE,
+    BafflesDistance DOUBLE,
+    BafflesCut DOUBLE,
+    FirstBaffleDistance DOUBLE,
+    LastBaffleDistance DOUBLE,
+    SealingStripNo INT,
+    BafflesNumber INT,
+    IdTipoTubo INT,
+    TubeUID TEXT COLLATE NOCASE,
+    FattoreGlobale DOUBLE,
+    SurfaceFactor DOUBLE,
+    RatioR1TubeSide DOUBLE,
+    RatioR2TubeSide DOUBLE,
+    RatioR1ShellSide DOUBLE,
+    RatioR2ShellSide DOUBLE,
+    BocchUID1 TEXT COLLATE NOCASE,
+    BocchUID2 TEXT COLLATE NOCASE,
+    BocchUID3 TEXT COLLATE NOCASE,
+    BocchUID4 TEXT COLLATE NOCASE,
+    PlateGUID TEXT COLLATE NOCASE,
+    IdSerie INT,
+    OrderID INT
+);
+CREATE TABLE Tbl_Exch_Cond_refr_int (
+    ExchangerID INT NOT NULL PRIMARY KEY,
+    Description TEXT COLLATE NOCASE,
+    TubesLength DOUBLE,
+    BafflesDistance DOUBLE,
+    BafflesCut DOUBLE,
+    FirstBaffleDistance DOUBLE,
+    LastBaffleDistance DOUBLE,
+    SealingStripNo INT,
+    BafflesNumber INT,
+    IdTipoTubo INT,
+    TubeUID TEXT COLLATE NOCASE,
+    FattoreGlobale DOUBLE,
+    SurfaceFactor DOUBLE,
+    RatioR1TubeSide DOUBLE,
+    RatioR2TubeSide DOUBLE,
+    RatioR1ShellSide DOUBLE,
+    RatioR2ShellSide DOUBLE,
+    BocchUID1 TEXT COLLATE NOCASE,
+    BocchUID2 TEXT COLLATE NOCASE,
+    BocchUID3 TEXT COLLATE NOCASE,
+    BocchUID4 TEXT COLLATE NOCASE,
+    PlateGUID TEXT COLLATE NOCASE,
+    IdSerie INT,
+    OrderID INT
+);
+CREATE TABLE Tbl_Exch_Cond_refr_est (
+    ExchangerID INT NOT NULL PRIMARY KEY,
+    Description TEXT COLLATE NOCASE,
+    TubesLength DOUBLE,
+    BafflesDistance DOUBLE,
+    BafflesCut DOUBLE,
+    FirstBaffleDistance DOUBLE,
+    LastBaffleDistance DOUBLE,
+    SealingStripNo INT,
+    BafflesNumber INT,
+    IdTipoTubo INT,
+    TubeUID TEXT COLLATE NOCASE,
+    FattoreGlobale DOUBLE,
+    SurfaceFactor DOUBLE,
+    RatioR1TubeSide DOUBLE,
+    RatioR2TubeSide DOUBLE,
+    RatioR1ShellSide DOUBLE,
+    RatioR2ShellSide DOUBLE,
+    BocchUID1 TEXT COLLATE NOCASE,
+    BocchUID2 TEXT COLLATE NOCASE,
+    BocchUID3 TEXT COLLATE NOCASE,
+    BocchUID4 TEXT COLLATE NOCASE,
+    PlateGUID TEXT COLLATE NOCASE,
+    IdSerie INT,
+    OrderID INT
+);
+CREATE TABLE Tbl_Exch_Evap_Flooded (
+    ExchangerID INT NOT NULL PRIMARY KEY,
+    Description TEXT COLLATE NOCASE,
+    TubesLength DOUBLE,
+    BafflesDistance DOUBLE,
+    BafflesCut DOUBLE,
+    FirstBaffleDistance DOUBLE,
+    LastBaffleDistance DOUBLE,
+    SealingStripNo INT,
+    BafflesNumber INT,
+    IdTipoTubo INT,
+    TubeUID TEXT COLLATE NOCASE,
+    FattoreGlobale DOUBLE,
+    SurfaceFactor DOUBLE,
+    RatioR1TubeSide DOUBLE,
+    RatioR2TubeSide DOUBLE,
+    RatioR1ShellSide DOUBLE,
+    RatioR2ShellSide DOUBLE,
+    BocchUID1 TEXT COLLATE NOCASE,
+    BocchUID2 TEXT COLLATE NOCASE,
+    BocchUID3 TEXT COLLATE NOCASE,
+    BocchUID4 TEXT COLLATE NOCASE,
+    PlateGUID TEXT COLLATE NOCASE,
+    IdSerie INT,
+    OrderID INT
+);
+CREATE TABLE Tbl_Exch_cond_steam_int (
+    ExchangerID INT NOT NULL PRIMARY KEY,
+    Description TEXT COLLATE NOCASE,
+    TubesLength DOUBLE,
+    BafflesDistance DOUBLE,
+    BafflesCut DOUBLE,
+    FirstBaffleDistance DOUBLE,
+    LastBaffleDistance DOUBLE,
+    SealingStripNo INT,
+    BafflesNumber INT,
+    IdTipoTubo INT,
+    TubeUID TEXT COLLATE NOCASE,
+    FattoreGlobale DOUBLE,
+    SurfaceFactor DOUBLE,
+    RatioR1TubeSide DOUBLE,
+    RatioR2TubeSide DOUBLE,
+    RatioR1ShellSide DOUBLE,
+    RatioR2ShellSide DOUBLE,
+    BocchUID1 TEXT COLLATE NOCASE,
+    BocchUID2 TEXT COLLATE NOCASE,
+    BocchUID3 TEXT COLLATE NOCASE,
+    BocchUID4 TEXT COLLATE NOCASE,
+    PlateGUID TEXT COLLATE NOCASE,
+    IdSerie INT,
+    OrderID INT
+);
+CREATE TABLE Tbl_Exch_Cond_Steam_est (
+    ExchangerID INT NOT NULL PRIMARY KEY,
+    Description TEXT COLLATE NOCASE,
+    TubesLength DOUBLE,
+    BafflesDistance DOUBLE,
+    BafflesCut DOUBLE,
+    FirstBaffleDistance DOUBLE,
+    LastBaffleDistance DOUBLE,
+    SealingStripNo INT,
+    BafflesNumber INT,
+    IdTipoTubo INT,
+    TubeUID TEXT COLLATE NOCASE,
+    FattoreGlobale DOUBLE,
+    SurfaceFactor DOUBLE,
+    RatioR1TubeSide DOUBLE,
+    RatioR2TubeSide DOUBLE,
+    RatioR1ShellSide DOUBLE,
+    RatioR2ShellSide DOUBLE,
+    BocchUID1 TEXT COLLATE NOCASE,
+    BocchUID2 TEXT COLLATE NOCASE,
+    BocchUID3 TEXT COLLATE NOCASE,
+    BocchUID4 TEXT COLLATE NOCASE,
+    PlateGUID TEXT COLLATE NOCASE,
+    IdSerie INT,
+    OrderID INT
+);
+CREATE TABLE Tbl_Profiles (
+    IdProfilo INT
+);
+CREATE TABLE Tbl_ConnectionsPressure (
+    IdPressione INT,
+    Pressione TEXT COLLATE NOCASE,
+    IdTraduzione INT,
+    OrderID INT
+);
+CREATE TABLE Tbl_PlateTypes (
+    Descrizione TEXT COLLATE NOCASE,
+    IdTraduzione INT,
+    IndiceEnumerato INT,
+    OrderID INT
+);
+CREATE TABLE Tbl_TipologieScambiatori (
+    Descrizione TEXT COLLATE NOCASE,
+    IdTraduzione INT,
+    IndiceEnumerato INT,
+    OrderID INT
+);
+CREATE TABLE Tbl_PlateConfig (
+    Descrizione TEXT COLLATE NOCASE,
+    IdTraduzione INT,
+    IndiceEnumerato INT,
+    OrderID INT
+);
+CREATE TABLE Tbl_PlateModes (
+    Descrizione TEXT COLLATE NOCASE,
+    IndiceEnumerato INT,
+    OrderID INT
+);
+CREATE TABLE Tbl_Tubi_Modalita (
+    Descrizione TEXT COLLATE NOCASE,
+    IdTraduzione INT,
+    IndiceEnumerato INT,
+    FF BIT NOT NULL DEFAULT 0,
+    EV BIT NOT NULL DEFAULT 0,
+    CI BIT NOT NULL DEFAULT 0,
+    CE BIT NOT NULL DEFAULT 0,
+    EA BIT NOT NULL DEFAULT 0,
+    VE BIT NOT NULL DEFAULT 0
+);

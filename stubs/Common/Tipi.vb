@@ -97,6 +97,34 @@ Namespace Global.Common
             Grooved = 71
         End Enum
 
+        ' The kind of a shell-and-tube exchanger: the value is stored in Tbl_Series.IdTipoScambiatore
+        ' and Tbl_Profiles.IdProfilo; the tube-in-tube driver loops from 1 to etfAltro over its seven
+        ' exchanger tables (FF to VE, in the order of their tables).
+        Public Enum fTipoFascio
+            nessuno = 0
+            FF = 1
+            EV = 2
+            CI = 3
+            CE = 4
+            EA = 5
+            VI = 6
+            VE = 7
+            etfAltro = 8
+        End Enum
+
+        ' The same kinds under the names that the tube-in-tube driver compares fTipoFascio with.
+        Public Enum eTipoFascio
+            etfNessuno = 0
+            etfFluidoFluido = 1
+            etfEvaporatore = 2
+            etfCondensatoreInterno = 3
+            etfCondensatoreEsterno = 4
+            etfEvaporatoreAllagato = 5
+            etfSteamCondInt = 6
+            etfSteamCondEst = 7
+            etfAltro = 8
+        End Enum
+
         Public Enum Revisori
             Nessuno = 0
         End Enum
