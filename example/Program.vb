@@ -13,14 +13,18 @@ Module Program
         Dim gestore As New CGestDatabase
         gestore.CartellaProgramma = args(0)
 
+        ' A (Category)_1.mdb is registered as the category's next database (the exchangers keep
+        ' their options in database 1).
         For Each nome As String In [Enum].GetNames(GetType(Tipi.CategorieDiDatabase))
-            If File.Exists(Path.Combine(args(0), nome & ".mdb")) Then
-                Dim db As New CDatabaseMDB
-                db.NomeFile = nome & ".mdb"
-                db.Percorso = ""
-                db.TipoDiPercorso = CDatabaseMDB.ETipoDiPercorso.Relativo_CartellaProgramma
-                gestore.AggiungiDatabase([Enum].Parse(GetType(Tipi.CategorieDiDatabase), nome), db)
-            End If
+            For Each nomeFile As String In {nome & ".mdb", nome & "_1.mdb"}
+                If File.Exists(Path.Combine(args(0), nomeFile)) Then
+                    Dim db As New CDatabaseMDB
+                    db.NomeFile = nomeFile
+                    db.Percorso = ""
+                    db.TipoDiPercorso = CDatabaseMDB.ETipoDiPercorso.Relativo_CartellaProgramma
+                    gestore.AggiungiDatabase([Enum].Parse(GetType(Tipi.CategorieDiDatabase), nome), db)
+                End If
+            Next
         Next
 
         gestore.ConnettiDatabaseTutti()
@@ -54,6 +58,8 @@ Module Program
         Controlla(gestore, "CDriverHeatPipe", Tipi.CategorieDiDatabase.HeatPipe, Function(i) heatPipe.ControllaDatabase(i))
         Dim tubi As New CDriverTubi
         Controlla(gestore, "CDriverTubi", Tipi.CategorieDiDatabase.Tubi, Function(i) tubi.ControllaDatabase(i))
+        Dim fasciTubieri As New CDriverFasciTubieri(connessioni)
+        Controlla(gestore, "CDriverFasciTubieri", Tipi.CategorieDiDatabase.ScambiatoreCalore, Function(i) fasciTubieri.ControllaDatabase(i))
 
         ' The language drivers connect their own databases by path: the standard and the customer one.
         Dim lingue As New CDriverLingue(Path.Combine(args(0), "Lingue.mdb"), Path.Combine(args(0), "Lingue_Cst.mdb"))

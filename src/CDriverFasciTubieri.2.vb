@@ -263,8 +263,9 @@ Partial Public Class CDriverFasciTubieri
         End Select
 
 
-        ' The object returned by the type-specific loader is stamped with the requested type.
-        res.TipoFascio(False) = tipo_scambiatore
+        ' The object returned by the type-specific loader is stamped with the requested type. An
+        ' unknown GUID leaves it Nothing.
+        If res IsNot Nothing Then res.TipoFascio(False) = tipo_scambiatore
 
         Return res
     End Function

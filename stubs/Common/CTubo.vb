@@ -13,6 +13,10 @@ Namespace Global.Common
         Public Code As String
         ' The wall thickness chosen in Tbl_Spessori (its SpessoreUID).
         Public SpessoreUID As String
+        ' The thickness kind and the thickness (a Tbl_Spessori SpessoreUID), as the exchanger
+        ' drivers store them with the tube they use.
+        Public IdTipoSpessore As Integer
+        Public GuidSottoTipoSpessore As String
 
         ' Ratios and factors of the calculation.
         Public RapR1 As Double

@@ -52,6 +52,13 @@ Namespace Global.Common
             m_Items.RemoveAll(Function(x) x.ID = ID)
         End Sub
 
+        ''' <summary>
+        ''' Whether an item has this GUID.
+        ''' </summary>
+        Public Function Exists(ByVal GUID As Object) As Boolean
+            Return m_Items.Exists(Function(x) x.GUID = CStr(GUID))
+        End Function
+
         Public Sub Clear()
             m_Items.Clear()
         End Sub

@@ -97,6 +97,44 @@ Namespace Global.Common
             Grooved = 71
         End Enum
 
+        ' The shell-and-tube exchanger kinds: FF..VE must be 1..7 (EliminaScambiatore loops over 1 to
+        ' 7, one table each, in TabellaScambiatori's order); the value is stored in
+        ' Tbl_Series.IdTipoScambiatore, Tbl_Profiles.IdProfilo and Tbl_PlateTypes.IndiceEnumerato.
+        ' CD has no table of its own.
+        Public Enum fTipoFascio
+            nessuno = 0
+            FF = 1
+            EV = 2
+            CI = 3
+            CE = 4
+            EA = 5
+            VI = 6
+            VE = 7
+            CD = 8
+        End Enum
+
+        ' How a tube plate is laid out; stored in Tbl_Exch_Cond_Steam_est.IdModoPiastra (CalcTarget is
+        ' that column's default). No source gives the numbers: these are the stand-in's own.
+        Public Enum eModoPiastraTubiera
+            Singola = 0
+            P_Classica_Drv = 1
+            TubolareClassico = 2
+            ModelloBP = 3
+            Modello_I = 4
+            CalcTarget = 5
+        End Enum
+
+        ' A tube plate's configuration, Tbl_Plates.ConfigurazionePiastra, where 0 means "not set".
+        Public Enum eConfigPiastra
+            NormaleSuPiuDiUnaFila = 1
+        End Enum
+
+        ' The design mode of a profile, Tbl_Profiles.IdModo (-1 is the generic profile). The code
+        ' names no member: this one is the default 0.
+        Public Enum eModoProgettoFascioTubiero
+            Standard = 0
+        End Enum
+
         Public Enum Revisori
             Nessuno = 0
         End Enum
