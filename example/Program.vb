@@ -63,6 +63,8 @@ Module Program
         Controlla(gestore, "CDriverPiastre", Tipi.CategorieDiDatabase.Piastre, Function(i) piastre.ControllaDatabase(i))
         Dim fasciTubieriTT As New CDriverFasciTubieriTT
         Controlla(gestore, "CDriverFasciTubieriTT", Tipi.CategorieDiDatabase.Tubi, Function(i) fasciTubieriTT.ControllaDatabase(i))
+        Dim fasciTubieri As New CDriverFasciTubieri(connessioni)
+        Controlla(gestore, "CDriverFasciTubieri", Tipi.CategorieDiDatabase.ScambiatoreCalore, Function(i) fasciTubieri.ControllaDatabase(i))
 
         ' The language drivers connect their own databases by path: the standard and the customer one.
         Dim lingue As New CDriverLingue(Path.Combine(args(0), "Lingue.mdb"), Path.Combine(args(0), "Lingue_Cst.mdb"))

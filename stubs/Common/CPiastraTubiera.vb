@@ -1,6 +1,6 @@
 ' Stand-in for the tube plate class of the outside Common assembly, written from its callers (the
-' tube-in-tube driver, which loads and saves it as a row of Tbl_Plates). The measures exist from New,
-' as the driver writes into them.
+' shell-and-tube and tube-in-tube drivers, which load and save it as a row of Tbl_Plates). The
+' measures exist from New, as the drivers write into them.
 Namespace Global.Common
 
     Public Class CPiastraTubiera
@@ -10,8 +10,18 @@ Namespace Global.Common
         Public OrderID As Integer
         ' Tbl_Plates.IdTipoPiastra (Tbl_PlateTypes.IndiceEnumerato).
         Public TipoPiastra As Integer
-        ' Tbl_Plates.ConfigurazionePiastra (Tbl_PlateConfig.IndiceEnumerato).
-        Public ConfigPiastra As Integer
+
+        Public DiametroCircPiuEsterna As New CMisura
+        Public DiametroForoSetto As New CMisura
+        Public DiametroInternoMantello As New CMisura
+        Public DiametroSetto As New CMisura
+        Public VerPass As New CMisura
+        Public HorPass As New CMisura
+        Public Tolleranza As New CMisura
+        Public Spessore As New CMisura
+        Public AltezzaNeutra As New CMisura
+        Public AltezzaNeutra_Inferiore As New CMisura
+
         Public DisposizioneTubi As Integer
         Public FileNellaFinestra As Integer
         Public TubiNellaFinestra As Integer
@@ -20,12 +30,13 @@ Namespace Global.Common
         Public NumeroTotaleTubi As Integer
         Public RapportoPassoTubi_DiamEsternoTubo As Double
         Public TubeLanePartition As Double
+        Public PosizioneIniziale As Integer
         Public Tracciatura As String
+        ' Tbl_Plates.ConfigurazionePiastra (Tbl_PlateConfig.IndiceEnumerato).
+        Public ConfigPiastra As Tipi.eConfigPiastra
 
-        Public DiametroCircPiuEsterna As New CMisura
-        Public DiametroForoSetto As New CMisura
-        Public DiametroInternoMantello As New CMisura
-        Public DiametroSetto As New CMisura
+        ' The tube the plate is drilled for.
+        Public DefaultTube As CTubo
 
     End Class
 

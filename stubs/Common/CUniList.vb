@@ -55,8 +55,12 @@ Namespace Global.Common
         ''' <summary>
         ''' Whether an item has this GUID.
         ''' </summary>
+        Public Function Exists(ByVal GUID As Object) As Boolean
+            Return m_Items.Exists(Function(x) x.GUID = CStr(GUID))
+        End Function
+
         Public Function Contiene(ByVal GUID As String) As Boolean
-            Return m_Items.Exists(Function(x) x.GUID = GUID)
+            Return Exists(GUID)
         End Function
 
         Public Sub Clear()
