@@ -18,13 +18,6 @@ Public Class CDriverBatterieElettricheTests
         Return fileDB
     End Function
 
-    Private Function Testi(ByVal lista As CUniList) As String
-        Dim t As New List(Of String)
-        For i As Integer = 0 To lista.Count - 1
-            t.Add(lista(i).Text)
-        Next
-        Return String.Join("|", t)
-    End Function
 
     Private Function Geometria(ByVal descrizione As String, ByVal diametro As Double, ByVal psq As CGeometria.SQ) As CGeometria
         Dim geom As New CGeometria With {.Descrizione = descrizione, .Sigla = "S" & diametro, .PSQ = psq, .AICS = 2, .FattAttrAria = 1.1, .FatCorAl = 0.9, .FatRidAumSup = 0.8}

@@ -24,13 +24,6 @@ Public Class CDriverBatterieTests
         Return fileDB
     End Function
 
-    Private Function Testi(ByVal lista As CUniList) As String
-        Dim t As New List(Of String)
-        For i As Integer = 0 To lista.Count - 1
-            t.Add(lista(i).Text)
-        Next
-        Return String.Join("|", t)
-    End Function
 
     Private Function Geometria(ByVal descrizione As String, ByVal diametro As Double) As CGeometria
         Dim geom As New CGeometria With {.Descrizione = descrizione, .Sigla = "S" & diametro, .PSQ = CGeometria.SQ.Q, .AICS = 2, .ItipoB = 3,

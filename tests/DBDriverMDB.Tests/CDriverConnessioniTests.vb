@@ -32,13 +32,6 @@ Public Class CDriverConnessioniTests
         Return c
     End Function
 
-    Private Shared Function Testi(ByVal lista As CUniList) As String
-        Dim t As New List(Of String)
-        For i As Integer = 0 To lista.Count - 1
-            t.Add(lista.Item(i).Text)
-        Next
-        Return String.Join("|", t)
-    End Function
 
     Private Shared Function Righe(ByVal dt As DataTable) As String
         Return String.Join("|", dt.Rows.Cast(Of DataRow).Select(Function(r) r(0) & "=" & r(1)))

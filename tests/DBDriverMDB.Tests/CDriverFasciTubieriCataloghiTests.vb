@@ -23,18 +23,18 @@ Public Class CDriverFasciTubieriCataloghiTests
             Esegui(files(0), istruzione)
         Next
 
-        Assert.Equal("Fluido-fluido=101/1|Evaporatore=102/2", CDriverFasciTubieriTests.Testi(d.CaricaListaTipiScambiatori(0)))
-        Assert.Equal("Piastra EV=202/2|Piastra FF=201/1", CDriverFasciTubieriTests.Testi(d.CaricaListaTipiPiastre(0)))
-        Assert.Equal("Piastra EV=202/2", CDriverFasciTubieriTests.Testi(d.CaricaListaTipiPiastre(0, fTipoFascio.EV)))
-        Assert.Equal("Più file=302/1|Una fila=301/2", CDriverFasciTubieriTests.Testi(d.CaricaListaConfigPiastre(0, -1)))
-        Assert.Equal("Più file=302/1", CDriverFasciTubieriTests.Testi(d.CaricaListaConfigPiastre(0, 8)))
-        Assert.Equal("Singola=0/0|Calcolo=5/5", CDriverFasciTubieriTests.Testi(d.CaricaListaModiPiastre(0)))
-        Assert.Equal("Lisci=401/1|Alettati=402/2", CDriverFasciTubieriTests.Testi(d.CaricaListaTipologieTubiDisponibili(0, fTipoFascio.EV)))
-        Assert.Equal("Lisci=401/1", CDriverFasciTubieriTests.Testi(d.CaricaListaTipologieTubiDisponibili(0, fTipoFascio.CD)))
+        Assert.Equal("Fluido-fluido=101/1|Evaporatore=102/2", Voci(d.CaricaListaTipiScambiatori(0)))
+        Assert.Equal("Piastra EV=202/2|Piastra FF=201/1", Voci(d.CaricaListaTipiPiastre(0)))
+        Assert.Equal("Piastra EV=202/2", Voci(d.CaricaListaTipiPiastre(0, fTipoFascio.EV)))
+        Assert.Equal("Più file=302/1|Una fila=301/2", Voci(d.CaricaListaConfigPiastre(0, -1)))
+        Assert.Equal("Più file=302/1", Voci(d.CaricaListaConfigPiastre(0, 8)))
+        Assert.Equal("Singola=0/0|Calcolo=5/5", Voci(d.CaricaListaModiPiastre(0)))
+        Assert.Equal("Lisci=401/1|Alettati=402/2", Voci(d.CaricaListaTipologieTubiDisponibili(0, fTipoFascio.EV)))
+        Assert.Equal("Lisci=401/1", Voci(d.CaricaListaTipologieTubiDisponibili(0, fTipoFascio.CD)))
         Assert.Null(d.CaricaListaTipologieTubiDisponibili(0, fTipoFascio.VI))
 
-        Assert.Equal("2=-1/IdProfilo|0=-1/IdModo|2,5=-1/VelocitaMax", CDriverFasciTubieriTests.Testi(d.CaricaDatiProfilo(0, fTipoFascio.EV)))
-        Assert.Equal("1=-1/IdProfilo|-1=-1/IdModo|1,5=-1/VelocitaMax", CDriverFasciTubieriTests.Testi(d.CaricaDatiProfilo(0, fTipoFascio.FF, 0)))
+        Assert.Equal("2=-1/IdProfilo|0=-1/IdModo|2,5=-1/VelocitaMax", Voci(d.CaricaDatiProfilo(0, fTipoFascio.EV)))
+        Assert.Equal("1=-1/IdProfilo|-1=-1/IdModo|1,5=-1/VelocitaMax", Voci(d.CaricaDatiProfilo(0, fTipoFascio.FF, 0)))
         Assert.Null(d.CaricaDatiProfilo(0, fTipoFascio.CE))
         Assert.Equal(0, d.CaricaListaTipiScambiatori(1).Count)
 
@@ -50,7 +50,7 @@ Public Class CDriverFasciTubieriCataloghiTests
         Esegui(files(0), "INSERT INTO Tbl_TEMA_Designation VALUES (1, 'B', 'Bonnet', 501, 'b.dwg', 2), (1, 'A', 'Channel', 502, 'a.dwg', 1), (2, 'E', 'One pass shell', 503, 'e.dwg', 1)")
         Esegui(files(1), "INSERT INTO Tbl_TEMA_Designation VALUES (1, 'C', 'Altro', 504, 'c.dwg', 1)")
 
-        Assert.Equal("Channel=502/A|Bonnet=501/B", CDriverFasciTubieriTests.Testi(d.CaricaListaElementiTEMA(1)))
+        Assert.Equal("Channel=502/A|Bonnet=501/B", Voci(d.CaricaListaElementiTEMA(1)))
         Assert.Equal(0, d.CaricaListaElementiTEMA(3).Count)
         Assert.Equal({"b.dwg", "e.dwg", "", ""}, {d.GetTEMAElement_Filename(1, "b"), d.GetTEMAElement_Filename(2, "E"), d.GetTEMAElement_Filename(1, "C"), d.GetTEMAElement_Filename(1, "E")})
     End Sub

@@ -24,21 +24,7 @@ Public Class CDriverFasciTubieriTTTests
         Return files
     End Function
 
-    Private Shared Function Testi(ByVal lista As CUniList) As String
-        Dim t As New List(Of String)
-        For i As Integer = 0 To lista.Count - 1
-            t.Add(lista.Item(i).Text & "=" & lista.Item(i).ID & "/" & lista.Item(i).GUID)
-        Next
-        Return String.Join("|", t)
-    End Function
 
-    Private Shared Function Nomi(ByVal lista As CUniList) As String
-        Dim t As New List(Of String)
-        For i As Integer = 0 To lista.Count - 1
-            t.Add(lista.Item(i).Text)
-        Next
-        Return String.Join("|", t)
-    End Function
 
     <Fact>
     Public Sub R1_Serie()
@@ -51,14 +37,14 @@ Public Class CDriverFasciTubieriTTTests
         d.MoveSerie(0, b, -1)
         d.MoveSerie(0, b, -1)
         Dim lista = d.CaricaSerieScambiatori(-1, fTipoFascio.FF)
-        Assert.Equal("B|A|D", Nomi(lista))
+        Assert.Equal("B|A|D", Testi(lista))
         Assert.Equal({b, d.GetSerieGUID(0, fTipoFascio.FF, b)}, {lista.Item(0).ID, lista.Item(0).GUID})
-        Assert.Equal("C", Nomi(d.CaricaSerieScambiatori(0, fTipoFascio.EV)))
+        Assert.Equal("C", Testi(d.CaricaSerieScambiatori(0, fTipoFascio.EV)))
         Assert.Equal(36, d.GetSerieGUID(0, fTipoFascio.FF, b).Length)
         Assert.Equal("", d.GetSerieGUID(0, fTipoFascio.EV, b))
 
         d.RimuoviSerie(0, b)
-        Assert.Equal("A", Nomi(d.CaricaSerieScambiatori(0, fTipoFascio.FF)))
+        Assert.Equal("A", Testi(d.CaricaSerieScambiatori(0, fTipoFascio.FF)))
         Assert.Equal(1L, Esegui(files(0), "SELECT OrderID FROM Tbl_Series WHERE IdSerie = " & a))
 
         ' A database that is not registered.
@@ -96,7 +82,7 @@ Public Class CDriverFasciTubieriTTTests
             Dim r = d.InizializzaScambiatore(-1, tipo, guid)
             Assert.Equal({"TT 1", "T1", "B1", "B4", guidPiastra, guid}, {r.Descrizione, r.Tubo.GUID, r.ConnessioneIngressoLatoTubi.GUID, r.ConnessioneUscitaLatoShell.GUID, r.PiastraTubiera.GUID, r.GUID})
             Assert.Equal({2000, 4, 3, tipo}, {r.LunghezzaTubi.ValD("mm"), r.NumeroSetti, r.Tubo.IdSottoTipologia, r.TipoFascio})
-            Assert.Equal("TT 1", Nomi(d.CaricaListaScambiatori(-1, tipo, guidSerie)))
+            Assert.Equal("TT 1", Testi(d.CaricaListaScambiatori(-1, tipo, guidSerie)))
         Next
 
         ' A second exchanger, then the first reloaded, changed and saved again under its GUID.
@@ -107,14 +93,14 @@ Public Class CDriverFasciTubieriTTTests
         Dim s1 = d.InizializzaScambiatore(0, fTipoFascio.FF, g1)
         s1.Descrizione = "TT 1b"
         Assert.Equal(g1, d.SalvaScambiatore(0, fTipoFascio.FF, s1))
-        Assert.Equal("TT 1b|TT 2", Nomi(d.CaricaListaScambiatori(0, fTipoFascio.FF, guidSerie)))
+        Assert.Equal("TT 1b|TT 2", Testi(d.CaricaListaScambiatori(0, fTipoFascio.FF, guidSerie)))
         d.MoveDown_Scambiatore(0, fTipoFascio.FF, g1)
         d.MoveDown_Scambiatore(0, fTipoFascio.FF, g1)
-        Assert.Equal("TT 2|TT 1b", Nomi(d.CaricaListaScambiatori(0, fTipoFascio.FF, guidSerie)))
+        Assert.Equal("TT 2|TT 1b", Testi(d.CaricaListaScambiatori(0, fTipoFascio.FF, guidSerie)))
         d.MoveUp_Scambiatore(0, fTipoFascio.FF, g1)
-        Assert.Equal("TT 1b|TT 2", Nomi(d.CaricaListaScambiatori(0, fTipoFascio.FF, guidSerie)))
+        Assert.Equal("TT 1b|TT 2", Testi(d.CaricaListaScambiatori(0, fTipoFascio.FF, guidSerie)))
         Assert.True(d.EliminaScambiatore(0, fTipoFascio.nessuno, g2))
-        Assert.Equal("TT 1b", Nomi(d.CaricaListaScambiatori(0, fTipoFascio.FF, guidSerie)))
+        Assert.Equal("TT 1b", Testi(d.CaricaListaScambiatori(0, fTipoFascio.FF, guidSerie)))
 
         ' Unknown GUIDs and kinds without a table.
         Assert.Null(d.InizializzaScambiatore(0, fTipoFascio.FF, "X"))
@@ -138,7 +124,7 @@ Public Class CDriverFasciTubieriTTTests
         d.SalvaConnessione(1, c3)
         c3.Descrizione = "DN50 PN16"
         Assert.Equal("C3", d.SalvaConnessione(1, c3))
-        Assert.Equal("DN25=1/C1|DN40=2/C2|DN50 PN16=1/C3", Testi(d.CaricaListaConnessioni(-1)))
+        Assert.Equal("DN25=1/C1|DN40=2/C2|DN50 PN16=1/C3", Voci(d.CaricaListaConnessioni(-1)))
 
         Dim r = d.InizializzaConnessione(-1, "C3")
         Assert.Equal({53, 3, 1}, {r.DiametroInterno.ValD("mm"), r.PressioneID, r.IDConnessione})
@@ -162,12 +148,12 @@ Public Class CDriverFasciTubieriTTTests
             p.DiametroCircPiuEsterna.ValD("mm") = 120.5
             g.Add(d.SalvaPiastra(0, p))
         Next
-        Assert.Equal("A=-1/" & g(0) & "|B=-1/" & g(1), Testi(d.CaricaListaPiastre(0, 1)))
+        Assert.Equal("A=-1/" & g(0) & "|B=-1/" & g(1), Voci(d.CaricaListaPiastre(0, 1)))
         d.MoveUp(0, g(1))
         d.MoveUp(0, g(1))
-        Assert.Equal("B|A", Nomi(d.CaricaListaPiastre(-1, 1)))
+        Assert.Equal("B|A", Testi(d.CaricaListaPiastre(-1, 1)))
         d.MoveDown(0, g(1))
-        Assert.Equal("A|B", Nomi(d.CaricaListaPiastre(0, 1)))
+        Assert.Equal("A|B", Testi(d.CaricaListaPiastre(0, 1)))
 
         Dim r = d.InizializzaPiastra(-1, g(0))
         Assert.Equal({"A", "T", g(0)}, {r.Descrizione, r.Tracciatura, r.GUID})
@@ -176,11 +162,11 @@ Public Class CDriverFasciTubieriTTTests
         r.TipoPiastra = 2
         r.OrderID = 9
         Assert.Equal(g(0), d.SalvaPiastra(0, r))
-        Assert.Equal("C|A", Nomi(d.CaricaListaPiastre(0, 2)))
+        Assert.Equal("C|A", Testi(d.CaricaListaPiastre(0, 2)))
         Assert.Equal(1L, Esegui(files(0), "SELECT OrderID FROM Tbl_Plates WHERE PlateGUID = '" & g(1) & "'"))
 
         Assert.True(d.EliminaPiastra(0, g(2)))
-        Assert.Equal("A", Nomi(d.CaricaListaPiastre(0, 2)))
+        Assert.Equal("A", Testi(d.CaricaListaPiastre(0, 2)))
         Assert.Equal(1L, Esegui(files(0), "SELECT OrderID FROM Tbl_Plates WHERE PlateGUID = '" & g(0) & "'"))
         Assert.Null(d.InizializzaPiastra(-1, g(2)))
         Assert.Null(d.CaricaListaPiastre(1, 1))
@@ -202,19 +188,19 @@ Public Class CDriverFasciTubieriTTTests
             Esegui(files(0), istruzione)
         Next
         Dim d As IDriverFasciTubieriTT = New CDriverFasciTubieriTT
-        Assert.Equal("PN16=501/2|PN10=500/1", Testi(d.CaricaListaPressioni(0)))
+        Assert.Equal("PN16=501/2|PN10=500/1", Voci(d.CaricaListaPressioni(0)))
         Assert.Equal({1, -1, 0}, {d.GetIDPressione(0, "PN10"), d.GetIDPressione(0, "PN99"), d.GetIDPressione(1, "PN10")})
         Assert.Equal({"PN16", "", Nothing}, {d.GetPressioneByID(0, 2), d.GetPressioneByID(0, 9), d.GetPressioneByID(1, 2)})
 
-        Assert.Equal("Flottante=601/2|Fissa=600/1", Testi(d.CaricaListaTipiPiastre(0)))
-        Assert.Equal("Fluido-fluido=700/1|Evaporatore=701/2", Testi(d.CaricaListaTipiScambiatori(0)))
-        Assert.Equal("Doppia=801/2|Normale=800/1", Testi(d.CaricaListaConfigPiastre(0)))
-        Assert.Equal("Singola=0/0|Classica=1/1", Testi(d.CaricaListaModiPiastre(0)))
-        Assert.Equal("Liscio=900/1", Testi(d.CaricaListaTipologieTubiDisponibili(0, fTipoFascio.FF)))
-        Assert.Equal("Liscio|Corrugato", Nomi(d.CaricaListaTipologieTubiDisponibili(0, fTipoFascio.VI)))
-        Assert.Equal("Corrugato", Nomi(d.CaricaListaTipologieTubiDisponibili(0, fTipoFascio.VE)))
+        Assert.Equal("Flottante=601/2|Fissa=600/1", Voci(d.CaricaListaTipiPiastre(0)))
+        Assert.Equal("Fluido-fluido=700/1|Evaporatore=701/2", Voci(d.CaricaListaTipiScambiatori(0)))
+        Assert.Equal("Doppia=801/2|Normale=800/1", Voci(d.CaricaListaConfigPiastre(0)))
+        Assert.Equal("Singola=0/0|Classica=1/1", Voci(d.CaricaListaModiPiastre(0)))
+        Assert.Equal("Liscio=900/1", Voci(d.CaricaListaTipologieTubiDisponibili(0, fTipoFascio.FF)))
+        Assert.Equal("Liscio|Corrugato", Testi(d.CaricaListaTipologieTubiDisponibili(0, fTipoFascio.VI)))
+        Assert.Equal("Corrugato", Testi(d.CaricaListaTipologieTubiDisponibili(0, fTipoFascio.VE)))
         Assert.Null(d.CaricaListaTipologieTubiDisponibili(0, fTipoFascio.nessuno))
-        Assert.Equal("2=-1/IdProfilo|2500,5=-1/TubesLength", Testi(d.CaricaDatiProfilo(0, fTipoFascio.EV)))
+        Assert.Equal("2=-1/IdProfilo|2500,5=-1/TubesLength", Voci(d.CaricaDatiProfilo(0, fTipoFascio.EV)))
         Assert.Null(d.CaricaDatiProfilo(0, fTipoFascio.CI))
         Assert.Null(d.CaricaListaTipiPiastre(1))
 

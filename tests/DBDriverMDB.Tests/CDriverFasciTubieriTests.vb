@@ -43,17 +43,7 @@ Public Class CDriverFasciTubieriTests
         Return files
     End Function
 
-    Friend Shared Function Testi(ByVal lista As CUniList) As String
-        Dim t As New List(Of String)
-        For i As Integer = 0 To lista.Count - 1
-            t.Add(lista.Item(i).Text & "=" & lista.Item(i).ID & "/" & lista.Item(i).GUID)
-        Next
-        Return String.Join("|", t)
-    End Function
 
-    Private Shared Function Nomi(ByVal lista As CUniList) As String
-        Return String.Join("|", From i In Enumerable.Range(0, lista.Count) Select lista.Item(i).Text)
-    End Function
 
     Friend Shared Function NuovaPiastra(ByVal descrizione As String, ByVal tipo As Integer, ByVal passaggi As Integer) As CPiastraTubiera
         Dim p As New CPiastraTubiera With {.Descrizione = descrizione, .TipoPiastra = tipo, .NumeroPassaggiLatoTubi = passaggi, .NumeroTotaleTubi = 120, .DisposizioneTubi = 2, .RapportoPassoTubi_DiamEsternoTubo = 1.25}
@@ -73,10 +63,10 @@ Public Class CDriverFasciTubieriTests
         Esegui(files(1), "UPDATE Tbl_Series SET Circuits = 2, Refrigerants = 'R410A'")
         Dim guidA = d.GetSerieGUID(0, fTipoFascio.EV, 1), guidD = d.GetSerieGUID(1, fTipoFascio.EV, 1)
 
-        Assert.Equal("Serie A=1/" & guidA & "|Serie B=2/" & d.GetSerieGUID(0, fTipoFascio.EV, 2), Testi(d.CaricaSerieScambiatori(0, fTipoFascio.EV)))
-        Assert.Equal("Serie A|Serie D", Nomi(d.CaricaSerieScambiatori(-1, fTipoFascio.EV, 2)))
-        Assert.Equal("Serie B", Nomi(d.CaricaSerieScambiatori(0, fTipoFascio.EV, 4)))
-        Assert.Equal("2=2/2|4=4/4", Testi(d.CaricaCircuitiSerie(-1, fTipoFascio.EV)))
+        Assert.Equal("Serie A=1/" & guidA & "|Serie B=2/" & d.GetSerieGUID(0, fTipoFascio.EV, 2), Voci(d.CaricaSerieScambiatori(0, fTipoFascio.EV)))
+        Assert.Equal("Serie A|Serie D", Testi(d.CaricaSerieScambiatori(-1, fTipoFascio.EV, 2)))
+        Assert.Equal("Serie B", Testi(d.CaricaSerieScambiatori(0, fTipoFascio.EV, 4)))
+        Assert.Equal("2=2/2|4=4/4", Voci(d.CaricaCircuitiSerie(-1, fTipoFascio.EV)))
         Assert.Equal({"Serie D", "", Nothing}, {d.GetNomeSerieByGuid(-1, fTipoFascio.EV, guidD.ToLower), d.GetNomeSerieByGuid(0, fTipoFascio.CI, guidA), d.GetNomeSerieByGuid(-1, fTipoFascio.EV, "ignota")})
         Assert.Equal({"R134a|R22", "R410A|", ""}, {d.GetFreonValidiBySerieGUID(guidA), d.GetFreonValidiBySerieGUID(guidD), d.GetFreonValidiBySerieGUID("ignota")})
         Assert.Equal("", d.GetSerieGUID(0, fTipoFascio.CI, 1))
@@ -84,10 +74,10 @@ Public Class CDriverFasciTubieriTests
         ' Moving up the first one of a type changes nothing.
         d.MoveSerie(0, 2, -1)
         d.MoveSerie(0, 2, -1)
-        Assert.Equal("Serie B|Serie A", Nomi(d.CaricaSerieScambiatori(0, fTipoFascio.EV)))
+        Assert.Equal("Serie B|Serie A", Testi(d.CaricaSerieScambiatori(0, fTipoFascio.EV)))
         d.RimuoviSerie(0, 2)
         Assert.Equal("1|1", Esegui(files(0), "SELECT group_concat(OrderID, '|') FROM Tbl_Series"))
-        Assert.Equal("Serie A=1/" & guidA, Testi(d.CaricaSerieScambiatori(0, fTipoFascio.EV)))
+        Assert.Equal("Serie A=1/" & guidA, Voci(d.CaricaSerieScambiatori(0, fTipoFascio.EV)))
 
         Assert.Equal(0, d.AggiungiSerie(2, fTipoFascio.EV, "Serie E"))
         Assert.Null(d.CaricaSerieScambiatori(2, fTipoFascio.EV))
@@ -126,9 +116,9 @@ Public Class CDriverFasciTubieriTests
                 s.ConnessioneUscitaLatoShell = nozzles.InizializzaConnessione(-1, "N4")
                 guid(i) = d.SalvaScambiatore(0, tipo, s)
             Next
-            Assert.Equal("A=1/" & guid(0) & "|B=2/" & guid(1), Testi(d.CaricaListaScambiatori(-1, tipo, serie)))
+            Assert.Equal("A=1/" & guid(0) & "|B=2/" & guid(1), Voci(d.CaricaListaScambiatori(-1, tipo, serie)))
             d.MoveDown_Scambiatore(0, tipo, guid(0))
-            Assert.Equal("B|A", Nomi(d.CaricaListaScambiatori(0, tipo, serie)))
+            Assert.Equal("B|A", Testi(d.CaricaListaScambiatori(0, tipo, serie)))
             d.MoveUp_Scambiatore(0, tipo, guid(0))
 
             s = d.InizializzaScambiatore(-1, tipo, guid(0))
@@ -139,7 +129,7 @@ Public Class CDriverFasciTubieriTests
             s.Descrizione = "A2"
             Assert.Equal(guid(0), d.SalvaScambiatore(0, tipo, s))
             Assert.True(d.EliminaScambiatore(0, tipo, guid(1)))
-            Assert.Equal("A2=1/" & guid(0), Testi(d.CaricaListaScambiatori(0, tipo, serie)))
+            Assert.Equal("A2=1/" & guid(0), Voci(d.CaricaListaScambiatori(0, tipo, serie)))
         Next
         Assert.Equal(1L, Esegui(files(0), "SELECT COUNT(*) FROM Tbl_Exch_Cond_Steam_est"))
 
@@ -159,9 +149,9 @@ Public Class CDriverFasciTubieriTests
         p1.DefaultTube = New CTubo With {.IdTipologia = 2, .IdSottoTipologia = 3, .GUID = "T1", .IdTipoSpessore = 4, .GuidSottoTipoSpessore = "S2"}
         p1.AltezzaNeutra.ValD("mm") = 12.5
         Dim guid = {d.SalvaPiastra(0, p1), d.SalvaPiastra(0, NuovaPiastra("P2", 1, 4)), d.SalvaPiastra(0, NuovaPiastra("P3", 2, 2)), d.SalvaPiastra(1, NuovaPiastra("P4", 1, 2))}
-        Assert.Equal("P1=-1/" & guid(0) & "|P2=-1/" & guid(1), Testi(d.CaricaListaPiastre(0, 1)))
-        Assert.Equal("P1|P4", Nomi(d.CaricaListaPiastre(-1, 1, 2)))
-        Assert.Equal("2=-1/2|4=-1/4|2=-1/2", Testi(d.CaricaListaPassaggiPiastre(-1, 1)))
+        Assert.Equal("P1=-1/" & guid(0) & "|P2=-1/" & guid(1), Voci(d.CaricaListaPiastre(0, 1)))
+        Assert.Equal("P1|P4", Testi(d.CaricaListaPiastre(-1, 1, 2)))
+        Assert.Equal("2=-1/2|4=-1/4|2=-1/2", Voci(d.CaricaListaPassaggiPiastre(-1, 1)))
         Assert.Equal("1|2|1|1", Esegui(files(0), "SELECT group_concat(OrderID, '|') FROM (SELECT OrderID FROM Tbl_Plates ORDER BY IdPiastra)") & "|" & Esegui(files(1), "SELECT OrderID FROM Tbl_Plates"))
 
         Dim p = d.InizializzaPiastra(-1, guid(0).ToLower)
@@ -175,10 +165,10 @@ Public Class CDriverFasciTubieriTests
         Assert.Equal(guid(1), d.SalvaPiastra(0, p))
 
         d.MoveDown(0, guid(0))
-        Assert.Equal("P2 bis|P1", Nomi(d.CaricaListaPiastre(0, 1)))
+        Assert.Equal("P2 bis|P1", Testi(d.CaricaListaPiastre(0, 1)))
         d.MoveUp(0, guid(0))
         Assert.True(d.EliminaPiastra(0, guid(0)))
-        Assert.Equal("P2 bis=-1/" & guid(1), Testi(d.CaricaListaPiastre(0, 1)))
+        Assert.Equal("P2 bis=-1/" & guid(1), Voci(d.CaricaListaPiastre(0, 1)))
         Assert.Equal(1L, Esegui(files(0), "SELECT OrderID FROM Tbl_Plates WHERE IdPiastra = 2"))
 
         Assert.Null(d.InizializzaPiastra(0, "ignota"))

@@ -26,13 +26,6 @@ Friend Module PiastreTest
         Return driver
     End Function
 
-    Function Testi(ByVal lista As CUniList) As String
-        Dim t As New List(Of String)
-        For i As Integer = 0 To lista.Count - 1
-            t.Add(lista.Item(i).Text & "=" & lista.Item(i).ID & "=" & lista.Item(i).GUID)
-        Next
-        Return String.Join("|", t)
-    End Function
 
 End Module
 
@@ -110,18 +103,18 @@ Public Class CDriverPiastreTests
         Esegui(file(0), Geometrie & "(1, 'G1', 'P1', 'Piastra 1', 2, -1, 0, 'S1', 0), (2, 'G2', 'P2', 'Piastra 2', 1, -1, -1, '', 5), (3, 'G3', 'P3', 'Piastra 3', 3, 0, -1, 'S1', 2)")
         Esegui(file(1), Geometrie & "(1, 'G4', 'P4', 'Piastra 4', 1, -1, 0, 'S2', 1)")
 
-        Assert.Equal("Single=2=2|Mixed=1=1", Testi(driver.CaricaListaTipologieGeo()))
-        Assert.Equal("Fixed=1=1|Clean=3=3", Testi(driver.CaricaListaTipiGeometrie(0)))
-        Assert.Equal("Serie A=-1=S1|Serie B=-1=S2", Testi(driver.CaricaListaSERIE()))
-        Assert.Equal("30°=8=8|60°=7=7|45°=9=9", Testi(driver.CaricaListaAngoli(-1)))
+        Assert.Equal("Single=2/2|Mixed=1/1", Voci(driver.CaricaListaTipologieGeo()))
+        Assert.Equal("Fixed=1/1|Clean=3/3", Voci(driver.CaricaListaTipiGeometrie(0)))
+        Assert.Equal("Serie A=-1/S1|Serie B=-1/S2", Voci(driver.CaricaListaSERIE()))
+        Assert.Equal("30°=8/8|60°=7/7|45°=9/9", Voci(driver.CaricaListaAngoli(-1)))
         Assert.Equal("60°", driver.GetValoreAngolo(0, 7))
         Assert.Equal("", driver.GetValoreAngolo(0, 9))
 
-        Assert.Equal("Piastra 2=2=G2|Piastra 1=1=G1|Piastra 3=3=G3|Piastra 4=1=G4", Testi(driver.CaricaListaGeometrie(-1)))
-        Assert.Equal("Piastra 2=2=G2|Piastra 1=1=G1|Piastra 4=1=G4", Testi(driver.CaricaListaGeometrie(-1, Tipi.pTipoPiastre.Fixed)))
-        Assert.Equal("Piastra 3=3=G3", Testi(driver.CaricaListaGeometrie(0, Tipi.pTipoPiastre.Clean, "S1")))
-        Assert.Equal("Piastra 1=1=G1|Piastra 3=3=G3", Testi(driver.CaricaListaGeometrie(0, 0, "s1")))
-        Assert.Equal("Piastra 1=1=G1|Piastra 3=3=G3|Piastra 4=1=G4", Testi(driver.CaricaListaGeometrie_ByProfilo(-1, 2)))
+        Assert.Equal("Piastra 2=2/G2|Piastra 1=1/G1|Piastra 3=3/G3|Piastra 4=1/G4", Voci(driver.CaricaListaGeometrie(-1)))
+        Assert.Equal("Piastra 2=2/G2|Piastra 1=1/G1|Piastra 4=1/G4", Voci(driver.CaricaListaGeometrie(-1, Tipi.pTipoPiastre.Fixed)))
+        Assert.Equal("Piastra 3=3/G3", Voci(driver.CaricaListaGeometrie(0, Tipi.pTipoPiastre.Clean, "S1")))
+        Assert.Equal("Piastra 1=1/G1|Piastra 3=3/G3", Voci(driver.CaricaListaGeometrie(0, 0, "s1")))
+        Assert.Equal("Piastra 1=1/G1|Piastra 3=3/G3|Piastra 4=1/G4", Voci(driver.CaricaListaGeometrie_ByProfilo(-1, 2)))
         Assert.Equal(1, driver.GetIndexDB_GeometriaPiastra("g4"))
         Assert.Equal("P3", driver.GetCodicePiastraByID(0, 3))
 

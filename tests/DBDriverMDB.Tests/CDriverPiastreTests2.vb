@@ -27,7 +27,7 @@ Public Class CDriverPiastreTests2
         a.DiametroInterno.ValD("mm") = 42.5
         Dim guidA As String = driver.SalvaConnessione(0, a)
         Dim guidB As String = driver.SalvaConnessione(1, New CConnessionePiastra With {.NomeConnessione = "G 3"})
-        Assert.Equal("=2=" & guidA & "|Attacco 1=1=PC-1|=1=" & guidB, Testi(driver.CaricaListaConnessioni(-1)))
+        Assert.Equal("=2/" & guidA & "|Attacco 1=1/PC-1|=1/" & guidB, Voci(driver.CaricaListaConnessioni(-1)))
 
         Dim c = driver.InizializzaConnessione(-1, guidA)
         Assert.Equal("2|10|1|G 2|48,3|42,5", String.Join("|", c.IDConnessione, c.IdDescrizione, c.OrderID, c.NomeConnessione, c.DiametroEsterno.ValD("mm"), c.DiametroInterno.ValD("mm")))
@@ -37,7 +37,7 @@ Public Class CDriverPiastreTests2
         Assert.Equal("A1", driver.InizializzaConnessione(-1, "pc-1").NomeConnessione)
 
         Assert.True(driver.EliminaConnessione(0, guidA))
-        Assert.Equal("Attacco 1=1=PC-1", Testi(driver.CaricaListaConnessioni(0)))
+        Assert.Equal("Attacco 1=1/PC-1", Voci(driver.CaricaListaConnessioni(0)))
 
         ' An unknown GUID and a database that is not registered.
         Assert.Null(driver.InizializzaConnessione(-1, guidA))
@@ -61,12 +61,12 @@ Public Class CDriverPiastreTests2
         Esegui(file(0), "INSERT INTO Tbl_PP_Telai (Codice, FrameType, FrameConnection1, FrameConnection2) VALUES ('P1', 'T10', 'DN50', 'DN50'), ('P1', 'T10', 'DN50', 'DN65'), ('P1', 'T10', 'DN65', 'DN65'), ('P1', 'T20', 'DN80', 'DN80'), ('P2', 'T20', 'DN50', 'DN50')")
         Esegui(file(0), "INSERT INTO Tbl_Prezzi_Pesi_Telai (GUID_Telai) VALUES ('" & g10 & "'), ('ALTRO')")
 
-        Assert.Equal("T10=1=|T20=2=|T30=1=", Testi(driver.CaricaTelai(-1)))
-        Assert.Equal("T20=2=|T30=1=", Testi(driver.CaricaTelai(-1, 2)))
-        Assert.Equal("T10=1=|T20=2=", Testi(driver.CaricaTelaiPiastra(-1, "P1")))
-        Assert.Equal("T10=1=", Testi(driver.CaricaTelaiPiastra(-1, "P1", 1)))
-        Assert.Equal("DN50=-1=|DN65=-1=", Testi(driver.CaricaDatiConnessioni(0, "P1", 1, 1)))
-        Assert.Equal("DN65=-1=", Testi(driver.CaricaDatiConnessioni(-1, "P1", 1, 2, "DN65")))
+        Assert.Equal("T10=1/|T20=2/|T30=1/", Voci(driver.CaricaTelai(-1)))
+        Assert.Equal("T20=2/|T30=1/", Voci(driver.CaricaTelai(-1, 2)))
+        Assert.Equal("T10=1/|T20=2/", Voci(driver.CaricaTelaiPiastra(-1, "P1")))
+        Assert.Equal("T10=1/", Voci(driver.CaricaTelaiPiastra(-1, "P1", 1)))
+        Assert.Equal("DN50=-1/|DN65=-1/", Voci(driver.CaricaDatiConnessioni(0, "P1", 1, 1)))
+        Assert.Equal("DN65=-1/", Voci(driver.CaricaDatiConnessioni(-1, "P1", 1, 2, "DN65")))
 
         ' A frame read by id and saved again is the same frame.
         Dim t20 = driver.InizializzaTelaioById(0, 2)
@@ -81,7 +81,7 @@ Public Class CDriverPiastreTests2
         Esegui(file(1), "INSERT INTO Tbl_Guarnizioni (IdGuarnizione, GUID_Guarnizione, Modello, IdDescrizione) VALUES (1, 'GU3', 'Viton', 9)")
         Esegui(file(0), "INSERT INTO Tbl_Prezzi_Pesi_Temp_Guarn (GUID_Guarnizione) VALUES ('GU1'), ('GU2')")
         Esegui(file(0), "INSERT INTO Tbl_TempMaxGuarnizioni (IdMateriale, Temp) VALUES (20, 140.5)")
-        Assert.Equal("NBR=-1=GU1|EPDM=-1=GU2|Viton=-1=GU3", Testi(driver.CaricaGuarnizioni(-1)))
+        Assert.Equal("NBR=-1/GU1|EPDM=-1/GU2|Viton=-1/GU3", Voci(driver.CaricaGuarnizioni(-1)))
         Dim gu = driver.InizializzaGuarnizioneByGUID(-1, "gu3")
         Assert.Equal("Viton|1|9|GU3", String.Join("|", gu.Modello, gu.IdGuarnizione, gu.IdDescrizione, gu.GUID))
         driver.EliminaGuarnizione(0, "GU1")
@@ -110,27 +110,27 @@ Public Class CDriverPiastreTests2
         Assert.Equal(p10, driver.SalvaPressione(0, pn, p10, "Pressione 10 bar", "10", 3))
         Esegui(file(0), "UPDATE Tbl_Pressioni SET Codice = 'C' || PressioneNominale")
 
-        Assert.Equal("PN=1=1|PED=2=2", Testi(driver.CaricaCategoriePressioni(-1)))
-        Assert.Equal("16=2=" & p16 & "|10=1=" & p10, Testi(driver.CaricaPressioni(0, pn)))
+        Assert.Equal("PN=1/1|PED=2/2", Voci(driver.CaricaCategoriePressioni(-1)))
+        Assert.Equal("16=2/" & p16 & "|10=1/" & p10, Voci(driver.CaricaPressioni(0, pn)))
         Assert.Equal("Pressione 10 bar|A|30|16|C25", String.Join("|", driver.getDescPressione(0, p10), driver.GetLetteraCategoriaPressione(0, pn), driver.GetDescrizioneCategoriaPressione(0, pn, "IdTraduzione"), driver.GetValorePressione(0, pn, 2), driver.GetCodicePressione(0, ped, 3)))
         Assert.Equal(2, driver.GetIDCategoriaPressione(-1, p25))
 
         ' A disabled pressure is left out.
         Esegui(file(0), "UPDATE Tbl_Pressioni SET Abilitato = 0 WHERE IDPressione = 1")
-        Assert.Equal("16=2=" & p16, Testi(driver.CaricaPressioni(0, pn)))
+        Assert.Equal("16=2/" & p16, Voci(driver.CaricaPressioni(0, pn)))
 
         ' Deleting a pressure or a category blanks the frames and gaskets that refer to it.
         Esegui(file(0), "INSERT INTO Tbl_Telai (Modello, Pressione) VALUES ('T10', '" & p10 & "')")
         Esegui(file(0), "INSERT INTO Tbl_Guarnizioni (IdGuarnizione, Modello, Pressione) VALUES (1, 'NBR', '" & p25 & "'), (2, 'EPDM', '" & p16 & "')")
         driver.EliminaPessione(0, p10)
         driver.EliminaCategoriaPressione(0, ped)
-        Assert.Equal("PN=1=1", Testi(driver.CaricaCategoriePressioni(0)))
+        Assert.Equal("PN=1/1", Voci(driver.CaricaCategoriePressioni(0)))
         Assert.Equal("16|,", Esegui(file(0), "SELECT (SELECT group_concat(PressioneNominale) FROM Tbl_Pressioni) || '|' || (SELECT group_concat(Pressione) FROM Tbl_Telai) || ',' || (SELECT group_concat(Pressione) FROM Tbl_Guarnizioni WHERE Pressione <> '" & p16 & "')"))
 
         ' An older database without Abilitato: the column is added and every pressure enabled.
         Esegui(file(1), "ALTER TABLE Tbl_Pressioni DROP COLUMN Abilitato")
         Esegui(file(1), "INSERT INTO Tbl_Pressioni (IDPressione, Press_GUID, IdCategoria, PressioneNominale, IDOrdine) VALUES (1, 'P6', 4, '6', 1)")
-        Assert.Equal("6=1=P6", Testi(driver.CaricaPressioni(1, 4)))
+        Assert.Equal("6=1/P6", Voci(driver.CaricaPressioni(1, 4)))
 
         ' An unknown GUID and a database that is not registered.
         Assert.Equal("", driver.getDescPressione(0, p10))
@@ -159,11 +159,11 @@ Public Class CDriverPiastreTests2
         driver.SalvaAssociazioneModelloPressione(0, "G2", p25)
         Assert.Equal(2, driver.Get_Pressioni_byPiastre(0, "G1").Rows.Count)
         Assert.Equal(2, driver.Get_Piastre_byPressioni(0, p25).Rows.Count)
-        Assert.Equal("16=2=" & p16, Testi(driver.CaricaPressioni(0, pn, "G1")))
-        Assert.Equal("0-1|0-2", String.Join("|", Testi(driver.CaricaCategoriePressioni(-1, True, "G1")).Split("|"c).Select(Function(t) t.Split("="c)(2))))
+        Assert.Equal("16=2/" & p16, Voci(driver.CaricaPressioni(0, pn, "G1")))
+        Assert.Equal("0-1|0-2", String.Join("|", Voci(driver.CaricaCategoriePressioni(-1, True, "G1")).Split("|"c).Select(Function(t) t.Split("/"c)(1))))
         driver.RimuoviAssociazioneModelloPressione(0, "G1", p25)
-        Assert.Equal("PN=1=1", Testi(driver.CaricaCategoriePressioni(0, False, "G1")))
-        Assert.Equal("", Testi(driver.CaricaCategoriePressioni(0, False, "G9")))
+        Assert.Equal("PN=1/1", Voci(driver.CaricaCategoriePressioni(0, False, "G1")))
+        Assert.Equal("", Voci(driver.CaricaCategoriePressioni(0, False, "G9")))
 
         driver.Salva_Limiti_Pressioni(0, p16, "GU1", "120,5", "-10", "16", "24", "1,5")
         driver.Salva_Limiti_Pressioni(0, p16, "GU1", "130", "-10", "16", "24", "1,5")
@@ -175,14 +175,14 @@ Public Class CDriverPiastreTests2
         ' The pressures the plate variants (Tbl_PP_Piastre) use, by plate id.
         Esegui(file(0), "INSERT INTO Tbl_PP_Piastre (PlateId, Pressure) VALUES (1, 2), (1, 2), (1, 3), (2, 1)")
         Dim categorie = driver.CaricaListaCategoriePressioniByPiastraSelezionata(0, 1)
-        Assert.Equal("PN=1=|PED=2=", Testi(categorie))
+        Assert.Equal("PN=1/|PED=2/", Voci(categorie))
         Assert.Equal(31, categorie.Item(0).Obj)
-        Assert.Equal("16=2=", Testi(driver.CaricaPressioniCondizionate(0, 1, pn)))
+        Assert.Equal("16=2/", Voci(driver.CaricaPressioniCondizionate(0, 1, pn)))
         Assert.Equal("Acciaio 8.8", driver.GetMaterialeTirantiByTipoPressione(0, pn))
 
         ' Unknown pairs and a database that is not registered.
         Assert.Null(driver.Get_Limiti_Pressioni(-1, p16, "GU9"))
-        Assert.Equal("", Testi(driver.CaricaPressioniCondizionate(0, 3, pn)))
+        Assert.Equal("", Voci(driver.CaricaPressioniCondizionate(0, 3, pn)))
         Assert.Null(driver.GetMaterialeTirantiByTipoPressione(0, ped))
         Assert.Null(driver.Get_Limiti_Pressioni(2, p16))
         Assert.Null(driver.Get_Pressioni_byPiastre(2, "G1"))
@@ -203,11 +203,11 @@ Public Class CDriverPiastreTests2
         Esegui(file(0), "INSERT INTO Tbl_Prezzi_Pesi_TelaioByPiastra VALUES ('G1', 'M1', 'PN1', 1, 50, 100, 500), ('G1', 'M1', 'PN1', 50, 100, 150, 700)")
         Esegui(file(0), "INSERT INTO Tbl_Prezzi_Pesi_GuarnByPiastra VALUES ('G1', 'M1', 1.5, 4), ('G1', 'M1', 2, 5)")
 
-        Assert.Equal("10=10=|11=11=", Testi(driver.CaricaMaterialiPiastra(0, 1, "PlateMaterial")))
+        Assert.Equal("10=10/|11=11/", Voci(driver.CaricaMaterialiPiastra(0, 1, "PlateMaterial")))
         Assert.Equal(0.6, driver.GetSpessorePiastra(0, 1, 10, 21))
         Assert.Equal("AISI316", driver.GetCodiceMateriale(0, 10))
-        Assert.Equal("3=-1=IdProfilo|Clean=-1=Nome", Testi(driver.CaricaDatiProfilo(-1, Tipi.pTipoPiastre.Clean)))
-        Assert.Equal("0,5 mm=50=0,5|0,6 mm=60=0,6|0,8 mm=80=0,8", Testi(driver.CaricaSpessori(-1, "P1")))
+        Assert.Equal("3=-1/IdProfilo|Clean=-1/Nome", Voci(driver.CaricaDatiProfilo(-1, Tipi.pTipoPiastre.Clean)))
+        Assert.Equal("0,5 mm=50/0,5|0,6 mm=60/0,6|0,8 mm=80/0,8", Voci(driver.CaricaSpessori(-1, "P1")))
 
         Dim g As String = "G1"
         Assert.Equal({3.0, 12, 100, 700, 1.5, 4}, {driver.GetPrezzoPesoPiastra(0, g, "M1", 0.6, True), driver.GetPrezzoPesoPiastra(0, g, "M1", 0.6, False),

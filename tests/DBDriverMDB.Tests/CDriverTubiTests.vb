@@ -52,28 +52,21 @@ Public Class CDriverTubiTests
         Return files
     End Function
 
-    Private Shared Function Testi(ByVal lista As CUniList) As String
-        Dim t As New List(Of String)
-        For i As Integer = 0 To lista.Count - 1
-            t.Add(lista.Item(i).Text & "=" & lista.Item(i).ID & "/" & lista.Item(i).GUID)
-        Next
-        Return String.Join("|", t)
-    End Function
 
     <Fact>
     Public Sub T1_CaricaTipologieESottotipologie()
         DueDatabase()
         Dim d As New CDriverTubi
-        Assert.Equal("Lisci=100/1", Testi(d.CaricaTipologieTubi(0, CategorieApplicazione.Shell, 12)))
-        Assert.Equal("Lisci=100/1|Speciali=200/2", Testi(d.CaricaTipologieTubi(0, CategorieApplicazione.Shell, -1)))
-        Assert.Equal("Lisci=100/1", Testi(d.CaricaTipologieTubi(0, CategorieApplicazione.Coassiali, 1)))
-        Assert.Equal("Speciali=200/2", Testi(d.CaricaTipologieTubi(0, CategorieApplicazione.TubeInTube, 2)))
-        Assert.Equal("Lisci=100/1|Speciali=200/2", Testi(d.CaricaTipologieTubi(0, CategorieApplicazione.Tutte, 7)))
+        Assert.Equal("Lisci=100/1", Voci(d.CaricaTipologieTubi(0, CategorieApplicazione.Shell, 12)))
+        Assert.Equal("Lisci=100/1|Speciali=200/2", Voci(d.CaricaTipologieTubi(0, CategorieApplicazione.Shell, -1)))
+        Assert.Equal("Lisci=100/1", Voci(d.CaricaTipologieTubi(0, CategorieApplicazione.Coassiali, 1)))
+        Assert.Equal("Speciali=200/2", Voci(d.CaricaTipologieTubi(0, CategorieApplicazione.TubeInTube, 2)))
+        Assert.Equal("Lisci=100/1|Speciali=200/2", Voci(d.CaricaTipologieTubi(0, CategorieApplicazione.Tutte, 7)))
         Assert.Equal(0, d.CaricaTipologieTubi(0, CategorieApplicazione.Batterie, -1).Count)
 
-        Assert.Equal("Rigato=102/2|Liscio=101/1", Testi(d.CaricaSottoTipologieTubi(0, 1, CategorieApplicazione.Nessuna, 0)))
-        Assert.Equal("Liscio=101/1", Testi(d.CaricaSottoTipologieTubi(0, 1, CategorieApplicazione.Shell, 3)))
-        Assert.Equal("Alettato=103/3|Poroso=104/4", Testi(d.CaricaSottoTipologieTubi(0, 2, CategorieApplicazione.TubeInTube, 2)))
+        Assert.Equal("Rigato=102/2|Liscio=101/1", Voci(d.CaricaSottoTipologieTubi(0, 1, CategorieApplicazione.Nessuna, 0)))
+        Assert.Equal("Liscio=101/1", Voci(d.CaricaSottoTipologieTubi(0, 1, CategorieApplicazione.Shell, 3)))
+        Assert.Equal("Alettato=103/3|Poroso=104/4", Voci(d.CaricaSottoTipologieTubi(0, 2, CategorieApplicazione.TubeInTube, 2)))
 
         Assert.Equal({ETipoTubo.Grooved, ETipoTubo.Porosi, CType(0, ETipoTubo)}, {d.GetTipoTubo(0, 2), d.GetTipoTubo(0, 4), d.GetTipoTubo(0, 9)})
         Assert.Null(d.CaricaTipologieTubi(2, CategorieApplicazione.Tutte, -1))
@@ -87,11 +80,11 @@ Public Class CDriverTubiTests
         Esegui(files(1), "INSERT INTO Tbl_Applicazioni_Modalita_Tubo VALUES ('l1-1', 2, 12, 4, 'b.txt'), ('L1-2', 4, 1, 1, 'c.txt')")
         Dim d As New CDriverTubi
 
-        Assert.Equal("Liscio 0-1=1/L0-1|Liscio 0-2=2/L0-2", Testi(d.CaricaListaTubi(0, 1)))
+        Assert.Equal("Liscio 0-1=1/L0-1|Liscio 0-2=2/L0-2", Voci(d.CaricaListaTubi(0, 1)))
         Dim tutti = d.CaricaListaTubi(-1, 1)
-        Assert.Equal("Liscio 0-1=1/L0-1|Liscio 0-2=2/L0-2|Liscio 1-1=1/L1-1|Liscio 1-2=2/L1-2", Testi(tutti))
+        Assert.Equal("Liscio 0-1=1/L0-1|Liscio 0-2=2/L0-2|Liscio 1-1=1/L1-1|Liscio 1-2=2/L1-2", Voci(tutti))
         Assert.Equal({0, 0, 1, 1}, {tutti(0).Obj, tutti(1).Obj, tutti(2).Obj, tutti(3).Obj})
-        Assert.Equal("Liscio 0-2=2/L0-2|Liscio 1-1=1/L1-1", Testi(d.CaricaListaTubi(-1, 1, CategorieApplicazione.Shell)))
+        Assert.Equal("Liscio 0-2=2/L0-2|Liscio 1-1=1/L1-1", Voci(d.CaricaListaTubi(-1, 1, CategorieApplicazione.Shell)))
         Assert.Equal(0, d.CaricaListaTubi(0, 9).Count)
 
         Assert.Equal({1, -1, -1}, {d.GetIndexdb_byGUID("l1-2", 1), d.GetIndexdb_byGUID("ignoto", 1), d.GetIndexdb_byGUID("L0-1", 9)})
@@ -155,9 +148,9 @@ Public Class CDriverTubiTests
     Public Sub T4_SpessoriDeiTubi()
         DueDatabase()
         Dim d As New CDriverTubi
-        Assert.Equal("0,5=1/S1|1=2/S2|0,8=3/S3", Testi(d.CaricaSpessoriTubi(0)))
-        Assert.Equal("Rame=1/1|Acciaio=2/2", Testi(d.CaricaTipiSpessoriTubi(0)))
-        Assert.Equal("1 mm=2/S2|0,5 mm=1/S1", Testi(d.CaricaSpessoriTubiByTipo(0, "a")))
+        Assert.Equal("0,5=1/S1|1=2/S2|0,8=3/S3", Voci(d.CaricaSpessoriTubi(0)))
+        Assert.Equal("Rame=1/1|Acciaio=2/2", Voci(d.CaricaTipiSpessoriTubi(0)))
+        Assert.Equal("1 mm=2/S2|0,5 mm=1/S1", Voci(d.CaricaSpessoriTubiByTipo(0, "a")))
         Dim dt = d.CaricaSpessoriTubiByTipo(1)
         Assert.Equal("0,5 mm|1|S1|0,5|True;1 mm|2|S2|1|False", String.Join(";", dt.Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray))))
         Assert.Equal({1.0, 0.8, 0.0}, {d.GetSpessoreValore(0, "s2"), d.GetSpessoreValore(0, "S3"), d.GetSpessoreValore(0, "ignoto")})
@@ -182,7 +175,7 @@ Public Class CDriverTubiTests
         mat.Remove(-1)
         mat.AddItem("AL", -1, "AL")
         Assert.True(d.SalvaCompMat(1, "L0-1", mat))
-        Assert.Equal("AL=-1/AL|CU=-1/CU|AL=-1/AL", Testi(d.CaricaCompMat(-1, "L0-1")))
+        Assert.Equal("AL=-1/AL|CU=-1/CU|AL=-1/AL", Voci(d.CaricaCompMat(-1, "L0-1")))
         Assert.Equal(0, d.CaricaCompMat(0, "ignoto").Count)
 
         Dim app = d.CaricaCompAppMode(0, "L0-1")
@@ -208,14 +201,14 @@ Public Class CDriverTubiTests
     Public Sub T6_PorositaEDisposizioni()
         DueDatabase()
         Dim d As New CDriverTubi
-        Assert.Equal("Rame sinterizzato=1/|Nichel=2/", Testi(d.GetPorosityDataList(0)))
+        Assert.Equal("Rame sinterizzato=1/|Nichel=2/", Voci(d.GetPorosityDataList(0)))
         Dim id As Integer = -1, porosita As Double = -1, raggio As Double = -1, permeabilita As Double = -1
         d.SetPorosityData(0, "nichel", id, porosita, raggio, permeabilita)
         Assert.Equal({2.0, 0.6, 0.02, 0.5}, {id, porosita, raggio, permeabilita})
         d.SetPorosityData(0, "ignoto", id, porosita, raggio, permeabilita)
         Assert.Equal(2, id)
 
-        Assert.Equal("Quadrata=200/1|Triangolare=201/2", Testi(d.CaricaDisposizioniTubi(0)))
+        Assert.Equal("Quadrata=200/1|Triangolare=201/2", Voci(d.CaricaDisposizioniTubi(0)))
         Assert.Equal({"Triangolare", Nothing}, {d.GetDisposizioneTuboByGUID(0, 2), d.GetDisposizioneTuboByGUID(0, 9)})
         Assert.Equal({"1", Nothing}, {d.GetDisposizioneTuboByDescr(0, "quadrata"), d.GetDisposizioneTuboByDescr(0, "ignota")})
         Assert.Null(d.GetPorosityDataList(2))
@@ -264,14 +257,14 @@ Public Class CDriverTubiTests
     Public Sub T8_ApplicazioniModalitaEIndiciDiCalcolo()
         DueDatabase()
         Dim d As New CDriverTubi
-        Assert.Equal("Shell and tube=2/2|Coassiali=4/4", Testi(d.CaricaApplicazioni(0)))
-        Assert.Equal("Evaporatore=3/3|300=12/12", Testi(d.CaricaApplicazioni_Modalita(0, 2)))
+        Assert.Equal("Shell and tube=2/2|Coassiali=4/4", Voci(d.CaricaApplicazioni(0)))
+        Assert.Equal("Evaporatore=3/3|300=12/12", Voci(d.CaricaApplicazioni_Modalita(0, 2)))
         Dim par = d.CaricaParametriTubo(0, ETipoTubo.nRigati)
-        Assert.Equal("1019=13/SurfaceFactor|Passo=1/Passo", Testi(par))
+        Assert.Equal("1019=13/SurfaceFactor|Passo=1/Passo", Voci(par))
         Assert.Equal({"0", "5"}, {par(0).Obj, par(1).Obj})
-        Assert.Equal("Standard=1/1|400=4/4", Testi(d.CaricaConfigurazioniTuboCalcolo(0, 2, 3)))
-        Assert.Equal("Standard=1/1", Testi(d.CaricaConfigurazioniTuboCalcolo(0, 2, 12)))
-        Assert.Equal("400=4/4", Testi(d.CaricaConfigurazioniTuboCalcolo(0, 2, 12, True)))
+        Assert.Equal("Standard=1/1|400=4/4", Voci(d.CaricaConfigurazioniTuboCalcolo(0, 2, 3)))
+        Assert.Equal("Standard=1/1", Voci(d.CaricaConfigurazioniTuboCalcolo(0, 2, 12)))
+        Assert.Equal("400=4/4", Voci(d.CaricaConfigurazioniTuboCalcolo(0, 2, 12, True)))
         Assert.Equal({True, False, False}, {d.Applicazione_Modalita_Richiede2Fase(0, 2, 3), d.Applicazione_Modalita_Richiede2Fase(0, 2, 12), d.Applicazione_Modalita_Richiede2Fase(0, 2, 7)})
         Assert.Equal({True, False}, {d.IndiceCalcolo_Richiede2Fase(0, 2, 4), d.IndiceCalcolo_Richiede2Fase(0, 2, 5)})
         Assert.Equal({"std.png", ""}, {d.GetPicFilename(0, 2, 1), d.GetPicFilename(0, 2, 9)})

@@ -59,6 +59,20 @@ Module TestHelper
     End Function
 
     ''' <summary>
+    ''' The list's texts, joined by "|".
+    ''' </summary>
+    Function Testi(ByVal lista As CUniList) As String
+        Return String.Join("|", From i In Enumerable.Range(0, lista.Count) Select lista.Item(i).Text)
+    End Function
+
+    ''' <summary>
+    ''' The list's items as Text=ID/GUID, joined by "|".
+    ''' </summary>
+    Function Voci(ByVal lista As CUniList) As String
+        Return String.Join("|", From i In Enumerable.Range(0, lista.Count) Select lista.Item(i).Text & "=" & lista.Item(i).ID & "/" & lista.Item(i).GUID)
+    End Function
+
+    ''' <summary>
     ''' Registers a database file of the program folder under the category and returns its entry.
     ''' </summary>
     Function Registra(ByVal categoria As Tipi.CategorieDiDatabase, ByVal nomeFile As String) As CDatabaseMDB
