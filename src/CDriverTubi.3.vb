@@ -488,7 +488,7 @@ Partial Public Class CDriverTubi
     End Function
 
     ''' <summary>
-    ''' The primary material is Material1UID for nRigati and MaterialUID for every other type.
+    ''' The primary material is Material1UID for nRigati and Grooved and MaterialUID for every other type.
     ''' secondo_materiale reads Material2UID for any type. This returns "" when the table or row is
     ''' missing and Nothing without a database.
     ''' </summary>
@@ -514,7 +514,7 @@ Partial Public Class CDriverTubi
         If mRs.Read = True Then
 
             If secondo_materiale = False Then
-                If mType = ETipoTubo.nRigati Then
+                If mType = ETipoTubo.nRigati OrElse mType = ETipoTubo.Grooved Then
                     mGuidMaterial = mRs.Item("Material1UID")
                 Else
                     mGuidMaterial = mRs.Item("MaterialUID")

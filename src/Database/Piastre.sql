@@ -75,7 +75,7 @@ CREATE TABLE Tbl_Telai (
     GUID_Telai TEXT COLLATE NOCASE,
     Modello TEXT COLLATE NOCASE,
     IdDescrizione INT,
-    LivelloAttivazione INT,
+    LivelloAttivazione INT NOT NULL DEFAULT 0,
     Pressione TEXT COLLATE NOCASE
 );
 CREATE TABLE Tbl_Prezzi_Pesi_Telai (
@@ -98,7 +98,7 @@ CREATE TABLE Tbl_TempMaxGuarnizioni (
 CREATE TABLE Tbl_Pressioni_Categorie (
     IdCategoria INT NOT NULL PRIMARY KEY,
     Descrizione TEXT COLLATE NOCASE,
-    Lettera TEXT COLLATE NOCASE,
+    Lettera TEXT COLLATE NOCASE NOT NULL DEFAULT '',
     IdTraduzione INT
 );
 CREATE TABLE Tbl_Pressioni (
@@ -107,7 +107,7 @@ CREATE TABLE Tbl_Pressioni (
     IdCategoria INT,
     Descrizione TEXT COLLATE NOCASE,
     PressioneNominale TEXT COLLATE NOCASE,
-    Codice TEXT COLLATE NOCASE,
+    Codice TEXT COLLATE NOCASE NOT NULL DEFAULT '',
     IDOrdine INT,
     Abilitato INT
 );

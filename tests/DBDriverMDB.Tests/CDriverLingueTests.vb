@@ -105,6 +105,15 @@ Public Class CDriverLingueTests
         Assert.Equal(New String() {"English", "Deutsch"}, lingue.ListaLingue(True, True).ToArray())
         Assert.False(lingue.LinguaDefault("Italiano", True))
         Assert.Equal(3, lingue.IdLinguaDaNome("Deutsch", True))
+
+        ' A language that the editor adds has no icon, and reads back as such.
+        Dim editor As New CDriverGestioneLingue
+        editor.ConnettiDatabase(m_Std, CDriverGestioneLingue.eSorgenteTraduzioni.eTraduzioniStandard)
+        Assert.Equal(4, editor.AggiungiLingua(CDriverGestioneLingue.eSorgenteTraduzioni.eTraduzioniStandard, "Francais", "NewAhuCad3D", 4))
+        editor.DisconnettiDatabase_Tutti()
+        Assert.Equal("|Francais|******", lingue.IconaDaNomeLingua("Francais") & "|" & lingue.GetTabellaLingue("NewAhuCad3D").TabelleLingua(4).Nome & "|" & lingue.GetTabellaLingue("NewAhuCad3D").TabelleLingua(4).Traduzioni(2))
+        Assert.Equal(New String() {"it.png", "en.png", "de.png", ""}, lingue.ListaIconeLingue().ToArray())
+        Assert.Equal(New String() {"English", "Francais"}, lingue.ListaLingue().ToArray())
     End Sub
 
     <Fact>

@@ -56,9 +56,12 @@ Public Class CDriverPiastreTests2
         driver.SalvaTelaio(0, New CTelaioPiastre With {.Modello = "T20"})
         driver.SalvaTelaio(1, New CTelaioPiastre With {.Modello = "T30"})
         Assert.Equal(g10, t10.GUID)
+        Esegui(file(0), "INSERT INTO Tbl_PP_Telai (Codice, FrameType, FrameConnection1, FrameConnection2) VALUES ('P1', 'T10', 'DN50', 'DN50'), ('P1', 'T10', 'DN50', 'DN65'), ('P1', 'T10', 'DN65', 'DN65'), ('P1', 'T20', 'DN80', 'DN80'), ('P2', 'T20', 'DN50', 'DN50')")
+        ' Saved frames are at level 0.
+        Assert.Equal("T10=1/|T20=2/|T30=1/", Voci(driver.CaricaTelai(-1, 0)))
+        Assert.Equal("T10=1/|T20=2/", Voci(driver.CaricaTelaiPiastra(-1, "P1", 0)))
         Esegui(file(0), "UPDATE Tbl_Telai SET LivelloAttivazione = IdTelaio")
         Esegui(file(1), "UPDATE Tbl_Telai SET LivelloAttivazione = 3")
-        Esegui(file(0), "INSERT INTO Tbl_PP_Telai (Codice, FrameType, FrameConnection1, FrameConnection2) VALUES ('P1', 'T10', 'DN50', 'DN50'), ('P1', 'T10', 'DN50', 'DN65'), ('P1', 'T10', 'DN65', 'DN65'), ('P1', 'T20', 'DN80', 'DN80'), ('P2', 'T20', 'DN50', 'DN50')")
         Esegui(file(0), "INSERT INTO Tbl_Prezzi_Pesi_Telai (GUID_Telai) VALUES ('" & g10 & "'), ('ALTRO')")
 
         Assert.Equal("T10=1/|T20=2/|T30=1/", Voci(driver.CaricaTelai(-1)))
@@ -108,6 +111,7 @@ Public Class CDriverPiastreTests2
         Dim p16 = driver.SalvaPressione(0, pn, "", "Pressione 16", "16", 1)
         Dim p25 = driver.SalvaPressione(0, ped, "", "Pressione 25", "25", 1)
         Assert.Equal(p10, driver.SalvaPressione(0, pn, p10, "Pressione 10 bar", "10", 3))
+        Assert.Equal("|", driver.GetLetteraCategoriaPressione(0, ped) & "|" & driver.GetCodicePressione(0, ped, 3))
         Esegui(file(0), "UPDATE Tbl_Pressioni SET Codice = 'C' || PressioneNominale")
 
         Assert.Equal("PN=1/1|PED=2/2", Voci(driver.CaricaCategoriePressioni(-1)))

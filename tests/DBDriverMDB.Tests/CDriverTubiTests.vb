@@ -126,7 +126,7 @@ Public Class CDriverTubiTests
         Assert.Equal("Grooved|Rigato|8,92|1,8|60|40|Rame|#12#", String.Join("|", g.Tipo, g.Descrizione, g.DiametroInterno.ValD("mm"), g.SurfaceFactor, g.GroovesNumber, g.ApexAngle, g.MaterialeTubo.Descrizione, g.SpessoreUID))
         a = d.InizializzaTubo(-1, 0, guid(1), 3)
         Assert.Equal("Alettati|2|Alettato|16,5|750|0,9|Rame", String.Join("|", a.Tipo, a.IdTipologia, a.Descrizione, a.DiametroEsternoSottoAletta.ValD("mm"), a.NAletteMetro, a.GlobalFactor, a.MaterialeTubo.Descrizione))
-        Assert.Equal({"16,5", "CU"}, {d.GetDiametroEsterno(0, guid(1), 3).ToString, d.GetMaterialeDefautTubo(0, guid(1), 3)})
+        Assert.Equal({"16,5", "CU", "CU"}, {d.GetDiametroEsterno(0, guid(1), 3).ToString, d.GetMaterialeDefautTubo(0, guid(1), 3), d.GetMaterialeDefautTubo(0, guid(0), 2)})
         p = d.InizializzaTubo(-1, 0, guid(2), 4)
         Assert.Equal("Porosi|Poroso|0", String.Join("|", p.Tipo, p.Descrizione, p.DiametroEsterno.ValD("mm")))
         Assert.Equal("1|16.0|CU|2", Esegui(files(1), "SELECT IdTuboLiscio || '|' || DiametroEst || '|' || MaterialUID || '|' || IdPorosity FROM Tbl_TubiSpeciali"))
