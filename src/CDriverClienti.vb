@@ -299,11 +299,11 @@ Public Class CDriverClienti
     Private bypassLogin As Boolean
     Public WriteOnly Property LoginBypass As Boolean Implements IDriverClienti.LoginBypass
         Set(value As Boolean)
-            ' SetBypassLogin is called only on a real change. The stored value is also passed to
-            ' later CriptaPerGDPR runs.
+            ' SetBypassLogin is called only on a real change, once the sign-in exists. The stored value
+            ' is also passed to later CriptaPerGDPR runs.
             Dim changed As Boolean = bypassLogin <> value
             bypassLogin = value
-            If changed Then
+            If changed AndAlso tGDPR IsNot Nothing Then
                 tGDPR.SetBypassLogin(bypassLogin)
             End If
         End Set

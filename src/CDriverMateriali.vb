@@ -563,6 +563,7 @@ On Error GoTo fine
                     mat.Coeff_B = RS.Item("CoeffB")
                     mat.Coeff_C = RS.Item("CoeffC")
                 End If
+                RS.Close()
             End If
         End If
 fine:

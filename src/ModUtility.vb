@@ -35,10 +35,10 @@ Module ModUtility
                                           Optional Unicode As Boolean = False)
         Try
             If Unicode Then
-                File.WriteAllText(FileName, Text, Encoding.Unicode)
+                If AppendMode Then File.AppendAllText(FileName, Text, Encoding.Unicode) Else File.WriteAllText(FileName, Text, Encoding.Unicode)
             Else
-                ' Encoding.ASCII turns every non-ASCII character into "?".
-                File.WriteAllText(FileName, Text, Encoding.ASCII)
+                ' UTF-8, as ReadTextFileContents reads it back.
+                If AppendMode Then File.AppendAllText(FileName, Text) Else File.WriteAllText(FileName, Text)
             End If
             Return True
         Catch ex As Exception
@@ -146,6 +146,7 @@ label_exit_for:
         If drd.Read = True Then
             IsFluidoRefProp = (drd("TipoStruttura") = 3)
         End If
+        drd.Close()
         drd = Nothing
     End Function
 

@@ -67,6 +67,7 @@ Public Class CDriverClientiTests
         CreaDatabase("Clienti", Path.Combine(g.CartellaProgramma, "Clienti.mdb"))
         Registra(Clienti, "Clienti.mdb")
         Dim driver As New CDriverClienti
+        driver.LoginBypass = True
 
         g.ConnettiDatabaseTutti()
         Assert.False(driver.IsLoginValid())

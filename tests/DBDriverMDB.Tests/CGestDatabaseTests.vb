@@ -80,4 +80,13 @@ Public Class CGestDatabaseTests
         Assert.False(g.MergeDaFile(Path.Combine(g.CartellaProgramma, "manca.xml"), tErr))
     End Sub
 
+    <Fact>
+    Public Sub FileDiTestoAccodatiERiscrittiSenzaPerdite()
+        Dim file = Path.Combine(NuovaCartella(), "info.txt")
+        Assert.True(WriteTextFileContents("Tmin $1$ °C" & vbCrLf, file))
+        Assert.True(WriteTextFileContents("è", file, True))
+        SovrascriviInfoFile(file, {"$1$"}, {"-10"})
+        Assert.Equal("Tmin -10 °C" & vbCrLf & "è", ReadTextFileContents(file))
+    End Sub
+
 End Class
