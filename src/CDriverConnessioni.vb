@@ -637,7 +637,9 @@ Public Class CDriverConnessioni
 
         Dim dataConn As OleDbDataReader = UtilityDB.OpenDataReader(db.Connessione, "SELECT * From Tbl_ConnectionsPressure WHERE Pressione='" & Replace(pressione, "'", "''") & "'")
         If dataConn.Read() Then
-            Return CInt(dataConn.Item("IdPressione"))
+            GetIDPressione = CInt(dataConn.Item("IdPressione"))
+            dataConn.Close()
+            Return GetIDPressione
         Else
             dataConn.Close()
             dataConn = Nothing
@@ -656,7 +658,9 @@ Public Class CDriverConnessioni
 
         Dim dataConn As OleDbDataReader = UtilityDB.OpenDataReader(db.Connessione, "SELECT * From Tbl_ConnectionsPressure WHERE IdPressione=" & pressione_id & "")
         If dataConn.Read() Then
-            Return CStr(dataConn.Item("Pressione"))
+            GetPressioneByID = CStr(dataConn.Item("Pressione"))
+            dataConn.Close()
+            Return GetPressioneByID
         Else
             dataConn.Close()
             dataConn = Nothing
@@ -685,7 +689,9 @@ Public Class CDriverConnessioni
 
         Dim dataConn As OleDbDataReader = UtilityDB.OpenDataReader(db.Connessione, "SELECT * From Tbl_Connections_Type WHERE Descr='" & Replace(Trim(Tipologia), "'", "''") & "'")
         If dataConn.Read Then
-            Return dataConn.Item("Conn_Type_GUID")
+            GetGUID_Tipologia = dataConn.Item("Conn_Type_GUID")
+            dataConn.Close()
+            Return GetGUID_Tipologia
         Else
 
             dataConn.Close()
@@ -710,7 +716,9 @@ Public Class CDriverConnessioni
 
         Dim dataConn As OleDbDataReader = UtilityDB.OpenDataReader(db.Connessione, "SELECT * From Tbl_Connections_Type WHERE Conn_Type_GUID='" & Replace(Guid_type, "'", "''") & "'")
         If dataConn.Read Then
-            Return dataConn.Item("Descr")
+            GetTipologiaByGUID = dataConn.Item("Descr")
+            dataConn.Close()
+            Return GetTipologiaByGUID
         Else
 
             dataConn.Close()

@@ -134,8 +134,11 @@ Public Class CDriverDrawings : Implements Common.IDriverDrawings
         ' none.
         datRd = UtilityDB.OpenDataReader(db.Connessione, "SELECT * FROM Tbl_Variabili WHERE IdDimensione = " & IdDimensione)
         If datRd.Read Then
-            Return datRd("Variabile").ToString
+            GetVariabile = datRd("Variabile").ToString
+            datRd.Close()
+            Return GetVariabile
         End If
+        datRd.Close()
 
         Return Nothing
     End Function
@@ -158,7 +161,9 @@ Public Class CDriverDrawings : Implements Common.IDriverDrawings
             If datRd.Read Then
                 ' Joining with "" turns a DBNull IDSetQuote into an empty string instead of
                 ' throwing; the first row read wins when several match.
-                Return datRd("IDSetQuote") & ""
+                GetIDSetQuote = datRd("IDSetQuote") & ""
+                datRd.Close()
+                Return GetIDSetQuote
             End If
             datRd.Close()
             datRd = Nothing
@@ -184,7 +189,9 @@ Public Class CDriverDrawings : Implements Common.IDriverDrawings
         datRd = UtilityDB.OpenDataReader(db.Connessione, "SELECT * FROM Tbl_AssociazioneQuoteDisegniModelli WHERE GUIDScambiatore='" & Replace(guidModello, "'", "''") & "'")
         If Not datRd Is Nothing Then
             If datRd.Read Then
-                Return datRd("IDSetQuote") & ""
+                GetIDSetQuote_NoSerie = datRd("IDSetQuote") & ""
+                datRd.Close()
+                Return GetIDSetQuote_NoSerie
             End If
             datRd.Close()
             datRd = Nothing
@@ -230,7 +237,9 @@ Public Class CDriverDrawings : Implements Common.IDriverDrawings
                 ' Joining with "" makes a DBNull fail IsNumeric, so such a row returns -1 rather
                 ' than making CInt throw.
                 If IsNumeric(datRd("IDDisegno") & "") Then
-                    Return CInt(datRd("IDDisegno"))
+                    GetIDDisegno = CInt(datRd("IDDisegno"))
+                    datRd.Close()
+                    Return GetIDDisegno
                 End If
             End If
             datRd.Close()
@@ -256,7 +265,9 @@ Public Class CDriverDrawings : Implements Common.IDriverDrawings
         If Not datRd Is Nothing Then
             If datRd.Read Then
                 If IsNumeric(datRd("IDDisegno") & "") Then
-                    Return CInt(datRd("IDDisegno"))
+                    GetIDDisegno_NoSerie = CInt(datRd("IDDisegno"))
+                    datRd.Close()
+                    Return GetIDDisegno_NoSerie
                 End If
             End If
             datRd.Close()
@@ -317,7 +328,9 @@ Public Class CDriverDrawings : Implements Common.IDriverDrawings
             If datRd.Read Then
                 ' A null or empty PathDisegno falls through to the -1 return.
                 If datRd("PathDisegno") & "" <> "" Then
-                    Return CStr(datRd("PathDisegno"))
+                    GetNomeFileDisegno = CStr(datRd("PathDisegno"))
+                    datRd.Close()
+                    Return GetNomeFileDisegno
                 End If
             End If
             datRd.Close()
@@ -341,43 +354,52 @@ Public Class CDriverDrawings : Implements Common.IDriverDrawings
 
         '‘‘ CANCELLA LA TABELLA ‘‘‘'
 
-        Dim cm As New OleDbCommand
-        cm.CommandText = "DELETE * FROM " & sNomeTabella
-        cm.Connection = db.Connessione
-        ' The delete and the later insert are separate commands with no transaction; if Update
-        ' throws, the deleted rows are not restored.
-        cm.ExecuteNonQuery()
-        cm.Dispose()
+        ' The delete and the insert run in one transaction: if the insert fails, the deleted rows
+        ' come back.
+        Dim tr = db.Connessione.BeginTransaction()
+        Try
+            Dim cm As New OleDbCommand
+            cm.CommandText = "DELETE * FROM " & sNomeTabella
+            cm.Connection = db.Connessione
+            cm.Transaction = tr
+            cm.ExecuteNonQuery()
+            cm.Dispose()
 
-        '‘‘ RIEMPIE LA TABELLA ‘‘‘'
+            '‘‘ RIEMPIE LA TABELLA ‘‘‘'
 
-        'RIEMPIE LA TABELLA TEMPORANEA CON I VALORI ATTUALI
-        Dim da As New OleDbDataAdapter("SELECT * From " & sNomeTabella, db.Connessione)
-        Dim ds As New DataSet()
-        ' Run after the delete, this Fill returns no rows; it gives dtKeys the table's columns for
-        ' the new rows.
-        da.Fill(ds, sNomeTabella)
+            'RIEMPIE LA TABELLA TEMPORANEA CON I VALORI ATTUALI
+            Dim da As New OleDbDataAdapter("SELECT * From " & sNomeTabella, db.Connessione)
+            da.SelectCommand.Transaction = tr
+            Dim ds As New DataSet()
+            ' Run after the delete, this Fill returns no rows; it gives dtKeys the table's columns for
+            ' the new rows.
+            da.Fill(ds, sNomeTabella)
 
-        Dim dtKeys As DataTable = ds.Tables(sNomeTabella)
-        Dim rwKey As DataRow
+            Dim dtKeys As DataTable = ds.Tables(sNomeTabella)
+            Dim rwKey As DataRow
 
-        For o As Integer = 0 To dt.Rows.Count - 1 '' CICLA TUTTI I RECORD
-            rwKey = dtKeys.Rows.Add()
-            For i As Integer = 0 To dt.Columns.Count - 1
-                ' Columns are matched by name: every column of dt must exist in the table or the
-                ' assignment throws, and table columns absent from dt stay DBNull.
-                rwKey(dt.Columns(i).ColumnName) = dt.Rows(o)(dt.Columns(i).ColumnName)
+            For o As Integer = 0 To dt.Rows.Count - 1 '' CICLA TUTTI I RECORD
+                rwKey = dtKeys.Rows.Add()
+                For i As Integer = 0 To dt.Columns.Count - 1
+                    ' Columns are matched by name: every column of dt must exist in the table or the
+                    ' assignment throws, and table columns absent from dt stay DBNull.
+                    rwKey(dt.Columns(i).ColumnName) = dt.Rows(o)(dt.Columns(i).ColumnName)
+                Next
             Next
-        Next
 
-        ' The builder is never read, but creating it attaches it to the adapter so Update can
-        ' generate the INSERT commands.
-        Dim cmdLetters As New OleDbCommandBuilder(da)
-        ' All rows are in the Added state, so Update issues one INSERT per row of dt.
-        da.Update(ds, sNomeTabella)
+            ' The builder is never read, but creating it attaches it to the adapter so Update can
+            ' generate the INSERT commands.
+            Dim cmdLetters As New OleDbCommandBuilder(da)
+            ' All rows are in the Added state, so Update issues one INSERT per row of dt.
+            da.Update(ds, sNomeTabella)
+            tr.Commit()
 
-        da = Nothing
-        ds = Nothing
+            da = Nothing
+            ds = Nothing
+        Catch
+            tr.Rollback()
+            Throw
+        End Try
 
     End Sub
 
@@ -390,35 +412,46 @@ Public Class CDriverDrawings : Implements Common.IDriverDrawings
 
         '‘‘ CANCELLA LA TABELLA ‘‘‘'
 
-        Dim cm As New OleDbCommand
-        ' Only rows of this set code are removed; other sets stay unchanged.
-        cm.CommandText = "DELETE * FROM " & sNomeTabella & " WHERE CodiceSet='" & Replace(codice, "'", "''") & "'"
-        cm.Connection = db.Connessione
-        cm.ExecuteNonQuery()
-        cm.Dispose()
+        ' The delete and the insert run in one transaction: if the insert fails, the deleted rows
+        ' come back.
+        Dim tr = db.Connessione.BeginTransaction()
+        Try
+            Dim cm As New OleDbCommand
+            ' Only rows of this set code are removed; other sets stay unchanged.
+            cm.CommandText = "DELETE * FROM " & sNomeTabella & " WHERE CodiceSet='" & Replace(codice, "'", "''") & "'"
+            cm.Connection = db.Connessione
+            cm.Transaction = tr
+            cm.ExecuteNonQuery()
+            cm.Dispose()
 
-        '‘‘ RIEMPIE LA TABELLA ‘‘‘'
+            '‘‘ RIEMPIE LA TABELLA ‘‘‘'
 
-        'RIEMPIE LA TABELLA TEMPORANEA CON I VALORI ATTUALI
-        Dim da As New OleDbDataAdapter("SELECT * From " & sNomeTabella & " WHERE CodiceSet='" & Replace(codice, "'", "''") & "'", db.Connessione)
-        Dim ds As New DataSet()
-        da.Fill(ds, sNomeTabella)
+            'RIEMPIE LA TABELLA TEMPORANEA CON I VALORI ATTUALI
+            Dim da As New OleDbDataAdapter("SELECT * From " & sNomeTabella & " WHERE CodiceSet='" & Replace(codice, "'", "''") & "'", db.Connessione)
+            da.SelectCommand.Transaction = tr
+            Dim ds As New DataSet()
+            da.Fill(ds, sNomeTabella)
 
-        Dim dtKeys As DataTable = ds.Tables(sNomeTabella)
-        Dim rwKey As DataRow
+            Dim dtKeys As DataTable = ds.Tables(sNomeTabella)
+            Dim rwKey As DataRow
 
-        For o As Integer = 0 To dt.Rows.Count - 1 '' CICLA TUTTI I RECORD
-            rwKey = dtKeys.Rows.Add()
-            For i As Integer = 0 To dt.Columns.Count - 1
-                rwKey(dt.Columns(i).ColumnName) = dt.Rows(o)(dt.Columns(i).ColumnName)
+            For o As Integer = 0 To dt.Rows.Count - 1 '' CICLA TUTTI I RECORD
+                rwKey = dtKeys.Rows.Add()
+                For i As Integer = 0 To dt.Columns.Count - 1
+                    rwKey(dt.Columns(i).ColumnName) = dt.Rows(o)(dt.Columns(i).ColumnName)
+                Next
             Next
-        Next
 
-        Dim cmdLetters As New OleDbCommandBuilder(da)
-        da.Update(ds, sNomeTabella)
+            Dim cmdLetters As New OleDbCommandBuilder(da)
+            da.Update(ds, sNomeTabella)
+            tr.Commit()
 
-        da = Nothing
-        ds = Nothing
+            da = Nothing
+            ds = Nothing
+        Catch
+            tr.Rollback()
+            Throw
+        End Try
 
     End Sub
 
@@ -517,36 +550,47 @@ Public Class CDriverDrawings : Implements Common.IDriverDrawings
 
         '‘‘ CANCELLA LA TABELLA ‘‘‘'
 
-        Dim cm As New OleDbCommand
-        ' Rows are copied from dt as given. The key columns are not filled from these parameters,
-        ' so dt must carry matching values for GetIDSetQuote and GetIDDisegno to find them.
-        cm.CommandText = "DELETE * FROM " & sNomeTabella & " WHERE IDTipologiaScambiatore=" & idTipologia & " AND GUIDSerie='" & Replace(guidSerie, "'", "''") & "' AND GUIDScambiatore='" & Replace(guidModello, "'", "''") & "'"
-        cm.Connection = db.Connessione
-        cm.ExecuteNonQuery()
-        cm.Dispose()
+        ' The delete and the insert run in one transaction: if the insert fails, the deleted rows
+        ' come back.
+        Dim tr = db.Connessione.BeginTransaction()
+        Try
+            Dim cm As New OleDbCommand
+            ' Rows are copied from dt as given. The key columns are not filled from these parameters,
+            ' so dt must carry matching values for GetIDSetQuote and GetIDDisegno to find them.
+            cm.CommandText = "DELETE * FROM " & sNomeTabella & " WHERE IDTipologiaScambiatore=" & idTipologia & " AND GUIDSerie='" & Replace(guidSerie, "'", "''") & "' AND GUIDScambiatore='" & Replace(guidModello, "'", "''") & "'"
+            cm.Connection = db.Connessione
+            cm.Transaction = tr
+            cm.ExecuteNonQuery()
+            cm.Dispose()
 
-        '‘‘ RIEMPIE LA TABELLA ‘‘‘'
+            '‘‘ RIEMPIE LA TABELLA ‘‘‘'
 
-        'RIEMPIE LA TABELLA TEMPORANEA CON I VALORI ATTUALI
-        Dim da As New OleDbDataAdapter("SELECT * From " & sNomeTabella & " WHERE IDTipologiaScambiatore=" & idTipologia & " AND GUIDSerie='" & Replace(guidSerie, "'", "''") & "' AND GUIDScambiatore='" & Replace(guidModello, "'", "''") & "'", db.Connessione)
-        Dim ds As New DataSet()
-        da.Fill(ds, sNomeTabella)
+            'RIEMPIE LA TABELLA TEMPORANEA CON I VALORI ATTUALI
+            Dim da As New OleDbDataAdapter("SELECT * From " & sNomeTabella & " WHERE IDTipologiaScambiatore=" & idTipologia & " AND GUIDSerie='" & Replace(guidSerie, "'", "''") & "' AND GUIDScambiatore='" & Replace(guidModello, "'", "''") & "'", db.Connessione)
+            da.SelectCommand.Transaction = tr
+            Dim ds As New DataSet()
+            da.Fill(ds, sNomeTabella)
 
-        Dim dtKeys As DataTable = ds.Tables(sNomeTabella)
-        Dim rwKey As DataRow
+            Dim dtKeys As DataTable = ds.Tables(sNomeTabella)
+            Dim rwKey As DataRow
 
-        For o As Integer = 0 To dt.Rows.Count - 1 '' CICLA TUTTI I RECORD
-            rwKey = dtKeys.Rows.Add()
-            For i As Integer = 0 To dt.Columns.Count - 1
-                rwKey(dt.Columns(i).ColumnName) = dt.Rows(o)(dt.Columns(i).ColumnName)
+            For o As Integer = 0 To dt.Rows.Count - 1 '' CICLA TUTTI I RECORD
+                rwKey = dtKeys.Rows.Add()
+                For i As Integer = 0 To dt.Columns.Count - 1
+                    rwKey(dt.Columns(i).ColumnName) = dt.Rows(o)(dt.Columns(i).ColumnName)
+                Next
             Next
-        Next
 
-        Dim cmdLetters As New OleDbCommandBuilder(da)
-        da.Update(ds, sNomeTabella)
+            Dim cmdLetters As New OleDbCommandBuilder(da)
+            da.Update(ds, sNomeTabella)
+            tr.Commit()
 
-        da = Nothing
-        ds = Nothing
+            da = Nothing
+            ds = Nothing
+        Catch
+            tr.Rollback()
+            Throw
+        End Try
 
     End Sub
     Public Sub SalvaAssociazioneModelloDisegnoQuote_NoSerie(ByVal index_db As Integer, ByVal dt As DataTable, ByVal guidModello As String)
@@ -558,35 +602,46 @@ Public Class CDriverDrawings : Implements Common.IDriverDrawings
 
         '‘‘ CANCELLA LA TABELLA ‘‘‘'
 
-        Dim cm As New OleDbCommand
-        ' Removes every row of this model, whatever its typology or series.
-        cm.CommandText = "DELETE * FROM " & sNomeTabella & " WHERE GUIDScambiatore='" & Replace(guidModello, "'", "''") & "'"
-        cm.Connection = db.Connessione
-        cm.ExecuteNonQuery()
-        cm.Dispose()
+        ' The delete and the insert run in one transaction: if the insert fails, the deleted rows
+        ' come back.
+        Dim tr = db.Connessione.BeginTransaction()
+        Try
+            Dim cm As New OleDbCommand
+            ' Removes every row of this model, whatever its typology or series.
+            cm.CommandText = "DELETE * FROM " & sNomeTabella & " WHERE GUIDScambiatore='" & Replace(guidModello, "'", "''") & "'"
+            cm.Connection = db.Connessione
+            cm.Transaction = tr
+            cm.ExecuteNonQuery()
+            cm.Dispose()
 
-        '‘‘ RIEMPIE LA TABELLA ‘‘‘'
+            '‘‘ RIEMPIE LA TABELLA ‘‘‘'
 
-        'RIEMPIE LA TABELLA TEMPORANEA CON I VALORI ATTUALI
-        Dim da As New OleDbDataAdapter("SELECT * From " & sNomeTabella & " WHERE GUIDScambiatore='" & Replace(guidModello, "'", "''") & "'", db.Connessione)
-        Dim ds As New DataSet()
-        da.Fill(ds, sNomeTabella)
+            'RIEMPIE LA TABELLA TEMPORANEA CON I VALORI ATTUALI
+            Dim da As New OleDbDataAdapter("SELECT * From " & sNomeTabella & " WHERE GUIDScambiatore='" & Replace(guidModello, "'", "''") & "'", db.Connessione)
+            da.SelectCommand.Transaction = tr
+            Dim ds As New DataSet()
+            da.Fill(ds, sNomeTabella)
 
-        Dim dtKeys As DataTable = ds.Tables(sNomeTabella)
-        Dim rwKey As DataRow
+            Dim dtKeys As DataTable = ds.Tables(sNomeTabella)
+            Dim rwKey As DataRow
 
-        For o As Integer = 0 To dt.Rows.Count - 1 '' CICLA TUTTI I RECORD
-            rwKey = dtKeys.Rows.Add()
-            For i As Integer = 0 To dt.Columns.Count - 1
-                rwKey(dt.Columns(i).ColumnName) = dt.Rows(o)(dt.Columns(i).ColumnName)
+            For o As Integer = 0 To dt.Rows.Count - 1 '' CICLA TUTTI I RECORD
+                rwKey = dtKeys.Rows.Add()
+                For i As Integer = 0 To dt.Columns.Count - 1
+                    rwKey(dt.Columns(i).ColumnName) = dt.Rows(o)(dt.Columns(i).ColumnName)
+                Next
             Next
-        Next
 
-        Dim cmdLetters As New OleDbCommandBuilder(da)
-        da.Update(ds, sNomeTabella)
+            Dim cmdLetters As New OleDbCommandBuilder(da)
+            da.Update(ds, sNomeTabella)
+            tr.Commit()
 
-        da = Nothing
-        ds = Nothing
+            da = Nothing
+            ds = Nothing
+        Catch
+            tr.Rollback()
+            Throw
+        End Try
 
     End Sub
 

@@ -54,6 +54,9 @@ Public Class CDriverDrawingsTests
         driver.SalvaDatatableDisegni(0, Tabella({"IDDisegno", "PathDisegno"}, {1, "Disegni\Piastra.dwg"}, {2, "Disegni\Fascio.dwg"}))
         driver.SalvaDatatableDisegni(0, driver.GetDatatableDisegni(0))
         Assert.Equal("1 Disegni\Piastra.dwg|2 Disegni\Fascio.dwg", Righe(driver.GetDatatableDisegni(0)))
+        ' A column that the table lacks: the save fails and the drawings stay.
+        Assert.ThrowsAny(Of Exception)(Sub() driver.SalvaDatatableDisegni(0, Tabella({"IDDisegno", "Scala"}, {3, "1:10"})))
+        Assert.Equal("1 Disegni\Piastra.dwg|2 Disegni\Fascio.dwg", Righe(driver.GetDatatableDisegni(0)))
         Assert.Equal("Disegni\Fascio.dwg", driver.GetNomeFileDisegno(0, 2))
         Assert.Equal("-1", driver.GetNomeFileDisegno(0, 9))
 
