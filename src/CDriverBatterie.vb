@@ -540,8 +540,10 @@ Public Class CDriverBatterie
             Geometria.Certificata = rs("Certificata")
             ' fine modifica
 
+            rs.Close()
             Return Geometria
         Else
+            rs.Close()
             Return Nothing
         End If
 

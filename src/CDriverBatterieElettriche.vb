@@ -363,9 +363,11 @@ Public Class CDriverBatterieElettriche
             Geom.AICS = CType(dr("AlCS"), Integer)
 
             InizializzaGeometria = Geom
+            dr.Close()
             Exit Function
         End If
         ' Reached when no row matches the GUID.
+        dr.Close()
         InizializzaGeometria = Nothing
     End Function
 
