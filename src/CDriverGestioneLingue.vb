@@ -323,6 +323,8 @@ Public Class CDriverGestioneLingue
 
         End While
 
+        DR.Close()
+
         Return TL
     End Function
 #End Region
@@ -534,6 +536,8 @@ Public Class CDriverGestioneLingue
             DT.Rows.Add(DRW)
         End While
 
+        DR.Close()
+
         Dim NCB As New OleDb.OleDbCommandBuilder(DA)
         DA.Update(DS, Tab_Programma)
         Return NewID
@@ -584,6 +588,7 @@ Public Class CDriverGestioneLingue
         ' information.
         Dim NCB As New OleDb.OleDbCommandBuilder(DA)
         DA.Update(DS, Tab_Programma)
+        Return DT.Rows.Count > 0
     End Function
 
 #End Region
@@ -620,6 +625,7 @@ Public Class CDriverGestioneLingue
         End Select
 
         DA.ExecuteNonQuery()
+        Return True
     End Function
 
 #End Region
@@ -657,7 +663,7 @@ Public Class CDriverGestioneLingue
         Dim NCB As New OleDb.OleDbCommandBuilder(DA)
         DA.Update(DS, "Tbl_Programmi")
 
-        ' The table is created whether or not the program row was already registered.
+        ' The table is created only if the database does not have it yet.
         AggiungiTabellaTraduzioniProgramma(eSorgenteTraduzioni.eTraduzioniStandard, Tabella)
 
         ' The custom database is touched only when it is connected. The standard connection must
@@ -690,7 +696,8 @@ Public Class CDriverGestioneLingue
     End Function
 
     ''' <summary>
-    ''' Creates an empty per-program translation table. The dictionary source is ignored.
+    ''' Creates an empty per-program translation table, unless it exists already. The dictionary
+    ''' source is ignored.
     ''' </summary>
     Private Sub AggiungiTabellaTraduzioniProgramma(ByVal Tipo_Database As eSorgenteTraduzioni, ByVal tabella_programma As String)
         Dim CMD As OleDb.OleDbCommand
@@ -708,6 +715,8 @@ Public Class CDriverGestioneLingue
                 Return
 
         End Select
+
+        If UtilityDB.ControllaEsistanzaTabella(tabella_programma, CN) Then Return
 
         ' The schema here is what the rest of the class reads and writes. Traduzione holds at most
         ' 255 characters, and the status is kept in two BIT columns. The key lets SalvaTraduzione's

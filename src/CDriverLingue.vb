@@ -412,8 +412,11 @@ Public Class CDriverLingue
         rsAPPOGGIO = UtilityDB.OpenDataReader(cn, "SELECT * From Tbl_InfoLingue WHERE Nome = '" & Replace(sLingua, "'", "''") & "';")
 
         If rsAPPOGGIO.Read Then
-            Return rsAPPOGGIO("IdLingua")
+            IdLinguaDaNome = rsAPPOGGIO("IdLingua")
+            rsAPPOGGIO.Close()
+            Return IdLinguaDaNome
         End If
+        rsAPPOGGIO.Close()
         ' -1 means no language has that exact Nome.
         Return -1
     End Function
@@ -433,8 +436,11 @@ Public Class CDriverLingue
         rsAPPOGGIO = UtilityDB.OpenDataReader(cn, "SELECT * From Tbl_InfoLingue WHERE IdLingua = " & IdLingua & ";")
 
         If rsAPPOGGIO.Read Then
-            Return rsAPPOGGIO("Nome")
+            DaNomeIdLingua = rsAPPOGGIO("Nome")
+            rsAPPOGGIO.Close()
+            Return DaNomeIdLingua
         End If
+        rsAPPOGGIO.Close()
         ' Unknown ids return a synthetic name. Example: 7 gives "L7".
         Return "L" & IdLingua
     End Function
@@ -454,8 +460,11 @@ Public Class CDriverLingue
         rsAPPOGGIO = UtilityDB.OpenDataReader(cn, "SELECT * From Tbl_InfoLingue WHERE Nome = '" & Replace(sLingua, "'", "''") & "';")
 
         If rsAPPOGGIO.Read Then
-            Return rsAPPOGGIO("Icona")
+            IconaDaNomeLingua = rsAPPOGGIO("Icona")
+            rsAPPOGGIO.Close()
+            Return IconaDaNomeLingua
         End If
+        rsAPPOGGIO.Close()
         Return Nothing
     End Function
 
@@ -496,8 +505,11 @@ Public Class CDriverLingue
         rsAPPOGGIO = UtilityDB.OpenDataReader(cn, "SELECT * From Tbl_InfoLingue WHERE Nome = '" & Replace(sLingua, "'", "''") & "';")
 
         If rsAPPOGGIO.Read Then
-            Return rsAPPOGGIO("Def")
+            LinguaDefault = rsAPPOGGIO("Def")
+            rsAPPOGGIO.Close()
+            Return LinguaDefault
         End If
+        rsAPPOGGIO.Close()
         Return False
     End Function
 
@@ -804,7 +816,7 @@ Public Class CDriverLingue
     Public Sub SettaDB_Cst(path As String, Optional bServerDSN As Boolean = False, Optional isReadOnly As Boolean = False)
         If path <> Nothing Then
             mPathCst = path
-            myDatabase_Cst = CUtilityDB.ConnettiDatabase(path, "DATABASE_PASSWORD_PLACEHOLDER", bServerDSN, sqlServerParameters, "")
+            myDatabase_Cst = CUtilityDB.ConnettiDatabase(path, mPassword, bServerDSN, mSqlServerParameters, "")
         End If
     End Sub
 

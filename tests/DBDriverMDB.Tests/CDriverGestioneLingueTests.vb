@@ -41,7 +41,7 @@ Public Class CDriverGestioneLingueTests
         Dim id1 As Integer = m_Editor.AggiungiTraduzione(Sorgente.eTraduzioniStandard, "Ahu Cad")
         Dim id2 As Integer = m_Editor.AggiungiTraduzione(Sorgente.eTraduzioniStandard, "Ahu Cad")
         Assert.Equal("1 2", id1 & " " & id2)
-        m_Editor.SalvaTraduzione(Sorgente.eTraduzioniStandard, id1, 1, "Apri", "Ahu Cad")
+        Assert.True(m_Editor.SalvaTraduzione(Sorgente.eTraduzioniStandard, id1, 1, "Apri", "Ahu Cad"))
         m_Editor.SalvaTraduzione(Sorgente.eTraduzioniStandard, id2, 1, "Chiudi", "Ahu Cad")
         m_Editor.SalvaTraduzione(Sorgente.eTraduzioniStandard, id1, 2, "Open", "Ahu Cad")
         Assert.Equal("1=Apri 2=Chiudi", Testi(Sorgente.eTraduzioniStandard, 1, "Ahu Cad"))
@@ -59,7 +59,7 @@ Public Class CDriverGestioneLingueTests
         Assert.Equal(New String() {"Italiano", "English", "Deutsch"}, m_Editor.ListaLingue(Sorgente.eTraduzioniStandard).ToArray())
         Assert.Equal(3, m_Editor.GetIDLingua("Deutsch", Sorgente.eTraduzioniStandard))
 
-        m_Editor.EliminaTraduzione(Sorgente.eTraduzioniStandard, id1, "Ahu Cad")
+        Assert.True(m_Editor.EliminaTraduzione(Sorgente.eTraduzioniStandard, id1, "Ahu Cad"))
         Assert.Equal("2=Chiudi", Testi(Sorgente.eTraduzioniStandard, 1, "Ahu Cad"))
         Assert.Equal(3L, Esegui(m_Std, "SELECT COUNT(*) FROM Tbl_Ahu_Cad"))
     End Sub
@@ -81,7 +81,12 @@ Public Class CDriverGestioneLingueTests
 
     <Fact>
     Public Sub G1_ErroriEFontiMancanti()
+        ' A program registered without the customer database, then again with it, reaches it too.
+        m_Editor.DisconnettiDatabase(Sorgente.eTraduzioniCustom)
         m_Editor.AggiungiProgramma("Ahu Cad")
+        m_Editor.ConnettiDatabase(m_Cst, Sorgente.eTraduzioniCustom)
+        m_Editor.AggiungiProgramma("Ahu Cad")
+        Assert.Equal(New String() {"Ahu Cad"}, m_Editor.ListaProgrammi(Sorgente.eTraduzioniCustom).ToArray())
         ' A language already there, or a program-scoped language without an id, is refused.
         Assert.Equal(-1, m_Editor.AggiungiLingua(Sorgente.eDizionarioComune, "Italiano"))
         Assert.Equal(-1, m_Editor.AggiungiLingua(Sorgente.eTraduzioniStandard, "Deutsch", "Ahu Cad"))
