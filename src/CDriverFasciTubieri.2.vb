@@ -582,6 +582,7 @@ Partial Public Class CDriverFasciTubieri
             reader = Nothing
             Return scambiatore
         Else
+            reader.Close()
             reader = DBDriverMDB.UtilityDB.OpenDataReader(db.Connessione, "SELECT * From  Tbl_Profiles WHERE IdProfilo = " & tipo_scambiatore & " AND IdModo=-1")
             If reader.Read Then
                 Dim scambiatore As CUniList

@@ -273,8 +273,13 @@ Partial Public Class CDriverFasciTubieri
         'cerca la serie
         rst = UtilityDB.OpenDataReader(database.Connessione, "SELECT * From  Tbl_Series WHERE IdTipoScambiatore=" & tipo_scambiatore & " AND IdSerie=" & id_serie)
         If rst.Read Then
-            Return CStr(rst("SerieGUID"))
+            GetSerieGUID = CStr(rst("SerieGUID"))
+            rst.Close()
+            rst = Nothing
+            Return GetSerieGUID
         Else
+            rst.Close()
+            rst = Nothing
             Return ""
         End If
 
@@ -327,8 +332,13 @@ Partial Public Class CDriverFasciTubieri
         rst = UtilityDB.OpenDataReader(database.Connessione, "SELECT * From  Tbl_TEMA_Designation WHERE ElementType=" & tipo_elemento & " AND Letter_Type='" & Replace(letter, "'", "''") & "'")
         If rst.Read Then
             ' Only the first row with this element type and letter is used.
-            Return CStr(rst("Filename"))
+            GetTEMAElement_Filename = CStr(rst("Filename"))
+            rst.Close()
+            rst = Nothing
+            Return GetTEMAElement_Filename
         Else
+            rst.Close()
+            rst = Nothing
             Return ""
         End If
 

@@ -122,6 +122,10 @@ Public Class CDriverFasciTubieriElettrici
 
         End If
 
+        'elimina l'oggetto recordset
+        rst.Close()
+        rst = Nothing
+
         Return Geom
 
     End Function

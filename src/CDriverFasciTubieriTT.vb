@@ -736,7 +736,10 @@ Public Class CDriverFasciTubieriTT
 		Dim Rs As OleDbDataReader = UtilityDB.OpenDataReader(DB.Connessione, "SELECT * From Tbl_ConnectionsPressure WHERE Pressione='" & Replace(pressione, "'", "''") & "'")
 
 		If Rs.Read() Then
-			Return Rs("IdPressione")
+			GetIDPressione = Rs("IdPressione")
+			Rs.Close()
+			Rs = Nothing
+			Return GetIDPressione
 		Else
 			Rs.Close()
 			Rs = Nothing
@@ -760,7 +763,10 @@ Public Class CDriverFasciTubieriTT
 		Dim Rs As OleDbDataReader = UtilityDB.OpenDataReader(DB.Connessione, "SELECT * From Tbl_ConnectionsPressure WHERE IdPressione=" & pressione_id & "")
 
 		If Rs.Read() Then
-			Return Rs("Pressione")
+			GetPressioneByID = Rs("Pressione")
+			Rs.Close()
+			Rs = Nothing
+			Return GetPressioneByID
 		Else
 			Rs.Close()
 			Rs = Nothing
@@ -1351,8 +1357,12 @@ Public Class CDriverFasciTubieriTT
 			' filtered on it.
 			Scamb.GUID = GUID_scambiatore
 
+			Rs.Close()
+			Rs = Nothing
 			Return Scamb
 		Else
+			Rs.Close()
+			Rs = Nothing
 			Return Nothing
 		End If
 	End Function
@@ -1414,8 +1424,12 @@ Public Class CDriverFasciTubieriTT
 
 			Scamb.GUID = GUID_scambiatore
 
+			Rs.Close()
+			Rs = Nothing
 			Return Scamb
 		Else
+			Rs.Close()
+			Rs = Nothing
 			Return Nothing
 		End If
 	End Function
@@ -1477,8 +1491,12 @@ Public Class CDriverFasciTubieriTT
 
             Scamb.GUID = GUID_scambiatore
 
+            Rs.Close()
+            Rs = Nothing
             Return Scamb
 		Else
+			Rs.Close()
+			Rs = Nothing
 			Return Nothing
 		End If
 	End Function
@@ -1539,8 +1557,12 @@ Public Class CDriverFasciTubieriTT
 
             Scamb.GUID = GUID_scambiatore
 
+            Rs.Close()
+            Rs = Nothing
             Return Scamb
 		Else
+			Rs.Close()
+			Rs = Nothing
 			Return Nothing
 		End If
 	End Function
@@ -1601,8 +1623,12 @@ Public Class CDriverFasciTubieriTT
 
             Scamb.GUID = GUID_scambiatore
 
+            Rs.Close()
+            Rs = Nothing
             Return Scamb
 		Else
+			Rs.Close()
+			Rs = Nothing
 			Return Nothing
 		End If
 	End Function
@@ -1663,8 +1689,12 @@ Public Class CDriverFasciTubieriTT
 
             Scamb.GUID = GUID_scambiatore
 
+            Rs.Close()
+            Rs = Nothing
             Return Scamb
 		Else
+			Rs.Close()
+			Rs = Nothing
 			Return Nothing
 		End If
 	End Function
@@ -1725,8 +1755,12 @@ Public Class CDriverFasciTubieriTT
 
             Scamb.GUID = GUID_scambiatore
 
+            Rs.Close()
+            Rs = Nothing
             Return Scamb
 		Else
+			Rs.Close()
+			Rs = Nothing
 			Return Nothing
 		End If
 	End Function
@@ -2339,8 +2373,13 @@ Public Class CDriverFasciTubieriTT
         ' it returns Nothing.
         Dim Rs As OleDbDataReader = UtilityDB.OpenDataReader(DB.Connessione, "SELECT * From  Tbl_Series WHERE IdTipoScambiatore=" & tipo_scambiatore & " AND IdSerie=" & id_serie)
         If Rs.Read() Then
-            Return Rs("SerieGUID")
+            GetSerieGUID = Rs("SerieGUID")
+            Rs.Close()
+            Rs = Nothing
+            Return GetSerieGUID
         Else
+            Rs.Close()
+            Rs = Nothing
             Return ""
         End If
     End Function
