@@ -45,7 +45,9 @@ Partial Public Class CDriverTubi
         If mDB IsNot Nothing AndAlso mDB.Connessione IsNot Nothing Then
             Dim mRS As OleDbDataReader = ApriDataReader(mDB.Connessione, "SELECT * FROM Tbl_Applications_Comp WHERE GUIDTube=? AND IdApplicazione=" & id_app & " AND IdModalita=" & id_modo, tube_guid)
             If mRS.Read Then
-                Return mRS.Item("MultiCalc")
+                CaricaMultiCalcState = mRS.Item("MultiCalc")
+                mRS.Close()
+                Return CaricaMultiCalcState
             Else
                 mRS.Close()
                 mRS = Nothing
@@ -111,7 +113,10 @@ Partial Public Class CDriverTubi
                 Else
                     mTuboFile = Nothing
                 End If
-                If mTuboFile IsNot Nothing Then Return mTuboFile
+                If mTuboFile IsNot Nothing Then
+                    mRS.Close()
+                    Return mTuboFile
+                End If
             End While
             mRS.Close()
             mRS = Nothing
@@ -134,6 +139,7 @@ Partial Public Class CDriverTubi
             While mRS.Read
                 mList.Add(mRS.Item("IdIndiceCalcolo"))
             End While
+            mRS.Close()
             Return mList
         End If
 
@@ -325,8 +331,8 @@ Partial Public Class CDriverTubi
     End Function
 
     ''' <summary>
-    ''' The first phase keeps indexes whose Modalita contains "&lt;id_modo&gt;;". The second phase
-    ''' ignores id_modo and keeps indexes enabled for phase 2.
+    ''' The first phase keeps indexes whose Modalita lists id_modo as a whole "&lt;id_modo&gt;;"
+    ''' entry. The second phase ignores id_modo and keeps indexes enabled for phase 2.
     ''' </summary>
     Public Function CaricaConfigurazioniTuboCalcolo(ByVal index_db As Integer, ByVal id_app As Integer, ByVal id_modo As Integer, Optional ByVal per_secondafase As Boolean = False) As CUniList Implements IDriverTubi.CaricaConfigurazioniTuboCalcolo
         Dim mRs As OleDbDataReader
@@ -345,7 +351,7 @@ Partial Public Class CDriverTubi
 
         While mRs.Read
             If per_secondafase = False Then
-                If InStr(mRs.Item("Modalita"), id_modo & ";") > 0 Then
+                If InStr(";" & mRs.Item("Modalita"), ";" & id_modo & ";") > 0 Then
                     mCxList.AddItem(IIf(mRs.Item("IdTraduzione") > 0, mRs.Item("IdTraduzione"), mRs.Item("Descrizione")), mRs.Item("IndiceCalcolo"), mRs.Item("IndiceCalcolo"))
                 End If
             Else
@@ -372,7 +378,9 @@ Partial Public Class CDriverTubi
 
         mRs = UtilityDB.OpenDataReader(mDB.Connessione, "SELECT * From  Tbl_Applicazioni_Modalita WHERE IdApplicazione = " & id_app & " AND IdModalita=" & id_modo & " AND Abilitato<>0")
         If mRs.Read Then
-            Return mRs.Item("Tipo")
+            Applicazione_Modalita_Richiede2Fase = mRs.Item("Tipo")
+            mRs.Close()
+            Return Applicazione_Modalita_Richiede2Fase
         Else
             mRs.Close()
             mRs = Nothing
@@ -391,7 +399,9 @@ Partial Public Class CDriverTubi
 
         mRs = UtilityDB.OpenDataReader(mDB.Connessione, "SELECT * From  Tbl_IndiciCalcolo WHERE IdApplicazione = " & id_app & " AND IndiceCalcolo=" & id_indicecalcolo & " AND Abilitato<>0")
         If mRs.Read Then
-            Return mRs.Item("Tipo")
+            IndiceCalcolo_Richiede2Fase = mRs.Item("Tipo")
+            mRs.Close()
+            Return IndiceCalcolo_Richiede2Fase
         Else
             mRs.Close()
             mRs = Nothing

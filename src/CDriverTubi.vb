@@ -42,20 +42,20 @@ Partial Public Class CDriverTubi
         While mRs.Read
             Select Case id_app
                 Case CategorieApplicazione.Shell
-                    ' This is a plain substring search for "<id_modo>;". With SHELL = "3;12;",
-                    ' id_modo 3 and 12 match, and so does 2, because "2;" occurs inside "12;".
+                    ' This searches ";<id_modo>;" in ";" & SHELL, so only whole entries match.
+                    ' With SHELL = "3;12;", id_modo 3 and 12 match and 2 does not.
                     ' id_modo = -1 keeps every enabled row.
-                    If InStr(mRs.Item("SHELL"), id_modo & ";") > 0 Or id_modo = -1 Then
+                    If InStr(";" & mRs.Item("SHELL"), ";" & id_modo & ";") > 0 Or id_modo = -1 Then
                         mCxList.AddItem(mRs.Item("Descrizione"), mRs.Item("IdTraduzione"), mRs.Item("IdTipologia"))
                     End If
                 Case CategorieApplicazione.Tutte, CategorieApplicazione.Nessuna
                     mCxList.AddItem(mRs.Item("Descrizione"), mRs.Item("IdTraduzione"), mRs.Item("IdTipologia"))
                 Case CategorieApplicazione.Coassiali
-                    If InStr(mRs.Item("COAX"), id_modo & ";") > 0 Or id_modo = -1 Then
+                    If InStr(";" & mRs.Item("COAX"), ";" & id_modo & ";") > 0 Or id_modo = -1 Then
                         mCxList.AddItem(mRs.Item("Descrizione"), mRs.Item("IdTraduzione"), mRs.Item("IdTipologia"))
                     End If
                 Case CategorieApplicazione.TubeInTube
-                    If InStr(mRs.Item("TTnew"), id_modo & ";") > 0 Or id_modo = -1 Then
+                    If InStr(";" & mRs.Item("TTnew"), ";" & id_modo & ";") > 0 Or id_modo = -1 Then
                         mCxList.AddItem(mRs.Item("Descrizione"), mRs.Item("IdTraduzione"), mRs.Item("IdTipologia"))
                     End If
                 Case CategorieApplicazione.Batterie
@@ -84,17 +84,17 @@ Partial Public Class CDriverTubi
         While mRs.Read
             Select Case id_app
                 Case CategorieApplicazione.Shell
-                    If InStr(mRs.Item("SHELL"), id_modo & ";") > 0 Or id_modo = -1 Then
+                    If InStr(";" & mRs.Item("SHELL"), ";" & id_modo & ";") > 0 Or id_modo = -1 Then
                         mCxList.AddItem(mRs.Item("Descrizione"), mRs.Item("IdTraduzione"), mRs.Item("IDSottotipologia"))
                     End If
                 Case CategorieApplicazione.Tutte, CategorieApplicazione.Nessuna
                     mCxList.AddItem(mRs.Item("Descrizione"), mRs.Item("IdTraduzione"), mRs.Item("IDSottotipologia"))
                 Case CategorieApplicazione.Coassiali
-                    If InStr(mRs.Item("COAX"), id_modo & ";") > 0 Or id_modo = -1 Then
+                    If InStr(";" & mRs.Item("COAX"), ";" & id_modo & ";") > 0 Or id_modo = -1 Then
                         mCxList.AddItem(mRs.Item("Descrizione"), mRs.Item("IdTraduzione"), mRs.Item("IDSottotipologia"))
                     End If
                 Case CategorieApplicazione.TubeInTube
-                    If InStr(mRs.Item("TTnew"), id_modo & ";") > 0 Or id_modo = -1 Then
+                    If InStr(";" & mRs.Item("TTnew"), ";" & id_modo & ";") > 0 Or id_modo = -1 Then
                         mCxList.AddItem(mRs.Item("Descrizione"), mRs.Item("IdTraduzione"), mRs.Item("IDSottotipologia"))
                     End If
                 Case CategorieApplicazione.Batterie
@@ -250,8 +250,8 @@ Partial Public Class CDriverTubi
 
     ''' <summary>
     ''' This builds a CTubo from the row with TubeUID = GUID, or returns Nothing when the database,
-    ''' the table or the row is missing. Only nRigati, Alettati and Grooved fill geometric fields;
-    ''' other types get only the common fields. Materials are read from the material database
+    ''' the table or the row is missing. Only nRigati, Porosi, Alettati and Grooved fill their own
+    ''' fields; other types get only the common fields. Materials are read from the material database
     ''' index_db_mat, not from index_db.
     ''' </summary>
     Public Function InizializzaTubo(ByVal index_db As Integer, ByVal index_db_mat As Integer, ByVal GUID As String, ByVal id_sottotipologia As Integer) As Object Implements IDriverTubi.InizializzaTubo
@@ -323,6 +323,14 @@ Partial Public Class CDriverTubi
                         End If
                         .Code = "" & mRs.Item("Code")
                         .SurfaceFactor = "0" & mRs.Item("SurfaceFactor")
+
+                    Case ETipoTubo.Porosi
+                        .DiametroInterno.ValD("mm") = "0" & mRs.Item("DiametroInt")
+                        .DiametroEsterno.ValD("mm") = "0" & mRs.Item("DiametroEst")
+                        .MaterialeTubo = m_LoaderMateriali.InizializzaMateriale(index_db_mat, "" & mRs.Item("MaterialUID"))
+                        .SpessoreStrutturaPorosa.ValD("mm") = "0" & mRs.Item("SpessoreStrutturaPorosa")
+                        .RaggioEffettivo.ValD("mm") = "0" & mRs.Item("RaggioEffettivo")
+                        .IdTipoPorosity = "0" & mRs.Item("IdPorosity")
 
                     Case ETipoTubo.Alettati
                         .DiametroEsternoZonaPiana.ValD("mm") = "0" & mRs.Item("DEstZonaPiana")
@@ -479,8 +487,6 @@ Partial Public Class CDriverTubi
                     mRow.Item("Code") = .Code
                     mRow.Item("SurfaceFactor") = myTubo.SurfaceFactor
 
-                ' InizializzaTubo has no Porosi branch, so these fields are stored here but not
-                ' read back there.
                 Case ETipoTubo.Porosi
                     mRow.Item("DiametroInt") = myTubo.DiametroInterno.ValD("mm")
                     mRow.Item("DiametroEst") = .DiametroEsterno.ValD("mm")
@@ -658,6 +664,7 @@ Partial Public Class CDriverTubi
         If mRS.Read Then
             mTipo = mRS.Item("Tipo").ToString
         Else
+            mRS.Close()
             Return ""
         End If
         mRS.Close()
@@ -684,7 +691,9 @@ Partial Public Class CDriverTubi
         mRS = UtilityDB.OpenDataReader(mDB.Connessione, "SELECT * From Tbl_Sottotipologie WHERE IDSottotipologia=" & id_sottotipologia & ";")
 
         If mRS.Read Then
-            Return mRS.Item("SensibileSpessori")
+            TipologiaSpessori = mRS.Item("SensibileSpessori")
+            mRS.Close()
+            Return TipologiaSpessori
         Else
             mRS.Close()
             mRS = Nothing

@@ -58,6 +58,8 @@ Public Class CDriverTubiTests
         DueDatabase()
         Dim d As New CDriverTubi
         Assert.Equal("Lisci=100/1", Voci(d.CaricaTipologieTubi(0, CategorieApplicazione.Shell, 12)))
+        ' Mode 2 is not listed in "3;12;": only whole entries match.
+        Assert.Equal({0, 0}, {d.CaricaTipologieTubi(0, CategorieApplicazione.Shell, 2).Count, d.CaricaSottoTipologieTubi(0, 1, CategorieApplicazione.Shell, 2).Count})
         Assert.Equal("Lisci=100/1|Speciali=200/2", Voci(d.CaricaTipologieTubi(0, CategorieApplicazione.Shell, -1)))
         Assert.Equal("Lisci=100/1", Voci(d.CaricaTipologieTubi(0, CategorieApplicazione.Coassiali, 1)))
         Assert.Equal("Speciali=200/2", Voci(d.CaricaTipologieTubi(0, CategorieApplicazione.TubeInTube, 2)))
@@ -111,7 +113,7 @@ Public Class CDriverTubiTests
         Assert.Equal("L1-1", d.SalvaTubo(-1, t, 1))
         Assert.Equal("Liscio 15|S2|CU||C15", Esegui(files(1), "SELECT Descrizione || '|' || SpessoreUID || '|' || Material1UID || '|' || Material2UID || '|' || Code FROM Tbl_TubiLisci WHERE TubeUID = 'L1-1'"))
 
-        ' New tubes of the other kinds: grooved, finned, porous (whose own fields are written only).
+        ' New tubes of the other kinds: grooved, finned, porous.
         Dim g As New CTubo With {.Tipo = ETipoTubo.Grooved, .Descrizione = "Rigato", .SurfaceFactor = 1.8, .GroovesNumber = 60, .ApexAngle = 40, .MaterialeInterno = rame}
         g.DiametroEsterno.ValD("mm") = 9.52
         g.SpessoreInterno.ValD("mm") = 0.3
@@ -128,7 +130,8 @@ Public Class CDriverTubiTests
         Assert.Equal("Alettati|2|Alettato|16,5|750|0,9|Rame", String.Join("|", a.Tipo, a.IdTipologia, a.Descrizione, a.DiametroEsternoSottoAletta.ValD("mm"), a.NAletteMetro, a.GlobalFactor, a.MaterialeTubo.Descrizione))
         Assert.Equal({"16,5", "CU", "CU"}, {d.GetDiametroEsterno(0, guid(1), 3).ToString, d.GetMaterialeDefautTubo(0, guid(1), 3), d.GetMaterialeDefautTubo(0, guid(0), 2)})
         p = d.InizializzaTubo(-1, 0, guid(2), 4)
-        Assert.Equal("Porosi|Poroso|0", String.Join("|", p.Tipo, p.Descrizione, p.DiametroEsterno.ValD("mm")))
+        Assert.Equal("Porosi|Poroso|16|2|Rame", String.Join("|", p.Tipo, p.Descrizione, p.DiametroEsterno.ValD("mm"), p.IdTipoPorosity, p.MaterialeTubo?.Descrizione))
+        d.SalvaTubo(-1, p, 4)
         Assert.Equal("1|16.0|CU|2", Esegui(files(1), "SELECT IdTuboLiscio || '|' || DiametroEst || '|' || MaterialUID || '|' || IdPorosity FROM Tbl_TubiSpeciali"))
 
         d.EliminaTubo(-1, t, 1)
@@ -264,6 +267,7 @@ Public Class CDriverTubiTests
         Assert.Equal({"0", "5"}, {par(0).Obj, par(1).Obj})
         Assert.Equal("Standard=1/1|400=4/4", Voci(d.CaricaConfigurazioniTuboCalcolo(0, 2, 3)))
         Assert.Equal("Standard=1/1", Voci(d.CaricaConfigurazioniTuboCalcolo(0, 2, 12)))
+        Assert.Equal(0, d.CaricaConfigurazioniTuboCalcolo(0, 2, 2).Count)
         Assert.Equal("400=4/4", Voci(d.CaricaConfigurazioniTuboCalcolo(0, 2, 12, True)))
         Assert.Equal({True, False, False}, {d.Applicazione_Modalita_Richiede2Fase(0, 2, 3), d.Applicazione_Modalita_Richiede2Fase(0, 2, 12), d.Applicazione_Modalita_Richiede2Fase(0, 2, 7)})
         Assert.Equal({True, False}, {d.IndiceCalcolo_Richiede2Fase(0, 2, 4), d.IndiceCalcolo_Richiede2Fase(0, 2, 5)})
