@@ -206,7 +206,7 @@ Partial Public Class CDriverFluidi
         Adapter.Fill(ds, sTabella)
         Tbl = ds.Tables(sTabella)
         ' Insert-or-update: a missing record is created with a new GUID and the given Tipologia
-        ' and ID as its key.
+        ' and ID as its key, active and with structure 0, so the list and the load can read it.
         If Tbl.Rows.Count > 0 Then
             Row = Tbl.Rows(0)
         Else
@@ -214,6 +214,8 @@ Partial Public Class CDriverFluidi
             Row("GUIDFluido") = UtilityDB.CreateGUID()
             Row("Tipologia") = idTipoFluido
             Row("ID") = IdFluido
+            Row("TipoStruttura") = 0
+            Row("Attivo") = -1
             Tbl.Rows.Add(Row)
         End If
 

@@ -19,6 +19,7 @@ Partial Public Class CDriverFluidi
     Public Function EsisteFluido(ByVal Filename As String) As Boolean Implements Common.IDriverFluidi.EsisteFluido
         Dim Db As CDatabaseMDB
         Dim sSQL As String
+        Dim dr As OleDb.OleDbDataReader
 
         Db = TrovaDB(c_CategoriaDB, IndexDB, "")
 
@@ -29,15 +30,23 @@ Partial Public Class CDriverFluidi
         ' swapped for .FGSM, Fluids by the exact name, then Fluids with .FLD swapped for .MIX. The
         ' first match wins. Single quotes are doubled so the name stays inside the SQL literal.
         sSQL = "SELECT * FROM Tbl_NewFluidi_Sfluids WHERE FileName LIKE '" & Replace(Filename, "'", "''") & "'"
-        If UtilityDB.OpenDataReader(Db.Connessione, sSQL).Read Then Return True
+        dr = UtilityDB.OpenDataReader(Db.Connessione, sSQL)
+        If dr.Read Then dr.Close() : Return True
+        dr.Close()
         ' The extension swap ignores case. A name without .FLD repeats the previous query
         ' unchanged.
         sSQL = "SELECT * FROM Tbl_NewFluidi_Sfluids WHERE FileName LIKE '" & Replace(Replace(Filename, ".FLD", ".FGSM", , , CompareMethod.Text), "'", "''") & "'"
-        If UtilityDB.OpenDataReader(Db.Connessione, sSQL).Read Then Return True
+        dr = UtilityDB.OpenDataReader(Db.Connessione, sSQL)
+        If dr.Read Then dr.Close() : Return True
+        dr.Close()
         sSQL = "SELECT * FROM Tbl_NewFluidi_Fluids WHERE FileName LIKE '" & Replace(Filename, "'", "''") & "'"
-        If UtilityDB.OpenDataReader(Db.Connessione, sSQL).Read Then Return True
+        dr = UtilityDB.OpenDataReader(Db.Connessione, sSQL)
+        If dr.Read Then dr.Close() : Return True
+        dr.Close()
         sSQL = "SELECT * FROM Tbl_NewFluidi_Fluids WHERE FileName LIKE '" & Replace(Replace(Filename, ".FLD", ".MIX", , , CompareMethod.Text), "'", "''") & "'"
-        If UtilityDB.OpenDataReader(Db.Connessione, sSQL).Read Then Return True
+        dr = UtilityDB.OpenDataReader(Db.Connessione, sSQL)
+        If dr.Read Then dr.Close() : Return True
+        dr.Close()
 
         Return False
     End Function

@@ -87,6 +87,7 @@ Partial Public Class CDriverFluidi
             Else
                 MaxID = readerMaxID("M")
             End If
+            readerMaxID.Close()
             MaxID = MaxID + 1
 
 
@@ -589,6 +590,7 @@ Partial Public Class CDriverFluidi
             Else
                 MaxID = readerMaxID("M")
             End If
+            readerMaxID.Close()
             MaxID = MaxID + 1
 
             ' This replace is case-sensitive, so only an upper-case ".FGSM" becomes ".MXG". For

@@ -38,7 +38,7 @@ Partial Public Class CDriverFluidi
             ' containing apostrophes.
             Rs = UtilityDB.OpenDataReader(FF.Connessione, "SELECT * From Tbl_NewFluidi_SFluids WHERE FileName='" & Replace(m_NomeFile, "'", "''") & "'")
 
-            Rs.Read()
+            If Not Rs.Read() Then Rs.Close() : Return False
 
             m_IdFluido = Rs("ID")
             m_IdDescrizione = Rs("DescriptionID")
@@ -65,6 +65,7 @@ Partial Public Class CDriverFluidi
             If m_TipoDati = TipoStruttura.MiscelaClassica Then
                 CaricaFileClassicMix()
             End If
+            Rs.Close()
             Rs = Nothing
             Return True
 
@@ -617,6 +618,7 @@ Partial Public Class CDriverFluidi
             Else
                 IdNewFld = Rs("M")
             End If
+            Rs.Close()
             IdNewFld = IdNewFld + 1
 
             If m_TipoDati = CDriverFluidi.CMiscLiq.TipoStruttura.MiscelaClassica Then

@@ -31,7 +31,7 @@ Partial Public Class CDriverFluidi
             ' Doubling single quotes lets file names that contain an apostrophe still match the
             ' literal in the query.
             dtrFluidi = UtilityDB.OpenDataReader(DB.Connessione, "SELECT * From Tbl_NewFluidi_SFluids WHERE FileName='" & Replace(m_NomeFile, "'", "''") & "'")
-            dtrFluidi.Read()
+            If Not dtrFluidi.Read() Then dtrFluidi.Close() : Return False
             m_IdFluido = dtrFluidi("ID")
             m_IdDescrizione = dtrFluidi("DescriptionID")
             m_Descrizione = GetFileBaseName(m_NomeFile, False)
@@ -47,6 +47,7 @@ Partial Public Class CDriverFluidi
             ' in Support. PerPunti and PerCoefficienti load no component list.
             If m_TipoDati = TipoStruttura.DerivatoProp8 Or m_TipoDati = 0 Then CaricaFileTemporaneoMix()
             If m_TipoDati = TipoStruttura.MiscelaClassica Then CaricaFileClassicMix()
+            dtrFluidi.Close()
             dtrFluidi = Nothing
             Return True
         End Function
@@ -510,6 +511,7 @@ Partial Public Class CDriverFluidi
             Else
                 id = dtrT("M")
             End If
+            dtrT.Close()
             id += 1
 
             daFluidi = New OleDb.OleDbDataAdapter("SELECT * From Tbl_NewFluidi_Fluids WHERE FileName=?", DB.Connessione)
@@ -572,6 +574,7 @@ Partial Public Class CDriverFluidi
             Else
                 Carica = False
             End If
+            dtrFluidi.Close()
         End Function
 
 #End Region

@@ -34,8 +34,9 @@ Partial Public Class CDriverFluidi
                 t_sum = t_sum + m_ListaPercentuali(t_i)
             Next
 
-            ' The sum is compared with 1 exactly, with no tolerance.
-            If t_sum = 1 Then VerificaCoerenzaDati = True
+            ' The sum is rounded to 6 decimals before it is compared with 1, so a rounding
+            ' error such as 0.7 + 0.2 + 0.1 = 0.9999999999999999 still counts as 1.
+            If Round(t_sum, 6) = 1 Then VerificaCoerenzaDati = True
 ErrExit:
         End Function
 

@@ -134,6 +134,11 @@ Public Class CDriverFluidiTests
         Assert.Equal(100000.0, host.Get_PressMax_PROP8("IGNOTO.FLD"))
         Assert.Equal("R134A OIL ISO VG22", driver.PulisciNomeFluido("R134A.FLD") & " " & driver.PulisciNomeFluido("OIL ISO VG22.FLSP"))
 
+        ' A fluid saved by the driver is listed and built.
+        driver.SalvaFluidoSecondario(CDriverFluidi.TipoFluidoConst.LiquidoPuro_Secondario, 5, 105, "NUOVO.FLSP", 5)
+        Assert.Equal(3, driver.ListaFluidi2Id(Tipi.TipoFluidoConst.SubCritico_Freon, nomi, ids))
+        Assert.Equal("NUOVO.FLSP", driver.InizializzaFluidoSecondario(Tipi.TipoFluidoConst.SubCritico_Freon, 0, 5).FluidName)
+
         ' A database that is not registered.
         Dim altro As New CDriverFluidi(radice, False, 3)
         Assert.Null(altro.TabellaFluidi(False))

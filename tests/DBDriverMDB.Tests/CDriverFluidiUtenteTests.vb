@@ -147,17 +147,19 @@ Public Class CDriverFluidiUtenteTests
         Assert.Equal(".gitkeep .gitkeep", Elenco("sfluids") & " " & Elenco("mixtures"))
         Assert.Equal("NEUTRO.FLSP NEUTRO_P8.FGSP NEUTRO_P8.FLSP Neutro_MIX.FGSP Neutro_MIX.FLSP", Elenco("Support").Replace("FLUIDTEMPMIX.TMP ", ""))
 
-        ' Shares that do not make 100, a component file that is missing, a database that is not registered.
+        ' Shares that do not make 100, a component file that is missing, a mixture that is not there, a database that is not registered.
         Componenti(gas, "R32.FLD", 60, "R125.FLD", 30)
         Componenti(glicole, "R32.FLD", 50, "R404A.FLD", 50)
         Assert.False(gas.VerificaCoerenzaDati())
         Assert.False(glicole.VerificaCoerenzaDati())
+        Assert.False(New CDriverFluidi.CMiscelaGas(0) With {.NomeFile = "NESSUNO.FGSM"}.Carica())
+        Assert.False(New CDriverFluidi.CMiscLiq(0) With {.NomeFile = "NESSUNO.FLSM"}.Carica())
         Assert.False(New CDriverFluidi.CMiscLiq(3) With {.NomeFile = "X.FLSM"}.Salva())
     End Sub
 
     <Fact>
     Public Sub F6_SalvaCaricaEliminaIRefrigeranti()
-        For Each nome In {"fluids/R32.FLD", "fluids/R125.FLD"}
+        For Each nome In {"fluids/R32.FLD", "fluids/R125.FLD", "fluids/R1234YF.FLD"}
             File.WriteAllText(Path.Combine(m_Radice, nome), "")
         Next
         Dim r600 As New CDriverFluidi.CRefrig(0) With {.NomeFile = "R600A.FLD", .Descrizione = "R600A", .IdDescrizione = 5, .FluidoFast = True}
@@ -187,7 +189,9 @@ Public Class CDriverFluidiUtenteTests
         Assert.Equal(".gitkeep", Elenco("mixtures"))
         Assert.False(File.Exists(Path.Combine(m_Radice, "Support", "R999.MIX")))
 
-        ' Fractions that do not make 1, a refrigerant that is not there, a database that is not registered.
+        ' Fractions that make 1 only up to rounding; fractions that do not make 1, a refrigerant that is not there, a database that is not registered.
+        Componenti(r999, "R32.FLD", 0.7, "R125.FLD", 0.2, "R1234YF.FLD", 0.1)
+        Assert.True(r999.VerificaCoerenzaDati())
         Componenti(r999, "R32.FLD", 0.5, "R125.FLD", 0.4)
         Assert.False(r999.VerificaCoerenzaDati())
         Assert.False(r600.Carica())
