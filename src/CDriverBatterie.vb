@@ -24,7 +24,7 @@ Public Class CDriverBatterie
     ''' Selects which group of databases TrovaDB searches. It is also the first part of every
     ''' key in the in-memory table cache.
     ''' </summary>
-    Friend c_CategoriaDB As CategorieDiDatabase = CategorieDiDatabase.DB_MDB
+    Friend c_CategoriaDB As CategorieDiDatabase = CategorieDiDatabase.Batterie
 
     ''' <summary>
     ''' Cache of whole tables, keyed "&lt;category&gt;_&lt;index_db&gt;_&lt;table name&gt;".

@@ -28,7 +28,7 @@ Public Class CDriverBatterieElettriche
     ''' Categoria Database delle batterie elettriche
     ''' </summary>
 
-    Const c_CategoriaDB As Common.Tipi.CategorieDiDatabase = 22
+    Const c_CategoriaDB As Common.Tipi.CategorieDiDatabase = Common.Tipi.CategorieDiDatabase.BatterieElettriche
 
     ''' <summary>
     ''' COM clients create the class through this public constructor with no parameters, so it must

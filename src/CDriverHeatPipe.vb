@@ -122,6 +122,6 @@ Public Class CDriverHeatPipe
     Public Sub New()
         MyBase.New()
         ' TrovaDB in every method here finds the database by this category.
-        Me.c_CategoriaDB = Tipi.CategorieDiDatabase.CatDB_Heatpipe
+        Me.c_CategoriaDB = Tipi.CategorieDiDatabase.HeatPipe
     End Sub
 End Class
