@@ -562,7 +562,7 @@ Public Class CDriverBatterie
         If mDB.Connessione Is Nothing Then Return Nothing
 
 
-        Dim dr As New CDriverMateriali()
+        Dim driverMateriali As New CDriverMateriali()
         rs = UtilityDB.OpenDataReader(mDB.Connessione, "SELECT * From Tbl_Collettori WHERE (GUIDCollettore ='" & Replace(Guid, "'", "''") & "');")
         ' ++++++++++++++++++++++++++ATTENZIONE ++++++++++++++++++++++++++++++++
         If rs.Read Then
@@ -571,7 +571,7 @@ Public Class CDriverBatterie
             coll.SpessoreCollettore.ValD("mm") = rs("Spessore")
             coll.NomeCollettore = rs("Descrizione").ToString
 
-            coll.MaterialeCollettore = dr.InizializzaMateriale(index_DB, CStr(rs("GUIDMateriale")))
+            coll.MaterialeCollettore = driverMateriali.InizializzaMateriale(index_DB, CStr(rs("GUIDMateriale")))
             coll.GUID = Guid
             rs.Close()
             rs = Nothing
@@ -592,7 +592,7 @@ Public Class CDriverBatterie
         If dt Is Nothing OrElse dt.Rows.Count = 0 Then
             Return Nothing
         End If
-        Dim dr As New CDriverMateriali()
+        Dim driverMateriali As New CDriverMateriali()
         Dim row As DataRow = dt.Rows(0)
 
 
@@ -601,7 +601,7 @@ Public Class CDriverBatterie
         coll.SpessoreCollettore.ValD("mm") = row("Spessore")
         coll.NomeCollettore = row("Descrizione").ToString
 
-        coll.MaterialeCollettore = dr.InizializzaMateriale_By_DT(dtMat)
+        coll.MaterialeCollettore = driverMateriali.InizializzaMateriale_By_DT(dtMat)
         coll.GUID = CStr(row("GUIDCollettore"))
 
         Return coll
@@ -1172,12 +1172,12 @@ Public Class CDriverBatterie
         For i = 0 To lista.Count - 1
             Dim mDB As CDatabaseMDB = TrovaDB(c_CategoriaDB, lista(i), "")
             If Not mDB Is Nothing AndAlso Not mDB.Connessione Is Nothing Then
-                Dim al As DataTable = UtilityDB.GetTablesList(mDB.Connessione, False)
-                If Not al Is Nothing Then
-                    For k = 0 To al.Rows.Count - 1
+                Dim elencoTabelle As DataTable = UtilityDB.GetTablesList(mDB.Connessione, False)
+                If Not elencoTabelle Is Nothing Then
+                    For k = 0 To elencoTabelle.Rows.Count - 1
                         ' Hashtable.Add throws on a duplicate key, so the same index appearing
                         ' twice in the list stops the reload.
-                        tabelle_DriverBatterie.Add(c_CategoriaDB & "_" & lista(i) & "_" & al.Rows(k)("TABLE_NAME"), UtilityDB.GetFilledTable("SELECT * From " & al.Rows(k)("TABLE_NAME"), mDB.Connessione))
+                        tabelle_DriverBatterie.Add(c_CategoriaDB & "_" & lista(i) & "_" & elencoTabelle.Rows(k)("TABLE_NAME"), UtilityDB.GetFilledTable("SELECT * From " & elencoTabelle.Rows(k)("TABLE_NAME"), mDB.Connessione))
                     Next
                 End If
             End If
