@@ -20,7 +20,7 @@ Public Class CDriverMateriali
     Private mbUsa_Tbl_Coeff_CondTermica() As Boolean
 
 #Region "Costanti comuni a tutte le classi"
-    Const c_CategoriaDB As Common.Tipi.CategorieDiDatabase = Common.Tipi.CategorieDiDatabase.DB_Materiali
+    Const c_CategoriaDB As Common.Tipi.CategorieDiDatabase = Common.Tipi.CategorieDiDatabase.Materiali
 #End Region
 
     Public Sub New()

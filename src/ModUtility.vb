@@ -5,7 +5,7 @@ Imports System.Text
 
 Module ModUtility
 
-    Friend c_CategoriaDB As Common.Tipi.CategorieDiDatabase = Common.Tipi.CategorieDiDatabase.LISTE_RIFERIMENTO_INTERNO
+    Friend c_CategoriaDB As Common.Tipi.CategorieDiDatabase = Common.Tipi.CategorieDiDatabase.Fluidi
 
 
     Public mUniM As New Common.CGestioneMisure
@@ -144,7 +144,7 @@ label_exit_for:
 
         drd = UtilityDB.OpenDataReader(dbCtrl.Connessione, strSql)
         If drd.Read = True Then
-            IsFluidoRefProp = (drd("TipoStruttura") = 3)
+            IsFluidoRefProp = (drd("TipoStruttura") = Common.Tipi.TipoStruttura.DerivatoProp8)
         End If
         drd.Close()
         drd = Nothing
