@@ -525,7 +525,7 @@ Public Class CDriverMateriali
                 .Densita.ValD("kg/m³") = RS.Item("density")
                 .IDDescrizione = RS.Item("IdTraduzione")
                 .Costo = RS.Item("Price")
-                ' The GUID read from the row at 479 is replaced here by the Guid argument.
+                ' The GUID read from the row above is replaced here by the Guid argument.
                 .GUID = Guid
                 .Descrizione(-1) = RS.Item("Description").ToString
                 .Codice = Trim(RS.Item("Codice").ToString)
@@ -657,7 +657,7 @@ fine:
         row.Item("Codice") = Mat.Codice
         ' The command builder derives the INSERT and UPDATE commands from the adapter's SELECT *.
         ' It must exist before Update is called.
-        Dim builder2 As New OleDbCommandBuilder(da)
+        Dim builderMateriali As New OleDbCommandBuilder(da)
         da.Update(ds, "Tbl_Materiali")
 
         'Tabella Tbl_Materiale_Tipologia
@@ -679,7 +679,7 @@ fine:
                 dt.Rows.Add(row)
             End If
         Next
-        Dim builder3 As New OleDbCommandBuilder(da)
+        Dim builderTipologia As New OleDbCommandBuilder(da)
         da.Update(ds, "Tbl_Materiale_Tipologia")
 
         Return GuidMat

@@ -725,12 +725,12 @@ Public Class CGestDatabase
         Dim myDir As String
         Dim oldCon As OleDbConnection
         Dim newCon As OleDbConnection
-        Dim mySql As OleDbDataAdapter
+        Dim myAdapter As OleDbDataAdapter
         Dim mySet As DataSet
         Dim reader As OleDbDataReader
         Dim myTuple As DataRow
         Dim myTable As DataTable
-        Dim sCMD As String = ""
+        Dim sListaGUID As String = ""
 
         'Costruisce il nome completo del file e la directory
         myNewFile = myDB.NomeFile
@@ -741,8 +741,8 @@ Public Class CGestDatabase
         newCon = Utility.CUtilityDB.ConnettiDatabase(myDir & myDB.NomeFile, RisolviPassword(myDB.TipoDiPassword, myDB.Password))
         mySet = New DataSet
 
-        mySql = New OleDbDataAdapter("SELECT * FROM Tbl_NewFluidi_SFluids;", newCon)
-        mySql.Fill(mySet, "Tbl_NewFluidi_SFluids")
+        myAdapter = New OleDbDataAdapter("SELECT * FROM Tbl_NewFluidi_SFluids;", newCon)
+        myAdapter.Fill(mySet, "Tbl_NewFluidi_SFluids")
         myTable = mySet.Tables("Tbl_NewFluidi_SFluids")
 
         For numRow As Integer = 0 To myTable.Rows.Count - 1
@@ -753,14 +753,14 @@ Public Class CGestDatabase
                 ' Builds the list for the NOT IN clause with each GUID as a quoted SQL literal.
                 ' Embedded single quotes are doubled, so a value O'x becomes 'O''x', and the list
                 ' reads 'a','b','c'.
-                sCMD = "'" & Replace(myTuple("GUIDFluido").ToString(), "'", "''") & "'"
+                sListaGUID = "'" & Replace(myTuple("GUIDFluido").ToString(), "'", "''") & "'"
             Else
-                sCMD = sCMD & ",'" & Replace(myTuple("GUIDFluido").ToString(), "'", "''") & "'"
+                sListaGUID = sListaGUID & ",'" & Replace(myTuple("GUIDFluido").ToString(), "'", "''") & "'"
             End If
         Next
 
         'Apertura connessione DataReader per prendere in considerazione tutte le Sk mancanti
-        reader = ModGenerale.UtilityDB.OpenDataReader(oldCon, "SELECT * FROM Tbl_NewFluidi_SFluids WHERE GUIDFluido NOT IN (" & sCMD & ");")
+        reader = ModGenerale.UtilityDB.OpenDataReader(oldCon, "SELECT * FROM Tbl_NewFluidi_SFluids WHERE GUIDFluido NOT IN (" & sListaGUID & ");")
 
         'Scorrimento e selezione delle Sk da inserire nel database vecchio
         While reader.Read()
@@ -784,8 +784,8 @@ Public Class CGestDatabase
 
         ' The command builder gives the adapter an INSERT command derived from its SELECT. Without
         ' it, Update throws on the rows added above. It has to exist before Update runs.
-        Dim OleDbCmdBuilder As New OleDbCommandBuilder(mySql)
-        mySql.Update(mySet, "Tbl_NewFluidi_SFluids")
+        Dim OleDbCmdBuilder As New OleDbCommandBuilder(myAdapter)
+        myAdapter.Update(mySet, "Tbl_NewFluidi_SFluids")
 
         'Chiusura connessione
         oldCon.Close()

@@ -92,7 +92,7 @@ Module ModGenerale
 
         Dim objJetEngine As New JRO.JetEngine
         Dim original As String
-        Dim current As String
+        Dim compacted As String
         Dim pathDBTemp As String
 
         ' For example, C:\Dati\Rif.mdb compacts into C:\Dati\Rif_TEMP.mdb.
@@ -105,10 +105,10 @@ Module ModGenerale
         original = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & pathDB & ";User ID=Admin;Jet OLEDB:Database Password=" & password
         ' The same password is used for both connections, so the compacted copy stays protected by
         ' it.
-        current = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & pathDBTemp & ";User ID=Admin;Jet OLEDB:Database Password=" & password
+        compacted = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & pathDBTemp & ";User ID=Admin;Jet OLEDB:Database Password=" & password
 
 
-        objJetEngine.CompactDatabase(original, current)
+        objJetEngine.CompactDatabase(original, compacted)
         objJetEngine = Nothing
 
         ' The original is replaced only once compaction has produced the temp file.

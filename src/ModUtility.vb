@@ -67,37 +67,37 @@ Module ModUtility
     ''' </summary>
     Function GetFileBaseName(Filename As String, Optional IncludePath As Boolean = False) As String
 
-        Dim sIndex1 As Long
-        Dim sIndex2 As Long, ExtensionStartIndex As Long
+        Dim NameStartIndex As Long
+        Dim CharIndex As Long, ExtensionStartIndex As Long
 
         ' trova i punti che separano indicano l'estensione nel nome file
         ExtensionStartIndex = 0
-        sIndex1 = 1
-        For sIndex2 = Len(Filename) To 1 Step -1
-            Select Case Mid$(Filename, sIndex2, 1)
+        NameStartIndex = 1
+        For CharIndex = Len(Filename) To 1 Step -1
+            Select Case Mid$(Filename, CharIndex, 1)
                 Case "."
                     If IncludePath Then
-                        GetFileBaseName = Left$(Filename, sIndex2 - 1)
+                        GetFileBaseName = Left$(Filename, CharIndex - 1)
                         Exit Function
                     End If
 
                     ' Only the rightmost dot marks the extension; earlier dots stay in the name.
                     If ExtensionStartIndex = 0 Then
-                        ExtensionStartIndex = sIndex2 - 1
+                        ExtensionStartIndex = CharIndex - 1
                     End If
                 ' The first drive colon or backslash found from the right ends the scan.
                 Case ":", "\"
                     If Not IncludePath Then
-                        sIndex1 = sIndex2 + 1
+                        NameStartIndex = CharIndex + 1
                     End If
                     GoTo label_exit_for
             End Select
         Next
 label_exit_for:
         If ExtensionStartIndex = 0 Then
-            GetFileBaseName = Mid$(Filename, sIndex1)
+            GetFileBaseName = Mid$(Filename, NameStartIndex)
         Else
-            GetFileBaseName = Mid$(Filename, sIndex1, ExtensionStartIndex - sIndex1 + 1)
+            GetFileBaseName = Mid$(Filename, NameStartIndex, ExtensionStartIndex - NameStartIndex + 1)
         End If
 
     End Function
