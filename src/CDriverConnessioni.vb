@@ -5,7 +5,7 @@ Imports Common.Tipi
 Public Class CDriverConnessioni
     Implements Common.IDriverConnessioni
 
-    Private Const c_CategoriaDB As CategorieDiDatabase = CategorieDiDatabase.dbMicrodoseimetro
+    Private Const c_CategoriaDB As CategorieDiDatabase = CategorieDiDatabase.Connessioni
 
     ''' <summary>
     ''' Selects the table and key column searched by GetIndexDB_ByGUID and GetIndexDB_ByID.
@@ -84,7 +84,7 @@ Public Class CDriverConnessioni
 
     Public Function EsisteCampoApp(ByVal index_db As Integer, ByVal nome_campo As String) As Boolean Implements Common.IDriverConnessioni.EsisteCampoApp
 
-        Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.dbMicrodoseimetro, index_db, "")
+        Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.Connessioni, index_db, "")
 
         If db Is Nothing Then Return False
 
@@ -95,7 +95,7 @@ Public Class CDriverConnessioni
     End Function
 
     Public Function ControllaDatabase(ByVal index_db As Integer) As Boolean Implements Common.IDriverConnessioni.ControllaDatabase
-        Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.dbMicrodoseimetro, index_db, "")
+        Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.Connessioni, index_db, "")
 
         If db Is Nothing Then Return False
 
@@ -190,7 +190,7 @@ Public Class CDriverConnessioni
     ''' </summary>
     Public Function EliminaConnessione(ByVal index_db As Integer, ByVal GUID As String) As Boolean Implements Common.IDriverConnessioni.EliminaConnessione
 
-        Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.dbMicrodoseimetro, index_db, "")
+        Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.Connessioni, index_db, "")
 
         If db Is Nothing = False AndAlso db.Connessione Is Nothing = False Then
             Dim sql As String
@@ -212,7 +212,7 @@ Public Class CDriverConnessioni
         If index_db = -1 Then
             index_db = Me.GetIndexDB_ByID(eTipoOggetto.etoConnessione, id)
         End If
-        Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.dbMicrodoseimetro, index_db, "")
+        Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.Connessioni, index_db, "")
 
         If db Is Nothing Then Return Nothing
         If db.Connessione Is Nothing Then Return Nothing
@@ -249,7 +249,7 @@ Public Class CDriverConnessioni
         If index_db = -1 Then
             index_db = Me.GetIndexDB_ByGUID(eTipoOggetto.etoConnessione, GUID, "")
         End If
-        Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.dbMicrodoseimetro, index_db, "")
+        Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.Connessioni, index_db, "")
 
         If db Is Nothing Then Return Nothing
         If db.Connessione Is Nothing Then Return Nothing
@@ -307,7 +307,7 @@ Public Class CDriverConnessioni
 
     Public Function SalvaConnessione(ByVal index_db As Integer, ByVal Conn As Common.CConnessione, Optional ByVal bypass_app As Boolean = False) As String Implements Common.IDriverConnessioni.SalvaConnessione
 
-        Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.dbMicrodoseimetro, index_db, "")
+        Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.Connessioni, index_db, "")
 
         If db Is Nothing Then Return Nothing
         If db.Connessione Is Nothing Then Return Nothing
@@ -377,7 +377,7 @@ Public Class CDriverConnessioni
 
         If index_db <> -1 Then
 
-            Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.dbMicrodoseimetro, index_db, "")
+            Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.Connessioni, index_db, "")
 
             If db Is Nothing Then Return Nothing
             If db.Connessione Is Nothing Then Return Nothing
@@ -442,7 +442,7 @@ Public Class CDriverConnessioni
         If index_db <> -1 Then
 
 
-            Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.dbMicrodoseimetro, index_db, "")
+            Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.Connessioni, index_db, "")
 
             If db Is Nothing Then Return Nothing
             If db.Connessione Is Nothing Then Return Nothing
@@ -490,7 +490,7 @@ Public Class CDriverConnessioni
         ' Index -1 returns the empty two-column table rather than scanning databases.
         If index_db <> -1 Then
 
-            Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.dbMicrodoseimetro, index_db, "")
+            Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.Connessioni, index_db, "")
 
             If db Is Nothing Then Return Nothing
             If db.Connessione Is Nothing Then Return Nothing
@@ -543,7 +543,7 @@ Public Class CDriverConnessioni
 
         Dim codice As String = ""
 
-        Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.dbMicrodoseimetro, index_db, "")
+        Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.Connessioni, index_db, "")
 
         If db Is Nothing Then Return Nothing
         If db.Connessione Is Nothing Then Return Nothing
@@ -564,7 +564,7 @@ Public Class CDriverConnessioni
 
         Dim valoreDaRitornare As String = campoRitornoDefault
 
-        Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.dbMicrodoseimetro, index_db, "")
+        Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.Connessioni, index_db, "")
 
         If db Is Nothing Then Return Nothing
         If db.Connessione Is Nothing Then Return Nothing
@@ -589,7 +589,7 @@ Public Class CDriverConnessioni
 
         If index_db <> -1 Then
 
-            Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.dbMicrodoseimetro, index_db, "")
+            Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.Connessioni, index_db, "")
 
             If db Is Nothing Then Return Nothing
             If db.Connessione Is Nothing Then Return Nothing
@@ -628,7 +628,7 @@ Public Class CDriverConnessioni
 
     Public Function GetIDPressione(ByVal index_db As Integer, ByVal pressione As String) As Integer Implements Common.IDriverConnessioni.GetIDPressione
 
-        Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.dbMicrodoseimetro, index_db, "")
+        Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.Connessioni, index_db, "")
 
         ' The return type is Integer, so Nothing comes back as 0 when the database is missing. A
         ' missing pressure returns -1.
@@ -650,7 +650,7 @@ Public Class CDriverConnessioni
 
     Public Function GetPressioneByID(ByVal index_db As Integer, ByVal pressione_id As Integer) As String Implements Common.IDriverConnessioni.GetPressioneByID
 
-        Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.dbMicrodoseimetro, index_db, "")
+        Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.Connessioni, index_db, "")
 
         ' Nothing means the database is missing; "" means the id was not found.
         If db Is Nothing Then Return Nothing
@@ -682,7 +682,7 @@ Public Class CDriverConnessioni
         Dim index_db As Integer = GetIndexDB_ByGUID(eTipoOggetto.etoType, Trim(Tipologia), "Descr")
         If index_db = -1 Then Return "STANDARD"
 
-        Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.dbMicrodoseimetro, index_db, "")
+        Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.Connessioni, index_db, "")
 
         If db Is Nothing Then Return Nothing
         If db.Connessione Is Nothing Then Return Nothing
@@ -709,7 +709,7 @@ Public Class CDriverConnessioni
         Dim index_db As Integer = GetIndexDB_ByGUID(eTipoOggetto.etoType, Guid_type, "")
         If index_db = -1 Then Return ""
 
-        Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.dbMicrodoseimetro, index_db, "")
+        Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.Connessioni, index_db, "")
 
         If db Is Nothing Then Return Nothing
         If db.Connessione Is Nothing Then Return Nothing
@@ -758,7 +758,7 @@ Public Class CDriverConnessioni
             'scansiono i db fino a trovare la connessione e setto l'indice corrispondente
             Dim db As CDatabaseMDB
             While 1
-                db = TrovaDB(CategorieDiDatabase.dbMicrodoseimetro, index_db, "")
+                db = TrovaDB(CategorieDiDatabase.Connessioni, index_db, "")
 
                 If db Is Nothing Then Return -1
                 If db.Connessione Is Nothing Then Return -1
@@ -803,7 +803,7 @@ Public Class CDriverConnessioni
             'scansiono i db fino a trovare la connessione e setto l'indice corrispondente
             Dim db As CDatabaseMDB
             While 1
-                db = TrovaDB(CategorieDiDatabase.dbMicrodoseimetro, index_db, "")
+                db = TrovaDB(CategorieDiDatabase.Connessioni, index_db, "")
 
                 If db Is Nothing Then Return -1
                 If db.Connessione Is Nothing Then Return -1
@@ -828,7 +828,7 @@ Public Class CDriverConnessioni
     End Function
 
     Public Function GetConnection(index_db As Integer) As Object Implements Common.IDriverConnessioni.GetConnection
-        Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.dbMicrodoseimetro, index_db, "")
+        Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.Connessioni, index_db, "")
 
         ' A database with no open connection returns Nothing here as well.
         If db Is Nothing Then Return Nothing
@@ -844,7 +844,7 @@ Public Class CDriverConnessioni
 
         If index_db <> -1 Then
 
-            Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.dbMicrodoseimetro, index_db, "")
+            Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.Connessioni, index_db, "")
 
             If db Is Nothing Then Return Nothing
             If db.Connessione Is Nothing Then Return Nothing
@@ -883,7 +883,7 @@ Public Class CDriverConnessioni
 
         If index_db <> -1 Then
 
-            Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.dbMicrodoseimetro, index_db, "")
+            Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.Connessioni, index_db, "")
 
             If db Is Nothing Then Return Nothing
             If db.Connessione Is Nothing Then Return Nothing
@@ -915,7 +915,7 @@ Public Class CDriverConnessioni
         Dim lista As New Common.CUniList
         If index_db <> -1 Then
 
-            Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.dbMicrodoseimetro, index_db, "")
+            Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.Connessioni, index_db, "")
 
             If db Is Nothing Then Return Nothing
             If db.Connessione Is Nothing Then Return Nothing

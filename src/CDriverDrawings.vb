@@ -16,7 +16,7 @@ Public Class CDriverDrawings : Implements Common.IDriverDrawings
     ''' All lookups pass this category, index_db and the connection string to TrovaDB, so every
     ''' method reaches the drawings database.
     ''' </summary>
-    Friend c_CategoriaDB As Common.Tipi.CategorieDiDatabase = Common.Tipi.CategorieDiDatabase.Disegni
+    Friend c_CategoriaDB As Common.Tipi.CategorieDiDatabase = Common.Tipi.CategorieDiDatabase.Drawings
 
 
     '****  METODI CLASSE ****
