@@ -22,11 +22,10 @@ Public Class CDriverConnessioni
 
     Public Sub GeneraFileConnessioni(NomeApp As String, gAppPath As String) Implements Common.IDriverConnessioni.GeneraFileConnessioni
 
-        Dim l As New List(Of Double)
         Dim conn As Common.CConnessione
 
-        Dim fpma As String = Path.GetFullPath(gAppPath & "\CID_" & NomeApp & ".sfi")
-        Dim fs_l As New IO.FileStream(fpma, FileMode.Create, FileAccess.Write)
+        Dim percorso_file As String = Path.GetFullPath(gAppPath & "\CID_" & NomeApp & ".sfi")
+        Dim fs_l As New IO.FileStream(percorso_file, FileMode.Create, FileAccess.Write)
         Dim sw_l As New StreamWriter(fs_l)
 
         ' The key is the connection and the value is its PressioneID, so GetKey and GetByIndex at
@@ -416,15 +415,15 @@ Public Class CDriverConnessioni
             ' Scans databases 0, 1, 2... and stops at the first index where the recursive call
             ' returns Nothing. Databases past a missing index are never read. The merged list
             ' follows database order, then OrderID.
-            Dim lista_pres As Common.CUniList = Me.CaricaListaConnessioni(index_db_scan, iApp, pres_id)
-            Do While (lista_pres Is Nothing) = False
-                For ii As Integer = 0 To lista_pres.Count - 1
-                    Dim item As Common.CUniListItem = lista_pres.Item(ii)
+            Dim lista_connessioni As Common.CUniList = Me.CaricaListaConnessioni(index_db_scan, iApp, pres_id)
+            Do While (lista_connessioni Is Nothing) = False
+                For ii As Integer = 0 To lista_connessioni.Count - 1
+                    Dim item As Common.CUniListItem = lista_connessioni.Item(ii)
                     lista.AddItem(item.Text, item.ID, item.GUID, Nothing)
                 Next
 
                 index_db_scan += 1
-                lista_pres = Me.CaricaListaConnessioni(index_db_scan, iApp, pres_id)
+                lista_connessioni = Me.CaricaListaConnessioni(index_db_scan, iApp, pres_id)
             Loop
 
 
@@ -788,13 +787,13 @@ Public Class CDriverConnessioni
     ''' </summary>
     Private Function GetIndexDB_ByID(ByVal tipo_oggetto As eTipoOggetto, ByVal id_oggetto As Integer) As Integer
         Dim index_db As Integer = 0
-        Dim tabella As String, campoGUID As String
+        Dim tabella As String, campoID As String
 
         Select Case tipo_oggetto
             Case eTipoOggetto.etoConnessione
-                tabella = "Tbl_Connections" : campoGUID = "IdConnessione"
+                tabella = "Tbl_Connections" : campoID = "IdConnessione"
             Case eTipoOggetto.etoPressione
-                tabella = "Tbl_ConnectionsPressure" : campoGUID = "IdPressione"
+                tabella = "Tbl_ConnectionsPressure" : campoID = "IdPressione"
             Case Else
                 Return 0
         End Select
@@ -809,7 +808,7 @@ Public Class CDriverConnessioni
                 If db.Connessione Is Nothing Then Return -1
 
                 'Effetuo ricerca del guid all'intenro della USR
-                Dim dataConn As OleDbDataReader = UtilityDB.OpenDataReader(db.Connessione, "SELECT * From  " & tabella & " WHERE " & campoGUID & "=" & id_oggetto & ";")
+                Dim dataConn As OleDbDataReader = UtilityDB.OpenDataReader(db.Connessione, "SELECT * From  " & tabella & " WHERE " & campoID & "=" & id_oggetto & ";")
 
                 If dataConn.Read Then
                     dataConn.Close()
