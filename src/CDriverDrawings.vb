@@ -214,9 +214,7 @@ Public Class CDriverDrawings : Implements Common.IDriverDrawings
         End If
 
         'aggiunta metodo veloce (26-02-2011)
-        Dim dtQuote As DataTable = UtilityDB.GetFilledTable("SELECT * FROM Tbl_Quote WHERE CodiceSet = '" & Replace(codiceSet, "'", "''") & "'", db.Connessione)
-
-        Return dtQuote
+        Return UtilityDB.GetFilledTable("SELECT * FROM Tbl_Quote WHERE CodiceSet = '" & Replace(codiceSet, "'", "''") & "'", db.Connessione)
 
     End Function
 
@@ -289,9 +287,7 @@ Public Class CDriverDrawings : Implements Common.IDriverDrawings
         End If
 
         'aggiunta metodo veloce (26-02-2011)
-        Dim dtDisegni As DataTable = UtilityDB.GetFilledTable("SELECT * FROM Tbl_Disegni", db.Connessione)
-
-        Return dtDisegni
+        Return UtilityDB.GetFilledTable("SELECT * FROM Tbl_Disegni", db.Connessione)
 
     End Function
 
@@ -306,9 +302,7 @@ Public Class CDriverDrawings : Implements Common.IDriverDrawings
         End If
 
         'aggiunta metodo veloce (26-02-2011)
-        Dim dt As DataTable = UtilityDB.GetFilledTable("SELECT CodiceSet FROM Tbl_Quote GROUP BY CodiceSet ORDER BY CodiceSet", db.Connessione)
-
-        Return dt
+        Return UtilityDB.GetFilledTable("SELECT CodiceSet FROM Tbl_Quote GROUP BY CodiceSet ORDER BY CodiceSet", db.Connessione)
 
     End Function
 
@@ -389,7 +383,7 @@ Public Class CDriverDrawings : Implements Common.IDriverDrawings
 
             ' The builder is never read, but creating it attaches it to the adapter so Update can
             ' generate the INSERT commands.
-            Dim cmdLetters As New OleDbCommandBuilder(da)
+            Dim cb As New OleDbCommandBuilder(da)
             ' All rows are in the Added state, so Update issues one INSERT per row of dt.
             da.Update(ds, sNomeTabella)
             tr.Commit()
@@ -442,7 +436,7 @@ Public Class CDriverDrawings : Implements Common.IDriverDrawings
                 Next
             Next
 
-            Dim cmdLetters As New OleDbCommandBuilder(da)
+            Dim cb As New OleDbCommandBuilder(da)
             da.Update(ds, sNomeTabella)
             tr.Commit()
 
@@ -467,9 +461,7 @@ Public Class CDriverDrawings : Implements Common.IDriverDrawings
             Return New DataTable
         End If
 
-        Dim dt As DataTable = UtilityDB.GetFilledTable("Select * FROM Tbl_Associazioni_Disegni_Elementi WHERE Disegno='" & Replace(Disegno, "'", "''") & "'", db.Connessione)
-
-        Return dt
+        Return UtilityDB.GetFilledTable("Select * FROM Tbl_Associazioni_Disegni_Elementi WHERE Disegno='" & Replace(Disegno, "'", "''") & "'", db.Connessione)
 
     End Function
     Public Function GetAssociazioni_ByElemento(ByVal index_db As Integer, ByVal GUID_Elemento As String) As DataTable Implements Common.IDriverDrawings.GetAssociazioni_ByElemento
@@ -482,9 +474,7 @@ Public Class CDriverDrawings : Implements Common.IDriverDrawings
             Return New DataTable
         End If
 
-        Dim dt As DataTable = UtilityDB.GetFilledTable("Select * FROM Tbl_Associazioni_Disegni_Elementi WHERE ElementGeometryGUID='" & Replace(GUID_Elemento, "'", "''") & "'", db.Connessione)
-
-        Return dt
+        Return UtilityDB.GetFilledTable("Select * FROM Tbl_Associazioni_Disegni_Elementi WHERE ElementGeometryGUID='" & Replace(GUID_Elemento, "'", "''") & "'", db.Connessione)
 
     End Function
 
@@ -533,7 +523,7 @@ Public Class CDriverDrawings : Implements Common.IDriverDrawings
         rwKey("ElementGeometryGUID") = GUID_Elemento
         rwKey("Disegno") = Disegno
 
-        Dim cmdLetters As New OleDbCommandBuilder(da)
+        Dim cb As New OleDbCommandBuilder(da)
         da.Update(ds, sNomeTabella)
 
         da = Nothing
@@ -581,7 +571,7 @@ Public Class CDriverDrawings : Implements Common.IDriverDrawings
                 Next
             Next
 
-            Dim cmdLetters As New OleDbCommandBuilder(da)
+            Dim cb As New OleDbCommandBuilder(da)
             da.Update(ds, sNomeTabella)
             tr.Commit()
 
@@ -632,7 +622,7 @@ Public Class CDriverDrawings : Implements Common.IDriverDrawings
                 Next
             Next
 
-            Dim cmdLetters As New OleDbCommandBuilder(da)
+            Dim cb As New OleDbCommandBuilder(da)
             da.Update(ds, sNomeTabella)
             tr.Commit()
 
