@@ -5,7 +5,7 @@ Imports Common.Tipi
 Public Class CDriverConnessioni
     Implements Common.IDriverConnessioni
 
-    Private Const c_CategoriaDB As CategorieDiDatabase = CategorieDiDatabase.dbMicrodoseimetro
+    Private Const c_CategoriaDB As CategorieDiDatabase = CategorieDiDatabase.Connessioni
 
     ''' <summary>
     ''' Selects the table and key column searched by GetIndexDB_ByGUID and GetIndexDB_ByID.
@@ -22,11 +22,10 @@ Public Class CDriverConnessioni
 
     Public Sub GeneraFileConnessioni(NomeApp As String, gAppPath As String) Implements Common.IDriverConnessioni.GeneraFileConnessioni
 
-        Dim l As New List(Of Double)
         Dim conn As Common.CConnessione
 
-        Dim fpma As String = Path.GetFullPath(gAppPath & "\CID_" & NomeApp & ".sfi")
-        Dim fs_l As New IO.FileStream(fpma, FileMode.Create, FileAccess.Write)
+        Dim percorso_file As String = Path.GetFullPath(gAppPath & "\CID_" & NomeApp & ".sfi")
+        Dim fs_l As New IO.FileStream(percorso_file, FileMode.Create, FileAccess.Write)
         Dim sw_l As New StreamWriter(fs_l)
 
         ' The key is the connection and the value is its PressioneID, so GetKey and GetByIndex at
@@ -84,7 +83,7 @@ Public Class CDriverConnessioni
 
     Public Function EsisteCampoApp(ByVal index_db As Integer, ByVal nome_campo As String) As Boolean Implements Common.IDriverConnessioni.EsisteCampoApp
 
-        Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.dbMicrodoseimetro, index_db, "")
+        Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.Connessioni, index_db, "")
 
         If db Is Nothing Then Return False
 
@@ -95,7 +94,7 @@ Public Class CDriverConnessioni
     End Function
 
     Public Function ControllaDatabase(ByVal index_db As Integer) As Boolean Implements Common.IDriverConnessioni.ControllaDatabase
-        Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.dbMicrodoseimetro, index_db, "")
+        Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.Connessioni, index_db, "")
 
         If db Is Nothing Then Return False
 
@@ -190,7 +189,7 @@ Public Class CDriverConnessioni
     ''' </summary>
     Public Function EliminaConnessione(ByVal index_db As Integer, ByVal GUID As String) As Boolean Implements Common.IDriverConnessioni.EliminaConnessione
 
-        Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.dbMicrodoseimetro, index_db, "")
+        Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.Connessioni, index_db, "")
 
         If db Is Nothing = False AndAlso db.Connessione Is Nothing = False Then
             Dim sql As String
@@ -212,7 +211,7 @@ Public Class CDriverConnessioni
         If index_db = -1 Then
             index_db = Me.GetIndexDB_ByID(eTipoOggetto.etoConnessione, id)
         End If
-        Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.dbMicrodoseimetro, index_db, "")
+        Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.Connessioni, index_db, "")
 
         If db Is Nothing Then Return Nothing
         If db.Connessione Is Nothing Then Return Nothing
@@ -249,7 +248,7 @@ Public Class CDriverConnessioni
         If index_db = -1 Then
             index_db = Me.GetIndexDB_ByGUID(eTipoOggetto.etoConnessione, GUID, "")
         End If
-        Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.dbMicrodoseimetro, index_db, "")
+        Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.Connessioni, index_db, "")
 
         If db Is Nothing Then Return Nothing
         If db.Connessione Is Nothing Then Return Nothing
@@ -307,7 +306,7 @@ Public Class CDriverConnessioni
 
     Public Function SalvaConnessione(ByVal index_db As Integer, ByVal Conn As Common.CConnessione, Optional ByVal bypass_app As Boolean = False) As String Implements Common.IDriverConnessioni.SalvaConnessione
 
-        Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.dbMicrodoseimetro, index_db, "")
+        Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.Connessioni, index_db, "")
 
         If db Is Nothing Then Return Nothing
         If db.Connessione Is Nothing Then Return Nothing
@@ -377,7 +376,7 @@ Public Class CDriverConnessioni
 
         If index_db <> -1 Then
 
-            Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.dbMicrodoseimetro, index_db, "")
+            Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.Connessioni, index_db, "")
 
             If db Is Nothing Then Return Nothing
             If db.Connessione Is Nothing Then Return Nothing
@@ -416,15 +415,15 @@ Public Class CDriverConnessioni
             ' Scans databases 0, 1, 2... and stops at the first index where the recursive call
             ' returns Nothing. Databases past a missing index are never read. The merged list
             ' follows database order, then OrderID.
-            Dim lista_pres As Common.CUniList = Me.CaricaListaConnessioni(index_db_scan, iApp, pres_id)
-            Do While (lista_pres Is Nothing) = False
-                For ii As Integer = 0 To lista_pres.Count - 1
-                    Dim item As Common.CUniListItem = lista_pres.Item(ii)
+            Dim lista_connessioni As Common.CUniList = Me.CaricaListaConnessioni(index_db_scan, iApp, pres_id)
+            Do While (lista_connessioni Is Nothing) = False
+                For ii As Integer = 0 To lista_connessioni.Count - 1
+                    Dim item As Common.CUniListItem = lista_connessioni.Item(ii)
                     lista.AddItem(item.Text, item.ID, item.GUID, Nothing)
                 Next
 
                 index_db_scan += 1
-                lista_pres = Me.CaricaListaConnessioni(index_db_scan, iApp, pres_id)
+                lista_connessioni = Me.CaricaListaConnessioni(index_db_scan, iApp, pres_id)
             Loop
 
 
@@ -442,7 +441,7 @@ Public Class CDriverConnessioni
         If index_db <> -1 Then
 
 
-            Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.dbMicrodoseimetro, index_db, "")
+            Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.Connessioni, index_db, "")
 
             If db Is Nothing Then Return Nothing
             If db.Connessione Is Nothing Then Return Nothing
@@ -490,7 +489,7 @@ Public Class CDriverConnessioni
         ' Index -1 returns the empty two-column table rather than scanning databases.
         If index_db <> -1 Then
 
-            Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.dbMicrodoseimetro, index_db, "")
+            Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.Connessioni, index_db, "")
 
             If db Is Nothing Then Return Nothing
             If db.Connessione Is Nothing Then Return Nothing
@@ -543,7 +542,7 @@ Public Class CDriverConnessioni
 
         Dim codice As String = ""
 
-        Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.dbMicrodoseimetro, index_db, "")
+        Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.Connessioni, index_db, "")
 
         If db Is Nothing Then Return Nothing
         If db.Connessione Is Nothing Then Return Nothing
@@ -564,7 +563,7 @@ Public Class CDriverConnessioni
 
         Dim valoreDaRitornare As String = campoRitornoDefault
 
-        Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.dbMicrodoseimetro, index_db, "")
+        Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.Connessioni, index_db, "")
 
         If db Is Nothing Then Return Nothing
         If db.Connessione Is Nothing Then Return Nothing
@@ -589,7 +588,7 @@ Public Class CDriverConnessioni
 
         If index_db <> -1 Then
 
-            Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.dbMicrodoseimetro, index_db, "")
+            Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.Connessioni, index_db, "")
 
             If db Is Nothing Then Return Nothing
             If db.Connessione Is Nothing Then Return Nothing
@@ -628,7 +627,7 @@ Public Class CDriverConnessioni
 
     Public Function GetIDPressione(ByVal index_db As Integer, ByVal pressione As String) As Integer Implements Common.IDriverConnessioni.GetIDPressione
 
-        Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.dbMicrodoseimetro, index_db, "")
+        Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.Connessioni, index_db, "")
 
         ' The return type is Integer, so Nothing comes back as 0 when the database is missing. A
         ' missing pressure returns -1.
@@ -650,7 +649,7 @@ Public Class CDriverConnessioni
 
     Public Function GetPressioneByID(ByVal index_db As Integer, ByVal pressione_id As Integer) As String Implements Common.IDriverConnessioni.GetPressioneByID
 
-        Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.dbMicrodoseimetro, index_db, "")
+        Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.Connessioni, index_db, "")
 
         ' Nothing means the database is missing; "" means the id was not found.
         If db Is Nothing Then Return Nothing
@@ -682,7 +681,7 @@ Public Class CDriverConnessioni
         Dim index_db As Integer = GetIndexDB_ByGUID(eTipoOggetto.etoType, Trim(Tipologia), "Descr")
         If index_db = -1 Then Return "STANDARD"
 
-        Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.dbMicrodoseimetro, index_db, "")
+        Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.Connessioni, index_db, "")
 
         If db Is Nothing Then Return Nothing
         If db.Connessione Is Nothing Then Return Nothing
@@ -709,7 +708,7 @@ Public Class CDriverConnessioni
         Dim index_db As Integer = GetIndexDB_ByGUID(eTipoOggetto.etoType, Guid_type, "")
         If index_db = -1 Then Return ""
 
-        Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.dbMicrodoseimetro, index_db, "")
+        Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.Connessioni, index_db, "")
 
         If db Is Nothing Then Return Nothing
         If db.Connessione Is Nothing Then Return Nothing
@@ -758,7 +757,7 @@ Public Class CDriverConnessioni
             'scansiono i db fino a trovare la connessione e setto l'indice corrispondente
             Dim db As CDatabaseMDB
             While 1
-                db = TrovaDB(CategorieDiDatabase.dbMicrodoseimetro, index_db, "")
+                db = TrovaDB(CategorieDiDatabase.Connessioni, index_db, "")
 
                 If db Is Nothing Then Return -1
                 If db.Connessione Is Nothing Then Return -1
@@ -788,13 +787,13 @@ Public Class CDriverConnessioni
     ''' </summary>
     Private Function GetIndexDB_ByID(ByVal tipo_oggetto As eTipoOggetto, ByVal id_oggetto As Integer) As Integer
         Dim index_db As Integer = 0
-        Dim tabella As String, campoGUID As String
+        Dim tabella As String, campoID As String
 
         Select Case tipo_oggetto
             Case eTipoOggetto.etoConnessione
-                tabella = "Tbl_Connections" : campoGUID = "IdConnessione"
+                tabella = "Tbl_Connections" : campoID = "IdConnessione"
             Case eTipoOggetto.etoPressione
-                tabella = "Tbl_ConnectionsPressure" : campoGUID = "IdPressione"
+                tabella = "Tbl_ConnectionsPressure" : campoID = "IdPressione"
             Case Else
                 Return 0
         End Select
@@ -803,13 +802,13 @@ Public Class CDriverConnessioni
             'scansiono i db fino a trovare la connessione e setto l'indice corrispondente
             Dim db As CDatabaseMDB
             While 1
-                db = TrovaDB(CategorieDiDatabase.dbMicrodoseimetro, index_db, "")
+                db = TrovaDB(CategorieDiDatabase.Connessioni, index_db, "")
 
                 If db Is Nothing Then Return -1
                 If db.Connessione Is Nothing Then Return -1
 
                 'Effetuo ricerca del guid all'intenro della USR
-                Dim dataConn As OleDbDataReader = UtilityDB.OpenDataReader(db.Connessione, "SELECT * From  " & tabella & " WHERE " & campoGUID & "=" & id_oggetto & ";")
+                Dim dataConn As OleDbDataReader = UtilityDB.OpenDataReader(db.Connessione, "SELECT * From  " & tabella & " WHERE " & campoID & "=" & id_oggetto & ";")
 
                 If dataConn.Read Then
                     dataConn.Close()
@@ -828,7 +827,7 @@ Public Class CDriverConnessioni
     End Function
 
     Public Function GetConnection(index_db As Integer) As Object Implements Common.IDriverConnessioni.GetConnection
-        Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.dbMicrodoseimetro, index_db, "")
+        Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.Connessioni, index_db, "")
 
         ' A database with no open connection returns Nothing here as well.
         If db Is Nothing Then Return Nothing
@@ -844,7 +843,7 @@ Public Class CDriverConnessioni
 
         If index_db <> -1 Then
 
-            Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.dbMicrodoseimetro, index_db, "")
+            Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.Connessioni, index_db, "")
 
             If db Is Nothing Then Return Nothing
             If db.Connessione Is Nothing Then Return Nothing
@@ -883,7 +882,7 @@ Public Class CDriverConnessioni
 
         If index_db <> -1 Then
 
-            Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.dbMicrodoseimetro, index_db, "")
+            Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.Connessioni, index_db, "")
 
             If db Is Nothing Then Return Nothing
             If db.Connessione Is Nothing Then Return Nothing
@@ -915,7 +914,7 @@ Public Class CDriverConnessioni
         Dim lista As New Common.CUniList
         If index_db <> -1 Then
 
-            Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.dbMicrodoseimetro, index_db, "")
+            Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.Connessioni, index_db, "")
 
             If db Is Nothing Then Return Nothing
             If db.Connessione Is Nothing Then Return Nothing
