@@ -993,8 +993,8 @@ Public Class CDriverPiastre
         If Db Is Nothing Then Return retCoeff
         If Db.Connessione Is Nothing Then Return retCoeff
 
-        Dim tmp1 As Long
-        Dim tmp2 As Long
+        Dim idxInf As Long
+        Dim idxSup As Long
 
         ' The exact lookup rounds the angle with CInt, so 44.6 finds the 45 row and needs no
         ' interpolation. Interpolation between neighbouring rows is reached only when no row
@@ -1036,36 +1036,36 @@ Public Class CDriverPiastre
                     ' Between the two, the loop takes the first row whose angle is not below the
                     ' request, together with the row before it.
                     If Angolo - MinAngle <= 0 Then
-                        tmp1 = 0
-                        tmp2 = 0
+                        idxInf = 0
+                        idxSup = 0
                     ElseIf Angolo - MaxAngle < 0 Then
                         ' Example with rows 30, 45, 60 and Angolo 50: idx 1 holds 45, which is
-                        ' below 50, and idx 2 holds 60, so tmp1 = 1 and tmp2 = 2.
+                        ' below 50, and idx 2 holds 60, so idxInf = 1 and idxSup = 2.
                         For idx = 1 To MaxRow
                             If Angolo <= dt.Rows(idx).Item("ANGLE") Then
-                                tmp1 = idx - 1
-                                tmp2 = idx
+                                idxInf = idx - 1
+                                idxSup = idx
                                 Exit For
                             End If
                         Next idx
                     Else
-                        tmp1 = MaxRow
-                        tmp2 = MaxRow
+                        idxInf = MaxRow
+                        idxSup = MaxRow
 
                     End If
 
                     ' Each coefficient is interpolated on its own over the same pair of rows. For
                     ' 50 degrees with the seeded values, CHt = 0.3 + (50 - 45) × (0.108 - 0.3) /
                     ' (60 - 45) = 0.236.
-                    retCoeff.CHt = FUNZ(Angolo, dt, "CHt", tmp1, tmp2)
-                    retCoeff.Yt = FUNZ(Angolo, dt, "Yt", tmp1, tmp2)
-                    retCoeff.CHl = FUNZ(Angolo, dt, "CHl", tmp1, tmp2)
-                    retCoeff.Yl = FUNZ(Angolo, dt, "Yl", tmp1, tmp2)
-                    retCoeff.Re = FUNZ(Angolo, dt, "Re", tmp1, tmp2)
-                    retCoeff.KPt = FUNZ(Angolo, dt, "KPt", tmp1, tmp2)
-                    retCoeff.Zt = FUNZ(Angolo, dt, "Zt", tmp1, tmp2)
-                    retCoeff.KPl = FUNZ(Angolo, dt, "KPl", tmp1, tmp2)
-                    retCoeff.Zl = FUNZ(Angolo, dt, "Zl", tmp1, tmp2)
+                    retCoeff.CHt = InterpolaColonna(Angolo, dt, "CHt", idxInf, idxSup)
+                    retCoeff.Yt = InterpolaColonna(Angolo, dt, "Yt", idxInf, idxSup)
+                    retCoeff.CHl = InterpolaColonna(Angolo, dt, "CHl", idxInf, idxSup)
+                    retCoeff.Yl = InterpolaColonna(Angolo, dt, "Yl", idxInf, idxSup)
+                    retCoeff.Re = InterpolaColonna(Angolo, dt, "Re", idxInf, idxSup)
+                    retCoeff.KPt = InterpolaColonna(Angolo, dt, "KPt", idxInf, idxSup)
+                    retCoeff.Zt = InterpolaColonna(Angolo, dt, "Zt", idxInf, idxSup)
+                    retCoeff.KPl = InterpolaColonna(Angolo, dt, "KPl", idxInf, idxSup)
+                    retCoeff.Zl = InterpolaColonna(Angolo, dt, "Zl", idxInf, idxSup)
                 End If
 
             End If
@@ -1081,7 +1081,7 @@ Public Class CDriverPiastre
     ''' Angolo is declared Integer, so a Double angle passed in is rounded first; for example 47.6
     ''' becomes 48.
     ''' </summary>
-    Private Function FUNZ(ByVal Angolo As Integer, ByRef dt As DataTable, ByVal C As String, ByVal i1 As Integer, ByVal i2 As Integer) As Double
+    Private Function InterpolaColonna(ByVal Angolo As Integer, ByRef dt As DataTable, ByVal C As String, ByVal i1 As Integer, ByVal i2 As Integer) As Double
 
         Dim Y1 As Double
         Dim Y2 As Double
@@ -1098,7 +1098,7 @@ Public Class CDriverPiastre
         ' This is the straight line through (X1, Y1) and (X2, Y2). When i1 and i2 point at the same
         ' row, an angle outside the stored range, that row's value holds.
         If X2 = X1 Then Return Y1
-        FUNZ = Y1 + (Angolo - X1) * (Y2 - Y1) / (X2 - X1)
+        InterpolaColonna = Y1 + (Angolo - X1) * (Y2 - Y1) / (X2 - X1)
 
     End Function
     ''' <summary>
