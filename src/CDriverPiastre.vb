@@ -2337,9 +2337,9 @@ Public Class CDriverPiastre
         Dim i As Integer
         Dim db As CDatabaseMDB
 
-        Dim tmp As Boolean
+        Dim includi As Boolean
         Dim mTable As DataTable
-        Dim Tmp_ As Common.CUniList
+        Dim pressioniCategoria As Common.CUniList
         Dim j As Integer
         Dim K As Integer
 
@@ -2364,23 +2364,23 @@ Public Class CDriverPiastre
             myReader = UtilityDB.OpenDataReader(db.Connessione, "SELECT * From  Tbl_Pressioni_Categorie;")
 
             Do While myReader.Read
-                tmp = False
+                includi = False
                 If mTable Is Nothing Then
-                    tmp = True
+                    includi = True
                 Else
-                    Tmp_ = CaricaPressioni(index_db, myReader.Item("IdCategoria"), "")
+                    pressioniCategoria = CaricaPressioni(index_db, myReader.Item("IdCategoria"), "")
                     For K = 0 To mTable.Rows.Count - 1
-                        For j = 0 To Tmp_.Count - 1
-                            ' Exit For leaves only the inner loop, but tmp stays True, so the
+                        For j = 0 To pressioniCategoria.Count - 1
+                            ' Exit For leaves only the inner loop, but includi stays True, so the
                             ' outer loop cannot undo the match.
-                            If Trim(Tmp_.Item(j).GUID) = Trim(mTable.Rows(K).Item("Press_GUID")) Then
-                                tmp = True : Exit For
+                            If Trim(pressioniCategoria.Item(j).GUID) = Trim(mTable.Rows(K).Item("Press_GUID")) Then
+                                includi = True : Exit For
                             End If
 
                         Next j
                     Next K
                 End If
-                If tmp = True Then
+                If includi = True Then
                     ' With Saveindex_db_InGuid the GUID becomes "index-IdCategoria", for example
                     ' "1-3" for category 3 in database 1. Categories with the same Id in different
                     ' databases then stay distinct in a merged list.
@@ -2667,24 +2667,24 @@ Public Class CDriverPiastre
         myReader = UtilityDB.OpenDataReader(db.Connessione, "SELECT * From  Tbl_Pressioni WHERE IdCategoria =" & IdCategoria & " AND Abilitato=True ORDER BY IDOrdine;")
 
         If Not myReader Is Nothing Then
-            Dim tmp As Boolean
+            Dim includi As Boolean
             Dim i As Integer
 
             While myReader.Read
 
-                tmp = False
+                includi = False
                 If mTable Is Nothing Then
-                    tmp = True
+                    includi = True
                 Else
                     For i = 0 To mTable.Rows.Count - 1
                         ' GUIDs are compared trimmed, so padded and unpadded stored values still
                         ' match.
                         If Trim(myReader.Item("Press_GUID")) = Trim(mTable.Rows(i)("Press_GUID")) Then
-                            tmp = True : Exit For
+                            includi = True : Exit For
                         End If
                     Next
                 End If
-                If tmp = True Then
+                If includi = True Then
                     mList.AddItem(myReader.Item("PressioneNominale"), myReader.Item("IDPressione"), myReader.Item("Press_GUID"), Nothing)
                 End If
             End While
@@ -3221,16 +3221,16 @@ Public Class CDriverPiastre
         If db Is Nothing Then Return 0
         If db.Connessione Is Nothing Then Return 0
 
-        Dim tmp As DataTable = CUtilityDB.GetFilledTable("SELECT * From  Tbl_Prezzi_Pesi_Piastre WHERE PlateGeometryGUID='" & SqlText(Geom_GUID) & "' AND GUID_Materiale='" & SqlText(Mat_GUID) & "'", db.Connessione)
+        Dim mTable As DataTable = CUtilityDB.GetFilledTable("SELECT * From  Tbl_Prezzi_Pesi_Piastre WHERE PlateGeometryGUID='" & SqlText(Geom_GUID) & "' AND GUID_Materiale='" & SqlText(Mat_GUID) & "'", db.Connessione)
 
-        If Not tmp Is Nothing Then
+        If Not mTable Is Nothing Then
 
-            For i = 0 To tmp.Rows.Count - 1
-                If tmp.Rows(i)("Spessore") = Spessore Then
+            For i = 0 To mTable.Rows.Count - 1
+                If mTable.Rows(i)("Spessore") = Spessore Then
                     If bPeso Then
-                        Return tmp.Rows(i)("Peso")
+                        Return mTable.Rows(i)("Peso")
                     Else
-                        Return tmp.Rows(i)("Prezzo")
+                        Return mTable.Rows(i)("Prezzo")
                     End If
                 End If
             Next i
@@ -3249,18 +3249,18 @@ Public Class CDriverPiastre
         If db Is Nothing Then Return 0
         If db.Connessione Is Nothing Then Return 0
 
-        Dim tmp As DataTable = CUtilityDB.GetFilledTable("SELECT * From  Tbl_Prezzi_Pesi_TelaioByPiastra WHERE PlateGeometryGUID='" & SqlText(Geom_GUID) & "' AND GUID_Materiale='" & SqlText(Mat_GUID) & "' AND PN_GUID='" & SqlText(PRess_GUID) & "'", db.Connessione)
+        Dim mTable As DataTable = CUtilityDB.GetFilledTable("SELECT * From  Tbl_Prezzi_Pesi_TelaioByPiastra WHERE PlateGeometryGUID='" & SqlText(Geom_GUID) & "' AND GUID_Materiale='" & SqlText(Mat_GUID) & "' AND PN_GUID='" & SqlText(PRess_GUID) & "'", db.Connessione)
 
-        If Not tmp Is Nothing Then
+        If Not mTable Is Nothing Then
 
-            For i = 0 To tmp.Rows.Count - 1
+            For i = 0 To mTable.Rows.Count - 1
                 ' Both band ends are inclusive and the first matching row wins. With bands 1–50
                 ' and 50–100, NP 50 takes the first band.
-                If tmp.Rows(i)("NP_Min") <= NP And NP <= tmp.Rows(i)("NP_Max") Then
+                If mTable.Rows(i)("NP_Min") <= NP And NP <= mTable.Rows(i)("NP_Max") Then
                     If bPeso Then
-                        Return tmp.Rows(i)("Peso")
+                        Return mTable.Rows(i)("Peso")
                     Else
-                        Return tmp.Rows(i)("Prezzo")
+                        Return mTable.Rows(i)("Prezzo")
                     End If
 
                 End If
@@ -3281,15 +3281,15 @@ Public Class CDriverPiastre
         If db Is Nothing Then Return 0
         If db.Connessione Is Nothing Then Return 0
 
-        Dim tmp As DataTable = CUtilityDB.GetFilledTable("SELECT * From  Tbl_Prezzi_Pesi_GuarnByPiastra WHERE PlateGeometryGUID='" & SqlText(Geom_GUID) & "' AND GUID_Materiale='" & SqlText(Mat_GUID) & "'", db.Connessione)
+        Dim mTable As DataTable = CUtilityDB.GetFilledTable("SELECT * From  Tbl_Prezzi_Pesi_GuarnByPiastra WHERE PlateGeometryGUID='" & SqlText(Geom_GUID) & "' AND GUID_Materiale='" & SqlText(Mat_GUID) & "'", db.Connessione)
 
-        If Not tmp Is Nothing Then
+        If Not mTable Is Nothing Then
             ' Only the first row is used, whatever the table holds.
-            If tmp.Rows.Count > 0 Then
+            If mTable.Rows.Count > 0 Then
                 If bPeso Then
-                    Return tmp.Rows(0)("Peso")
+                    Return mTable.Rows(0)("Peso")
                 Else
-                    Return tmp.Rows(0)("Prezzo")
+                    Return mTable.Rows(0)("Prezzo")
                 End If
 
             End If
