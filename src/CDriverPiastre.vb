@@ -147,7 +147,7 @@ Public Class CDriverPiastre
             If Comando <> "" Then
                 Dim objCommand As New OleDb.OleDbCommand(Comando, cn)
                 Try
-                    Dim totalModificationNumber = objCommand.ExecuteNonQuery()
+                    objCommand.ExecuteNonQuery()
 
                 Catch ex As Exception
 
@@ -336,7 +336,7 @@ Public Class CDriverPiastre
             If sCmd <> "" Then
                 Dim objCommand As New OleDb.OleDbCommand(sCmd, cn)
                 Try
-                    Dim totalModificationNumber = objCommand.ExecuteNonQuery()
+                    objCommand.ExecuteNonQuery()
                 Catch ex As Exception
 
                 End Try
@@ -700,7 +700,7 @@ Public Class CDriverPiastre
             Sfx = Sfx & "_Out"
         End If
 
-        If Circ <> 2 Then
+        If Circ <> Tipi.iCircuito.Secondario Then
             Sfx = Sfx & "_P"
         Else
             Sfx = Sfx & "_S"
@@ -2746,23 +2746,23 @@ Public Class CDriverPiastre
         Dim objAdapter As OleDb.OleDbDataAdapter
         Dim mTable As DataTable
 
-        Dim n As String = "Tbl_Pressioni_Piastre"
+        Dim nomeTabella As String = "Tbl_Pressioni_Piastre"
 
-        objAdapter = New OleDb.OleDbDataAdapter("SELECT * From " & n & " WHERE Press_GUID='" & SqlText(GUID_Pressione) & "' AND Piastra_GUID ='" & SqlText(GUID_Piastra) & "';", db.Connessione)
+        objAdapter = New OleDb.OleDbDataAdapter("SELECT * From " & nomeTabella & " WHERE Press_GUID='" & SqlText(GUID_Pressione) & "' AND Piastra_GUID ='" & SqlText(GUID_Piastra) & "';", db.Connessione)
         objDataSet = New DataSet
 
-        objAdapter.Fill(objDataSet, n)
-        mTable = objDataSet.Tables(n)
+        objAdapter.Fill(objDataSet, nomeTabella)
+        mTable = objDataSet.Tables(nomeTabella)
 
         ' The row is added only when the pair is absent, so repeated calls leave a single link.
         If mTable.Rows.Count = 0 Then
             Dim mRow As DataRow = mTable.Rows.Add()
             ' IDASS is the primary key and the table does not generate it, so it comes from NewId.
-            mRow("IDASS") = UtilityDB.NewId(db.Connessione, n, "IDASS")
+            mRow("IDASS") = UtilityDB.NewId(db.Connessione, nomeTabella, "IDASS")
             mRow("Press_GUID") = GUID_Pressione
             mRow("Piastra_GUID") = GUID_Piastra
             Dim objCommandBuilder As New OleDb.OleDbCommandBuilder(objAdapter)
-            objAdapter.Update(objDataSet, n)
+            objAdapter.Update(objDataSet, nomeTabella)
         End If
 
         objAdapter = Nothing
