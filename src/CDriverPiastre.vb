@@ -147,7 +147,7 @@ Public Class CDriverPiastre
             If Comando <> "" Then
                 Dim objCommand As New OleDb.OleDbCommand(Comando, cn)
                 Try
-                    Dim totalModificationNumber = objCommand.ExecuteNonQuery()
+                    objCommand.ExecuteNonQuery()
 
                 Catch ex As Exception
 
@@ -336,7 +336,7 @@ Public Class CDriverPiastre
             If sCmd <> "" Then
                 Dim objCommand As New OleDb.OleDbCommand(sCmd, cn)
                 Try
-                    Dim totalModificationNumber = objCommand.ExecuteNonQuery()
+                    objCommand.ExecuteNonQuery()
                 Catch ex As Exception
 
                 End Try
@@ -700,7 +700,7 @@ Public Class CDriverPiastre
             Sfx = Sfx & "_Out"
         End If
 
-        If Circ <> 2 Then
+        If Circ <> Tipi.iCircuito.Secondario Then
             Sfx = Sfx & "_P"
         Else
             Sfx = Sfx & "_S"
@@ -993,8 +993,8 @@ Public Class CDriverPiastre
         If Db Is Nothing Then Return retCoeff
         If Db.Connessione Is Nothing Then Return retCoeff
 
-        Dim tmp1 As Long
-        Dim tmp2 As Long
+        Dim idxInf As Long
+        Dim idxSup As Long
 
         ' The exact lookup rounds the angle with CInt, so 44.6 finds the 45 row and needs no
         ' interpolation. Interpolation between neighbouring rows is reached only when no row
@@ -1036,36 +1036,36 @@ Public Class CDriverPiastre
                     ' Between the two, the loop takes the first row whose angle is not below the
                     ' request, together with the row before it.
                     If Angolo - MinAngle <= 0 Then
-                        tmp1 = 0
-                        tmp2 = 0
+                        idxInf = 0
+                        idxSup = 0
                     ElseIf Angolo - MaxAngle < 0 Then
                         ' Example with rows 30, 45, 60 and Angolo 50: idx 1 holds 45, which is
-                        ' below 50, and idx 2 holds 60, so tmp1 = 1 and tmp2 = 2.
+                        ' below 50, and idx 2 holds 60, so idxInf = 1 and idxSup = 2.
                         For idx = 1 To MaxRow
                             If Angolo <= dt.Rows(idx).Item("ANGLE") Then
-                                tmp1 = idx - 1
-                                tmp2 = idx
+                                idxInf = idx - 1
+                                idxSup = idx
                                 Exit For
                             End If
                         Next idx
                     Else
-                        tmp1 = MaxRow
-                        tmp2 = MaxRow
+                        idxInf = MaxRow
+                        idxSup = MaxRow
 
                     End If
 
                     ' Each coefficient is interpolated on its own over the same pair of rows. For
                     ' 50 degrees with the seeded values, CHt = 0.3 + (50 - 45) × (0.108 - 0.3) /
                     ' (60 - 45) = 0.236.
-                    retCoeff.CHt = FUNZ(Angolo, dt, "CHt", tmp1, tmp2)
-                    retCoeff.Yt = FUNZ(Angolo, dt, "Yt", tmp1, tmp2)
-                    retCoeff.CHl = FUNZ(Angolo, dt, "CHl", tmp1, tmp2)
-                    retCoeff.Yl = FUNZ(Angolo, dt, "Yl", tmp1, tmp2)
-                    retCoeff.Re = FUNZ(Angolo, dt, "Re", tmp1, tmp2)
-                    retCoeff.KPt = FUNZ(Angolo, dt, "KPt", tmp1, tmp2)
-                    retCoeff.Zt = FUNZ(Angolo, dt, "Zt", tmp1, tmp2)
-                    retCoeff.KPl = FUNZ(Angolo, dt, "KPl", tmp1, tmp2)
-                    retCoeff.Zl = FUNZ(Angolo, dt, "Zl", tmp1, tmp2)
+                    retCoeff.CHt = InterpolaColonna(Angolo, dt, "CHt", idxInf, idxSup)
+                    retCoeff.Yt = InterpolaColonna(Angolo, dt, "Yt", idxInf, idxSup)
+                    retCoeff.CHl = InterpolaColonna(Angolo, dt, "CHl", idxInf, idxSup)
+                    retCoeff.Yl = InterpolaColonna(Angolo, dt, "Yl", idxInf, idxSup)
+                    retCoeff.Re = InterpolaColonna(Angolo, dt, "Re", idxInf, idxSup)
+                    retCoeff.KPt = InterpolaColonna(Angolo, dt, "KPt", idxInf, idxSup)
+                    retCoeff.Zt = InterpolaColonna(Angolo, dt, "Zt", idxInf, idxSup)
+                    retCoeff.KPl = InterpolaColonna(Angolo, dt, "KPl", idxInf, idxSup)
+                    retCoeff.Zl = InterpolaColonna(Angolo, dt, "Zl", idxInf, idxSup)
                 End If
 
             End If
@@ -1081,7 +1081,7 @@ Public Class CDriverPiastre
     ''' Angolo is declared Integer, so a Double angle passed in is rounded first; for example 47.6
     ''' becomes 48.
     ''' </summary>
-    Private Function FUNZ(ByVal Angolo As Integer, ByRef dt As DataTable, ByVal C As String, ByVal i1 As Integer, ByVal i2 As Integer) As Double
+    Private Function InterpolaColonna(ByVal Angolo As Integer, ByRef dt As DataTable, ByVal C As String, ByVal i1 As Integer, ByVal i2 As Integer) As Double
 
         Dim Y1 As Double
         Dim Y2 As Double
@@ -1098,7 +1098,7 @@ Public Class CDriverPiastre
         ' This is the straight line through (X1, Y1) and (X2, Y2). When i1 and i2 point at the same
         ' row, an angle outside the stored range, that row's value holds.
         If X2 = X1 Then Return Y1
-        FUNZ = Y1 + (Angolo - X1) * (Y2 - Y1) / (X2 - X1)
+        InterpolaColonna = Y1 + (Angolo - X1) * (Y2 - Y1) / (X2 - X1)
 
     End Function
     ''' <summary>
@@ -2337,9 +2337,9 @@ Public Class CDriverPiastre
         Dim i As Integer
         Dim db As CDatabaseMDB
 
-        Dim tmp As Boolean
+        Dim includi As Boolean
         Dim mTable As DataTable
-        Dim Tmp_ As Common.CUniList
+        Dim pressioniCategoria As Common.CUniList
         Dim j As Integer
         Dim K As Integer
 
@@ -2364,23 +2364,23 @@ Public Class CDriverPiastre
             myReader = UtilityDB.OpenDataReader(db.Connessione, "SELECT * From  Tbl_Pressioni_Categorie;")
 
             Do While myReader.Read
-                tmp = False
+                includi = False
                 If mTable Is Nothing Then
-                    tmp = True
+                    includi = True
                 Else
-                    Tmp_ = CaricaPressioni(index_db, myReader.Item("IdCategoria"), "")
+                    pressioniCategoria = CaricaPressioni(index_db, myReader.Item("IdCategoria"), "")
                     For K = 0 To mTable.Rows.Count - 1
-                        For j = 0 To Tmp_.Count - 1
-                            ' Exit For leaves only the inner loop, but tmp stays True, so the
+                        For j = 0 To pressioniCategoria.Count - 1
+                            ' Exit For leaves only the inner loop, but includi stays True, so the
                             ' outer loop cannot undo the match.
-                            If Trim(Tmp_.Item(j).GUID) = Trim(mTable.Rows(K).Item("Press_GUID")) Then
-                                tmp = True : Exit For
+                            If Trim(pressioniCategoria.Item(j).GUID) = Trim(mTable.Rows(K).Item("Press_GUID")) Then
+                                includi = True : Exit For
                             End If
 
                         Next j
                     Next K
                 End If
-                If tmp = True Then
+                If includi = True Then
                     ' With Saveindex_db_InGuid the GUID becomes "index-IdCategoria", for example
                     ' "1-3" for category 3 in database 1. Categories with the same Id in different
                     ' databases then stay distinct in a merged list.
@@ -2667,24 +2667,24 @@ Public Class CDriverPiastre
         myReader = UtilityDB.OpenDataReader(db.Connessione, "SELECT * From  Tbl_Pressioni WHERE IdCategoria =" & IdCategoria & " AND Abilitato=True ORDER BY IDOrdine;")
 
         If Not myReader Is Nothing Then
-            Dim tmp As Boolean
+            Dim includi As Boolean
             Dim i As Integer
 
             While myReader.Read
 
-                tmp = False
+                includi = False
                 If mTable Is Nothing Then
-                    tmp = True
+                    includi = True
                 Else
                     For i = 0 To mTable.Rows.Count - 1
                         ' GUIDs are compared trimmed, so padded and unpadded stored values still
                         ' match.
                         If Trim(myReader.Item("Press_GUID")) = Trim(mTable.Rows(i)("Press_GUID")) Then
-                            tmp = True : Exit For
+                            includi = True : Exit For
                         End If
                     Next
                 End If
-                If tmp = True Then
+                If includi = True Then
                     mList.AddItem(myReader.Item("PressioneNominale"), myReader.Item("IDPressione"), myReader.Item("Press_GUID"), Nothing)
                 End If
             End While
@@ -2746,23 +2746,23 @@ Public Class CDriverPiastre
         Dim objAdapter As OleDb.OleDbDataAdapter
         Dim mTable As DataTable
 
-        Dim n As String = "Tbl_Pressioni_Piastre"
+        Dim nomeTabella As String = "Tbl_Pressioni_Piastre"
 
-        objAdapter = New OleDb.OleDbDataAdapter("SELECT * From " & n & " WHERE Press_GUID='" & SqlText(GUID_Pressione) & "' AND Piastra_GUID ='" & SqlText(GUID_Piastra) & "';", db.Connessione)
+        objAdapter = New OleDb.OleDbDataAdapter("SELECT * From " & nomeTabella & " WHERE Press_GUID='" & SqlText(GUID_Pressione) & "' AND Piastra_GUID ='" & SqlText(GUID_Piastra) & "';", db.Connessione)
         objDataSet = New DataSet
 
-        objAdapter.Fill(objDataSet, n)
-        mTable = objDataSet.Tables(n)
+        objAdapter.Fill(objDataSet, nomeTabella)
+        mTable = objDataSet.Tables(nomeTabella)
 
         ' The row is added only when the pair is absent, so repeated calls leave a single link.
         If mTable.Rows.Count = 0 Then
             Dim mRow As DataRow = mTable.Rows.Add()
             ' IDASS is the primary key and the table does not generate it, so it comes from NewId.
-            mRow("IDASS") = UtilityDB.NewId(db.Connessione, n, "IDASS")
+            mRow("IDASS") = UtilityDB.NewId(db.Connessione, nomeTabella, "IDASS")
             mRow("Press_GUID") = GUID_Pressione
             mRow("Piastra_GUID") = GUID_Piastra
             Dim objCommandBuilder As New OleDb.OleDbCommandBuilder(objAdapter)
-            objAdapter.Update(objDataSet, n)
+            objAdapter.Update(objDataSet, nomeTabella)
         End If
 
         objAdapter = Nothing
@@ -3221,16 +3221,16 @@ Public Class CDriverPiastre
         If db Is Nothing Then Return 0
         If db.Connessione Is Nothing Then Return 0
 
-        Dim tmp As DataTable = CUtilityDB.GetFilledTable("SELECT * From  Tbl_Prezzi_Pesi_Piastre WHERE PlateGeometryGUID='" & SqlText(Geom_GUID) & "' AND GUID_Materiale='" & SqlText(Mat_GUID) & "'", db.Connessione)
+        Dim mTable As DataTable = CUtilityDB.GetFilledTable("SELECT * From  Tbl_Prezzi_Pesi_Piastre WHERE PlateGeometryGUID='" & SqlText(Geom_GUID) & "' AND GUID_Materiale='" & SqlText(Mat_GUID) & "'", db.Connessione)
 
-        If Not tmp Is Nothing Then
+        If Not mTable Is Nothing Then
 
-            For i = 0 To tmp.Rows.Count - 1
-                If tmp.Rows(i)("Spessore") = Spessore Then
+            For i = 0 To mTable.Rows.Count - 1
+                If mTable.Rows(i)("Spessore") = Spessore Then
                     If bPeso Then
-                        Return tmp.Rows(i)("Peso")
+                        Return mTable.Rows(i)("Peso")
                     Else
-                        Return tmp.Rows(i)("Prezzo")
+                        Return mTable.Rows(i)("Prezzo")
                     End If
                 End If
             Next i
@@ -3249,18 +3249,18 @@ Public Class CDriverPiastre
         If db Is Nothing Then Return 0
         If db.Connessione Is Nothing Then Return 0
 
-        Dim tmp As DataTable = CUtilityDB.GetFilledTable("SELECT * From  Tbl_Prezzi_Pesi_TelaioByPiastra WHERE PlateGeometryGUID='" & SqlText(Geom_GUID) & "' AND GUID_Materiale='" & SqlText(Mat_GUID) & "' AND PN_GUID='" & SqlText(PRess_GUID) & "'", db.Connessione)
+        Dim mTable As DataTable = CUtilityDB.GetFilledTable("SELECT * From  Tbl_Prezzi_Pesi_TelaioByPiastra WHERE PlateGeometryGUID='" & SqlText(Geom_GUID) & "' AND GUID_Materiale='" & SqlText(Mat_GUID) & "' AND PN_GUID='" & SqlText(PRess_GUID) & "'", db.Connessione)
 
-        If Not tmp Is Nothing Then
+        If Not mTable Is Nothing Then
 
-            For i = 0 To tmp.Rows.Count - 1
+            For i = 0 To mTable.Rows.Count - 1
                 ' Both band ends are inclusive and the first matching row wins. With bands 1–50
                 ' and 50–100, NP 50 takes the first band.
-                If tmp.Rows(i)("NP_Min") <= NP And NP <= tmp.Rows(i)("NP_Max") Then
+                If mTable.Rows(i)("NP_Min") <= NP And NP <= mTable.Rows(i)("NP_Max") Then
                     If bPeso Then
-                        Return tmp.Rows(i)("Peso")
+                        Return mTable.Rows(i)("Peso")
                     Else
-                        Return tmp.Rows(i)("Prezzo")
+                        Return mTable.Rows(i)("Prezzo")
                     End If
 
                 End If
@@ -3281,15 +3281,15 @@ Public Class CDriverPiastre
         If db Is Nothing Then Return 0
         If db.Connessione Is Nothing Then Return 0
 
-        Dim tmp As DataTable = CUtilityDB.GetFilledTable("SELECT * From  Tbl_Prezzi_Pesi_GuarnByPiastra WHERE PlateGeometryGUID='" & SqlText(Geom_GUID) & "' AND GUID_Materiale='" & SqlText(Mat_GUID) & "'", db.Connessione)
+        Dim mTable As DataTable = CUtilityDB.GetFilledTable("SELECT * From  Tbl_Prezzi_Pesi_GuarnByPiastra WHERE PlateGeometryGUID='" & SqlText(Geom_GUID) & "' AND GUID_Materiale='" & SqlText(Mat_GUID) & "'", db.Connessione)
 
-        If Not tmp Is Nothing Then
+        If Not mTable Is Nothing Then
             ' Only the first row is used, whatever the table holds.
-            If tmp.Rows.Count > 0 Then
+            If mTable.Rows.Count > 0 Then
                 If bPeso Then
-                    Return tmp.Rows(0)("Peso")
+                    Return mTable.Rows(0)("Peso")
                 Else
-                    Return tmp.Rows(0)("Prezzo")
+                    Return mTable.Rows(0)("Prezzo")
                 End If
 
             End If
