@@ -599,7 +599,7 @@ Public Class CDriverGestioneLingue
     ''' Deletes one translation id from the dictionary or a program table.
     ''' </summary>
     Public Function EliminaTraduzione(ByVal Tipo_Database As eSorgenteTraduzioni, ByVal IdTraduzione As Integer, Optional ByVal Nome_Programma As String = "") As Boolean
-        Dim DA As OleDb.OleDbCommand
+        Dim CMD As OleDb.OleDbCommand
         Dim mSQL As String
         Dim Tab_Programma As String = ""
 
@@ -609,22 +609,22 @@ Public Class CDriverGestioneLingue
             Case eSorgenteTraduzioni.eDizionarioComune
                 ' Removes the rows of every language for this id. "DELETE *" is Access SQL syntax.
                 mSQL = "DELETE * From Tbl_DizionarioComune WHERE IdTraduzione=" & IdTraduzione
-                DA = New OleDb.OleDbCommand(mSQL, cn_Dizionario)
+                CMD = New OleDb.OleDbCommand(mSQL, cn_Dizionario)
 
             Case eSorgenteTraduzioni.eTraduzioniStandard
                 mSQL = "DELETE * From  " & Tab_Programma & " WHERE IdTraduzione=" & IdTraduzione
-                DA = New OleDb.OleDbCommand(mSQL, cn_Database_Std)
+                CMD = New OleDb.OleDbCommand(mSQL, cn_Database_Std)
 
             Case eSorgenteTraduzioni.eTraduzioniCustom
                 mSQL = "DELETE * From  " & Tab_Programma & " WHERE IdTraduzione=" & IdTraduzione
-                DA = New OleDb.OleDbCommand(mSQL, cn_Database_Cst)
+                CMD = New OleDb.OleDbCommand(mSQL, cn_Database_Cst)
 
             Case Else
                 Return True
 
         End Select
 
-        DA.ExecuteNonQuery()
+        CMD.ExecuteNonQuery()
         Return True
     End Function
 
