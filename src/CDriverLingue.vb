@@ -549,9 +549,9 @@ Public Class CDriverLingue
                 Dim Abilitata As Boolean = InStr(ListaLinguaDaAbilitare, ";" & DTLinguaStandard.Rows(i).Item("IdLingua") & ";") > 0
                 ' False and Abilitata are concatenated as True/False, which Jet SQL reads as
                 ' boolean literals.
-                Dim sProdotto As String = "INSERT INTO Tbl_infoLingue (IdLingua,Nome,NomeInternazionale,Def,Icona,Enabled) VALUES(" & DTLinguaStandard.Rows(i).Item("IdLingua") & ",'" & Replace(DTLinguaStandard.Rows(i).Item("Nome") & "", "'", "''") & "','" & Replace(DTLinguaStandard.Rows(i).Item("NomeInternazionale") & "", "'", "''") & "'," & False & ",'" & Replace(DTLinguaStandard.Rows(i).Item("Icona") & "", "'", "''") & "'," & Abilitata & ")"
+                Dim sSQL As String = "INSERT INTO Tbl_infoLingue (IdLingua,Nome,NomeInternazionale,Def,Icona,Enabled) VALUES(" & DTLinguaStandard.Rows(i).Item("IdLingua") & ",'" & Replace(DTLinguaStandard.Rows(i).Item("Nome") & "", "'", "''") & "','" & Replace(DTLinguaStandard.Rows(i).Item("NomeInternazionale") & "", "'", "''") & "'," & False & ",'" & Replace(DTLinguaStandard.Rows(i).Item("Icona") & "", "'", "''") & "'," & Abilitata & ")"
                 ' Needs an open customer connection.
-                Dim comm As OleDbCommand = New OleDbCommand(sProdotto, Cn_Cst)
+                Dim comm As OleDbCommand = New OleDbCommand(sSQL, Cn_Cst)
                 comm.ExecuteNonQuery()
                 comm.Dispose()
             End If
@@ -717,8 +717,8 @@ Public Class CDriverLingue
         If dt.Rows.Count > 0 Then
             AggiornaTraduzioneCustomer = IDT
             'UPDATE 
-            Dim sProdotto As String = "UPDATE " & Table & " SET Traduzione='" & S & "' WHERE IdTraduzione=" & IDT & "AND IdLingua=" & IDL
-            Dim comm As OleDbCommand = New OleDbCommand(sProdotto, cn)
+            Dim sSQL As String = "UPDATE " & Table & " SET Traduzione='" & S & "' WHERE IdTraduzione=" & IDT & "AND IdLingua=" & IDL
+            Dim comm As OleDbCommand = New OleDbCommand(sSQL, cn)
             comm.ExecuteNonQuery()
             comm.Dispose()
         Else
@@ -731,8 +731,8 @@ Public Class CDriverLingue
     Public Function AggiungiTraduzioneCustomer(Table As String, IDL As Integer, IDT As Integer, S As String, ByRef cn As OleDbConnection) As Integer
         S = Replace(S, "'", "''")
 
-        Dim sProdotto As String = "INSERT INTO " & Table & " (IdTraduzione,IdLingua,Traduzione) VALUES(" & IDT & "," & IDL & ",'" & S & "')"
-        Dim comm As OleDbCommand = New OleDbCommand(sProdotto, cn)
+        Dim sSQL As String = "INSERT INTO " & Table & " (IdTraduzione,IdLingua,Traduzione) VALUES(" & IDT & "," & IDL & ",'" & S & "')"
+        Dim comm As OleDbCommand = New OleDbCommand(sSQL, cn)
         comm.ExecuteNonQuery()
         comm.Dispose()
         Return IDT
@@ -763,8 +763,8 @@ Public Class CDriverLingue
             IDT = idPartenza
         End If
 
-        Dim sProdotto As String = "INSERT INTO Tbl_NewAhuCad3D (IdTraduzione,IdLingua,Traduzione) VALUES(" & IDT & "," & idLingua & ",'" & sTraduzione & "')"
-        Dim comm As OleDbCommand = New OleDbCommand(sProdotto, cn)
+        Dim sSQL As String = "INSERT INTO Tbl_NewAhuCad3D (IdTraduzione,IdLingua,Traduzione) VALUES(" & IDT & "," & idLingua & ",'" & sTraduzione & "')"
+        Dim comm As OleDbCommand = New OleDbCommand(sSQL, cn)
         comm.ExecuteNonQuery()
 
         Dim tabellaLingue As DataTable = GetDataTableLingue()
@@ -773,9 +773,9 @@ Public Class CDriverLingue
             For i As Integer = 0 To tabellaLingue.Rows.Count - 1
                 ' The requested language was inserted above, so it is skipped here.
                 If tabellaLingue.Rows(i).Item("IdLingua") <> idLingua Then
-                    sProdotto = "INSERT INTO Tbl_NewAhuCad3D (IdTraduzione,IdLingua,Traduzione) VALUES(" & IDT & "," & tabellaLingue.Rows(i).Item("IdLingua") & ",'" & sTraduzione & "')"
+                    sSQL = "INSERT INTO Tbl_NewAhuCad3D (IdTraduzione,IdLingua,Traduzione) VALUES(" & IDT & "," & tabellaLingue.Rows(i).Item("IdLingua") & ",'" & sTraduzione & "')"
 
-                    comm = New OleDbCommand(sProdotto, cn)
+                    comm = New OleDbCommand(sSQL, cn)
                     comm.ExecuteNonQuery()
                 End If
             Next
@@ -790,8 +790,8 @@ Public Class CDriverLingue
     Public Function ModificaTraduzioneCustomer(idLingua As Integer, idTraduzione As Integer, sTraduzione As String, idPartenza As Integer) As Integer
         sTraduzione = Replace(sTraduzione, "'", "''")
 
-        Dim sProdotto As String = "UPDATE Tbl_NewAhuCad3D SET Traduzione='" & sTraduzione & "' WHERE IdTraduzione=" & idTraduzione & "AND IdLingua=" & idLingua
-        Dim comm As OleDbCommand = New OleDbCommand(sProdotto, myDatabase_Cst)
+        Dim sSQL As String = "UPDATE Tbl_NewAhuCad3D SET Traduzione='" & sTraduzione & "' WHERE IdTraduzione=" & idTraduzione & "AND IdLingua=" & idLingua
+        Dim comm As OleDbCommand = New OleDbCommand(sSQL, myDatabase_Cst)
         comm.ExecuteNonQuery()
         comm.Dispose()
 
