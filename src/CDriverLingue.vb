@@ -397,7 +397,6 @@ Public Class CDriverLingue
 
     Public Function IdLinguaDaNome(sLingua As String, Optional bDBCustomer As Boolean = False) As Integer Implements IDriverLingue.IdLinguaDaNome
         Dim rsAPPOGGIO As OleDbDataReader
-        Dim listaNomeIcona As New List(Of String)
 
         Dim cn As OleDbConnection
 
@@ -423,7 +422,6 @@ Public Class CDriverLingue
 
     Public Function DaNomeIdLingua(IdLingua As Integer, Optional bDBCustomer As Boolean = False) As String Implements IDriverLingue.DaNomeIdLingua
         Dim rsAPPOGGIO As OleDbDataReader
-        Dim listaNomeIcona As New List(Of String)
 
         Dim cn As OleDbConnection
 
@@ -454,8 +452,6 @@ Public Class CDriverLingue
         Else
             cn = myDatabase_Std
         End If
-
-        Dim listaNomeIcona As New List(Of String)
 
         rsAPPOGGIO = UtilityDB.OpenDataReader(cn, "SELECT * From Tbl_InfoLingue WHERE Nome = '" & Replace(sLingua, "'", "''") & "';")
 
@@ -493,7 +489,6 @@ Public Class CDriverLingue
 
     Public Function LinguaDefault(sLingua As String, Optional bDBCustomer As Boolean = False) As Boolean Implements IDriverLingue.LinguaDefault
         Dim rsAPPOGGIO As OleDbDataReader
-        Dim listaNomeIcona As New List(Of String)
 
         Dim cn As OleDbConnection
         If bDBCustomer And (Not (myDatabase_Cst Is Nothing)) Then
@@ -580,7 +575,7 @@ Public Class CDriverLingue
 
     Public Function ListaLingue(Optional bSoloAbilitate As Boolean = True, Optional bDBCustomer As Boolean = False) As System.Collections.Generic.List(Of String) Implements Common.IDriverLingue.ListaLingue
         Dim rsAPPOGGIO As OleDbDataReader
-        Dim listaNomeIcona As New List(Of String)
+        Dim listaNomi As New List(Of String)
 
         Dim cn As OleDbConnection
         If bDBCustomer And (Not (myDatabase_Cst Is Nothing)) Then
@@ -619,14 +614,14 @@ Public Class CDriverLingue
             End If
 
             If bDaAggiungere Then
-                listaNomeIcona.Add(rsAPPOGGIO("Nome"))
+                listaNomi.Add(rsAPPOGGIO("Nome"))
             End If
         Loop
 
         rsAPPOGGIO.Close()
         rsAPPOGGIO = Nothing
 
-        Return listaNomeIcona
+        Return listaNomi
     End Function
 
     Public Function ListaIconeLingue() As System.Collections.Generic.List(Of String) Implements Common.IDriverLingue.ListaIconeLingue
@@ -664,7 +659,6 @@ Public Class CDriverLingue
 
     Public Function GetInfoLingueAbilitate() As DataTable Implements IDriverLingue.GetInfoLingueAbilitate
         Dim rsAPPOGGIO As OleDbDataReader
-        Dim listaNomeIcona As New List(Of String)
 
         rsAPPOGGIO = UtilityDB.OpenDataReader(myDatabase_Std, "SELECT * From Tbl_InfoLingue WHERE Enabled=True ORDER BY IdLingua")
 
