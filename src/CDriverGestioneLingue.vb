@@ -215,7 +215,7 @@ Public Class CDriverGestioneLingue
     End Function
 
     Public Function ListaIDTraduzioni(ByVal Tipo_Database As eSorgenteTraduzioni, Optional ByVal Nome_Programma As String = "", Optional ByVal Tabella_Programma As String = "") As List(Of Integer)
-        Dim IDL As New List(Of Integer)
+        Dim L_ID_Traduzioni As New List(Of Integer)
         Dim DR As System.Data.OleDb.OleDbDataReader
         Dim Tabella_Sorgente As String = ""
 
@@ -241,12 +241,12 @@ Public Class CDriverGestioneLingue
         End Select
 
         While DR.Read
-            IDL.Add(DR("IdTraduzione"))
+            L_ID_Traduzioni.Add(DR("IdTraduzione"))
         End While
 
         DR.Close()
 
-        Return IDL
+        Return L_ID_Traduzioni
     End Function
 
     ''' <summary>
