@@ -295,14 +295,14 @@ Partial Public Class CDriverFluidi
             '*************************************
             'Carica le particolarità del tipo di struttura
             Select Case TipoDati
-                Case Tipi.TipoStruttura.STR_PUNTI
+                Case Tipi.TipoStruttura.Classica
                     GetPunti(vstr)
 
-                Case Tipi.TipoStruttura.STR_POLTFUN
+                Case Tipi.TipoStruttura.ConDescrizioneFissa
                     'Carica i coefficenti dei polinomi
                     GetCoeffPolti(vstr)
 
-                Case Tipi.TipoStruttura.STR_PROP8
+                Case Tipi.TipoStruttura.DerivatoProp8
                     'Cerca se esiste l'altro file .FLD o .MIX
                     m_NomefileProp8 = GetNomefileProp8(vstr)
 

@@ -1,7 +1,5 @@
 Imports Microsoft.VisualBasic.FileIO.FileSystem
 
-Imports CM = Common
-Imports APPZ = DBDriverMDB
 Imports Common
 
 Partial Public Class CDriverFluidi
@@ -9,7 +7,7 @@ Partial Public Class CDriverFluidi
 #Region "Sottoclassi Nascoste"
 
     Partial Public Class CMiscLiq
-        Implements CM.IDriverFluidi.IFluido
+        Implements Common.IDriverFluidi.IFluido
 
 #Region "Variabili locali"
 
@@ -316,7 +314,7 @@ Partial Public Class CDriverFluidi
     End Class
 
     Partial Public Class CRefrig
-        Implements CM.IDriverFluidi.IFluido 'Ocio
+        Implements Common.IDriverFluidi.IFluido 'Ocio
 
 #Region "Variabili locali"
 
@@ -329,7 +327,7 @@ Partial Public Class CDriverFluidi
         ''' Binds the record to the fluids database category at the given index.
         ''' </summary>
         Sub New(ByVal index_id As Integer)
-            c_CategoriaDB = Common.Tipi.CategorieDiDatabase.CategoriaDB_Fluidi
+            c_CategoriaDB = Common.Tipi.CategorieDiDatabase.Fluidi
             IndexDB = index_id
         End Sub
 
@@ -353,12 +351,12 @@ Partial Public Class CDriverFluidi
         ''' The array must already be sized, by ImpostaNrFluidi or a load. An index out of range
         ''' reads as Nothing, and a write to it is ignored.
         ''' </summary>
-        Default Public Property ListaFluidi(ByVal id As Integer) As String Implements CM.IDriverFluidi.IFluido.ListaFluidi
+        Default Public Property ListaFluidi(ByVal id As Integer) As String Implements Common.IDriverFluidi.IFluido.ListaFluidi
             Get
                 If (id >= LBound(m_ListaFluidi) And id <= UBound(m_ListaFluidi)) Then
                     ListaFluidi = m_ListaFluidi(id)
                 Else
-                    ListaFluidi = CType(Nothing, String)
+                    ListaFluidi = Nothing
                 End If
             End Get
             Set(ByVal Value As String)
@@ -383,13 +381,13 @@ Partial Public Class CDriverFluidi
             End Set
         End Property
 
-        Public ReadOnly Property NFluidi() As Integer Implements CM.IDriverFluidi.IFluido.NFluidi
+        Public ReadOnly Property NFluidi() As Integer Implements Common.IDriverFluidi.IFluido.NFluidi
             Get
                 NFluidi = m_NFluidi
             End Get
         End Property
 
-        Public Property NomeFile() As String Implements CM.IDriverFluidi.IFluido.NomeFile
+        Public Property NomeFile() As String Implements Common.IDriverFluidi.IFluido.NomeFile
             Get
                 NomeFile = m_NomeFile
             End Get
@@ -397,7 +395,7 @@ Partial Public Class CDriverFluidi
                 m_NomeFile = Value
             End Set
         End Property
-        Public Property IdFluido() As Integer Implements CM.IDriverFluidi.IFluido.IdFluido
+        Public Property IdFluido() As Integer Implements Common.IDriverFluidi.IFluido.IdFluido
             Get
                 IdFluido = m_IdFluido
             End Get
@@ -406,7 +404,7 @@ Partial Public Class CDriverFluidi
             End Set
         End Property
 
-        Public Property IdDescrizione() As Integer Implements CM.IDriverFluidi.IFluido.IdDescrizione
+        Public Property IdDescrizione() As Integer Implements Common.IDriverFluidi.IFluido.IdDescrizione
             Get
                 IdDescrizione = m_IdDescrizione
             End Get
@@ -414,7 +412,7 @@ Partial Public Class CDriverFluidi
                 m_IdDescrizione = Value
             End Set
         End Property
-        Public Property FluidoFast() As Boolean Implements CM.IDriverFluidi.IFluido.FluidoFast
+        Public Property FluidoFast() As Boolean Implements Common.IDriverFluidi.IFluido.FluidoFast
             Get
                 FluidoFast = m_FluidoFast
             End Get
@@ -422,7 +420,7 @@ Partial Public Class CDriverFluidi
                 m_FluidoFast = Value
             End Set
         End Property
-        Public Property Descrizione() As String Implements CM.IDriverFluidi.IFluido.Descrizione
+        Public Property Descrizione() As String Implements Common.IDriverFluidi.IFluido.Descrizione
             Get
                 Descrizione = m_Descrizione
             End Get

@@ -21,7 +21,7 @@ Partial Public Class CDriverFluidi
             PercVolume = 2
         End Enum
 
-        'Variabili locali per conservare i valori delle proprietÃ 
+        'Variabili locali per conservare i valori delle proprietà
 
         ''' <summary>
         ''' Loads the row whose FileName equals m_NomeFile, then reads the composition file that
@@ -388,9 +388,9 @@ Partial Public Class CDriverFluidi
         Implements Common.IDriverFluidi.IFluido
 
 
-        Friend c_CategoriaDB As CategorieDiDatabase = 17
+        Friend c_CategoriaDB As CategorieDiDatabase = CategorieDiDatabase.Fluidi
 
-        'Variabili locali per conservare i valori delle proprietÃ 
+        'Variabili locali per conservare i valori delle proprietà
         Private m_Descrizione As String
         Private m_FluidoFast As Boolean
         Private m_IdDescrizione As Integer

@@ -76,7 +76,7 @@ Partial Public Class CDriverFluidi
         If dr.Read Then
             ' Only TipoStruttura 3 counts. When no row matches, the function keeps its default
             ' False.
-            IsFluidoRefProp = (dr("TipoStruttura") = 3)
+            IsFluidoRefProp = (dr("TipoStruttura") = TipoStruttura.DerivatoProp8)
         End If
         dr.Close()
         dr = Nothing
