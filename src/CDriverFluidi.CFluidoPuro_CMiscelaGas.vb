@@ -19,11 +19,11 @@ Partial Public Class CDriverFluidi
             Dim ds As New DataSet
             Dim dt As DataTable
             Dim dr As DataRow
-            Dim Sql As String
+            Dim sTabella As String
             Dim MaxID As Integer
             Dim Status As Integer
-            Dim Path As String
-            Dim PathKiller As String
+            Dim PathNeutro As String
+            Dim PathFluido As String
 
 
             If DB Is Nothing Then Return False
@@ -34,14 +34,14 @@ Partial Public Class CDriverFluidi
             ' returns Nothing, which a Boolean function turns into False.
             If m_TipoDati = common.TipoStruttura.Classica _
                 Or m_TipoDati = common.TipoStruttura.ConDescrizioneFissa Then
-                Path = GestoreCorrente.CartellaFluidi(IndexDB) & "\Support\NEUTRO.FLSP"
+                PathNeutro = GestoreCorrente.CartellaFluidi(IndexDB) & "\Support\NEUTRO.FLSP"
 
 
             ElseIf m_TipoDati = common.TipoStruttura.DerivatoProp8 Then
                 If m_TipoFluidoPuro = common.TipoFluidoConst.LiquidoPuro Then
-                    Path = GestoreCorrente.CartellaFluidi(IndexDB) & "\Support\NEUTRO_P8.FLSP"
+                    PathNeutro = GestoreCorrente.CartellaFluidi(IndexDB) & "\Support\NEUTRO_P8.FLSP"
                 ElseIf m_TipoFluidoPuro = common.TipoFluidoConst.GasPuro Then
-                    Path = GestoreCorrente.CartellaFluidi(IndexDB) & "\Support\NEUTRO_P8.FGSP"
+                    PathNeutro = GestoreCorrente.CartellaFluidi(IndexDB) & "\Support\NEUTRO_P8.FGSP"
                 End If
 
 
@@ -64,20 +64,20 @@ Partial Public Class CDriverFluidi
             ' to one, so one backslash is put back in front. For example,
             ' "\\srv\Fluidi\\Support\NEUTRO.FLSP" becomes "\\srv\Fluidi\Support\NEUTRO.FLSP".
             ' Local paths are collapsed and then made absolute by GetFullPath instead.
-            If Path.Chars(0) = "\"c And Path.Chars(1) = "\"c Then
-                Path = "\" & Replace(Path, "\\", "\")
-                PathKiller = "\" & Replace(GestoreCorrente.CartellaFluidi(IndexDB) & "\SFluids\" & m_NomeFile, "\\", "\")
+            If PathNeutro.Chars(0) = "\"c And PathNeutro.Chars(1) = "\"c Then
+                PathNeutro = "\" & Replace(PathNeutro, "\\", "\")
+                PathFluido = "\" & Replace(GestoreCorrente.CartellaFluidi(IndexDB) & "\SFluids\" & m_NomeFile, "\\", "\")
             Else
                 '**** sostituisco backslash doppi se esistenti con uno solo...
-                Path = IO.Path.GetFullPath(Replace(Path, "\\", "\"))
-                PathKiller = IO.Path.GetFullPath(Replace(GestoreCorrente.CartellaFluidi(IndexDB) & "\SFluids\" & m_NomeFile, "\\", "\"))
+                PathNeutro = IO.Path.GetFullPath(Replace(PathNeutro, "\\", "\"))
+                PathFluido = IO.Path.GetFullPath(Replace(GestoreCorrente.CartellaFluidi(IndexDB) & "\SFluids\" & m_NomeFile, "\\", "\"))
             End If
 
             '****cancello il vecchio se esiste.
-            If FileExists(PathKiller) Then
-                Kill(PathKiller)
+            If FileExists(PathFluido) Then
+                Kill(PathFluido)
             End If
-            FileCopy(Path, PathKiller)
+            FileCopy(PathNeutro, PathFluido)
 
             '*** non clono ID ma prendo max correlato alla copia
             Dim readerMaxID As OleDbDataReader = UtilityDB.OpenDataReader(DB.Connessione, "SELECT MAX(ID) AS M From Tbl_NewFluidi_SFluids")
@@ -92,7 +92,7 @@ Partial Public Class CDriverFluidi
 
 
             ' The native routines take the destination path together with its explicit length.
-            Dim l As Integer = Len(PathKiller)
+            Dim l As Integer = Len(PathFluido)
             Select Case m_TipoDati
                 '****file sfluids
                 Case common.TipoStruttura.Classica
@@ -102,14 +102,14 @@ Partial Public Class CDriverFluidi
                     Dim Tabella(,) As Double = TrasponiMatrice(m_Punti)
                     ' A file name longer than 28 characters returns False. The template copy
                     ' already made in SFluids stays there and no row is written.
-                    If Len(GetFileName(PathKiller)) > 28 Then
+                    If Len(GetFileName(PathFluido)) > 28 Then
                         Exit Function
                     End If
                     If m_TipoFluidoPuro = common.TipoFluidoConst.LiquidoPuro Then
-                        CREAFLUIDOPUROT(Tabella(0, 0), m_PM, m_Tmin, m_Tmax, m_Tfreeze, IND(0), Status, PathKiller, l)
+                        CREAFLUIDOPUROT(Tabella(0, 0), m_PM, m_Tmin, m_Tmax, m_Tfreeze, IND(0), Status, PathFluido, l)
                     End If
                     If m_TipoFluidoPuro = common.TipoFluidoConst.GasPuro Then
-                        CREAGASPUROT(Tabella(0, 0), m_PM, m_Tmin, m_Tmax, m_Tfreeze, IND(0), Status, PathKiller, l)
+                        CREAGASPUROT(Tabella(0, 0), m_PM, m_Tmin, m_Tmax, m_Tfreeze, IND(0), Status, PathFluido, l)
                     End If
                     ' A nonzero Status from the native routine returns False, leaving the partly
                     ' written file in SFluids and the table unchanged.
@@ -119,13 +119,13 @@ Partial Public Class CDriverFluidi
                     ' The copy into Support happens only after the native routine has filled the
                     ' file. The replace ignores case, so "\SFluids\" matches "\sfluids\"; the separators that
                     ' GetFullPath gives on Linux are turned back into "\" first.
-                    FileCopy(PathKiller, Replace(Replace(PathKiller, "/", "\"), "\sfluids\", "\support\", , , CompareMethod.Text))
-                    CompilaFileTabellaPunti(PathKiller)
+                    FileCopy(PathFluido, Replace(Replace(PathFluido, "/", "\"), "\sfluids\", "\support\", , , CompareMethod.Text))
+                    CompilaFileTabellaPunti(PathFluido)
                     Dim da As New OleDbDataAdapter("SELECT * From Tbl_NewFluidi_SFluids WHERE FileName=?", DB.Connessione)
                     da.SelectCommand.Parameters.AddWithValue("FileName", If(m_NomeFile, ""))
-                    Sql = "Tbl_NewFluidi_SFluids"
-                    da.Fill(ds, Sql)
-                    dt = ds.Tables(Sql)
+                    sTabella = "Tbl_NewFluidi_SFluids"
+                    da.Fill(ds, sTabella)
+                    dt = ds.Tables(sTabella)
                     ' An existing row with the same FileName is reused, keeping its ID, GUID,
                     ' OrderID and Description. Only the type, flag and description-ID columns are
                     ' overwritten.
@@ -160,29 +160,29 @@ Partial Public Class CDriverFluidi
                     ' The command builder generates the INSERT and UPDATE from the SELECT, so it
                     ' must exist before Update. It needs a key column in the selected result.
                     Dim com As OleDbCommandBuilder = New OleDbCommandBuilder(da)
-                    da.Update(ds, Sql)
+                    da.Update(ds, sTabella)
                     Return True
 
                 Case common.TipoStruttura.ConDescrizioneFissa
                     Dim Coefficienti(,) As Double = TrasponiMatrice(m_CoeffiPolt)
-                    If Len(GetFileName(PathKiller)) > 28 Then
+                    If Len(GetFileName(PathFluido)) > 28 Then
                         Exit Function
                     End If
                     If m_TipoFluidoPuro = common.TipoFluidoConst.LiquidoPuro Then
-                        CREAFLUIDOPURO(Coefficienti(0, 0), m_Tmin, m_Tmax, m_Tfreeze, IND(0), Status, PathKiller, l)
+                        CREAFLUIDOPURO(Coefficienti(0, 0), m_Tmin, m_Tmax, m_Tfreeze, IND(0), Status, PathFluido, l)
                     End If
                     If m_TipoFluidoPuro = common.TipoFluidoConst.GasPuro Then
-                        CREAGASPURO(Coefficienti(0, 0), m_Tmin, m_Tmax, m_Tfreeze, IND(0), Status, PathKiller, l)
+                        CREAGASPURO(Coefficienti(0, 0), m_Tmin, m_Tmax, m_Tfreeze, IND(0), Status, PathFluido, l)
                     End If
                     If Status Then
                         Exit Function
                     End If
-                    FileCopy(PathKiller, Replace(Replace(PathKiller, "/", "\"), "\sfluids\", "\support\", , , CompareMethod.Text))
+                    FileCopy(PathFluido, Replace(Replace(PathFluido, "/", "\"), "\sfluids\", "\support\", , , CompareMethod.Text))
                     Dim da As New OleDbDataAdapter("SELECT * From Tbl_NewFluidi_SFluids WHERE FileName=?", DB.Connessione)
                     da.SelectCommand.Parameters.AddWithValue("FileName", If(m_NomeFile, ""))
-                    Sql = "Tbl_NewFluidi_SFluids"
-                    da.Fill(ds, Sql)
-                    dt = ds.Tables(Sql)
+                    sTabella = "Tbl_NewFluidi_SFluids"
+                    da.Fill(ds, sTabella)
+                    dt = ds.Tables(sTabella)
                     If dt.Rows.Count > 0 Then
                         dr = dt.Rows(0)
                     Else
@@ -212,7 +212,7 @@ Partial Public Class CDriverFluidi
                         dr("LivelloAttivazioneMinimo") = 5
                     End If
                     Dim com As OleDbCommandBuilder = New OleDbCommandBuilder(da)
-                    da.Update(ds, Sql)
+                    da.Update(ds, sTabella)
                     Return True
 
 
@@ -227,9 +227,9 @@ Partial Public Class CDriverFluidi
 
                     Dim da As New OleDbDataAdapter("SELECT * From Tbl_NewFluidi_SFluids WHERE FileName=?", DB.Connessione)
                     da.SelectCommand.Parameters.AddWithValue("FileName", If(m_NomeFile, ""))
-                    Sql = "Tbl_NewFluidi_SFluids"
-                    da.Fill(ds, Sql)
-                    dt = ds.Tables(Sql)
+                    sTabella = "Tbl_NewFluidi_SFluids"
+                    da.Fill(ds, sTabella)
+                    dt = ds.Tables(sTabella)
                     If dt.Rows.Count > 0 Then
                         dr = dt.Rows(0)
                     Else
@@ -243,7 +243,7 @@ Partial Public Class CDriverFluidi
                         dt.Rows.Add(dr)
                     End If
                     ' After the row lookup, so that $2$ receives the ID of a new row.
-                    CompilaFilePuntatoreRefProp8(PathKiller)
+                    CompilaFilePuntatoreRefProp8(PathFluido)
                     dr("TipoStruttura") = common.TipoStruttura.DerivatoProp8
                     dr("Fast") = m_FluidoFast
                     dr("Tipologia") = m_TipoFluidoPuro
@@ -253,7 +253,7 @@ Partial Public Class CDriverFluidi
                         dr("LivelloAttivazioneMinimo") = 5
                     End If
                     Dim com As OleDbCommandBuilder = New OleDbCommandBuilder(da)
-                    da.Update(ds, Sql)
+                    da.Update(ds, sTabella)
                     Return True
                 Case Else
             End Select
@@ -328,7 +328,7 @@ Partial Public Class CDriverFluidi
         Public Function Elimina() As Boolean Implements common.IDriverFluidi.IFluido.Elimina
             Dim ds As New DataSet
             Dim dt As DataTable
-            Dim Sql As String
+            Dim sTabella As String
             Dim DB As CDatabaseMDB = TrovaDB(c_CategoriaDB, IndexDB, "")
 
             If DB Is Nothing Then Return False
@@ -351,33 +351,33 @@ Partial Public Class CDriverFluidi
                 Case common.TipoStruttura.Classica
                     Dim da As New OleDbDataAdapter("SELECT * From Tbl_NewFluidi_SFluids WHERE FileName=?", DB.Connessione)
                     da.SelectCommand.Parameters.AddWithValue("FileName", If(m_NomeFile, ""))
-                    Sql = "Tbl_NewFluidi_SFluids"
-                    da.Fill(ds, Sql)
-                    dt = ds.Tables(Sql)
+                    sTabella = "Tbl_NewFluidi_SFluids"
+                    da.Fill(ds, sTabella)
+                    dt = ds.Tables(sTabella)
                     dt.Rows(0).Delete()
                     Dim com As OleDbCommandBuilder = New OleDbCommandBuilder(da)
-                    da.Update(ds, Sql)
+                    da.Update(ds, sTabella)
 
                 Case common.TipoStruttura.ConDescrizioneFissa
                     Dim da As New OleDbDataAdapter("SELECT * From Tbl_NewFluidi_SFluids WHERE FileName=?", DB.Connessione)
                     da.SelectCommand.Parameters.AddWithValue("FileName", If(m_NomeFile, ""))
-                    Sql = "Tbl_NewFluidi_SFluids"
-                    da.Fill(ds, Sql)
-                    dt = ds.Tables(Sql)
+                    sTabella = "Tbl_NewFluidi_SFluids"
+                    da.Fill(ds, sTabella)
+                    dt = ds.Tables(sTabella)
                     dt.Rows(0).Delete()
                     Dim com As OleDbCommandBuilder = New OleDbCommandBuilder(da)
-                    da.Update(ds, Sql)
+                    da.Update(ds, sTabella)
 
                 Case common.TipoStruttura.DerivatoProp8
 
                     Dim da As New OleDbDataAdapter("SELECT * From Tbl_NewFluidi_SFluids WHERE FileName=?", DB.Connessione)
                     da.SelectCommand.Parameters.AddWithValue("FileName", If(m_NomeFile, ""))
-                    Sql = "Tbl_NewFluidi_SFluids"
-                    da.Fill(ds, Sql)
-                    dt = ds.Tables(Sql)
+                    sTabella = "Tbl_NewFluidi_SFluids"
+                    da.Fill(ds, sTabella)
+                    dt = ds.Tables(sTabella)
                     dt.Rows(0).Delete()
                     Dim com As OleDbCommandBuilder = New OleDbCommandBuilder(da)
-                    da.Update(ds, Sql)
+                    da.Update(ds, sTabella)
             End Select
             Return True
 
@@ -520,7 +520,7 @@ Partial Public Class CDriverFluidi
             Dim DB As CDatabaseMDB = TrovaDB(c_CategoriaDB, IndexDB, "")
             Dim ds As New DataSet
             Dim dt As DataTable
-            Dim Sql As String
+            Dim sTabella As String
             Dim FileMixture As String
 
 
@@ -531,14 +531,14 @@ Partial Public Class CDriverFluidi
             On Error Resume Next
             Dim da As New OleDbDataAdapter("SELECT * From Tbl_NewFluidi_SFluids WHERE FileName=?", DB.Connessione)
             da.SelectCommand.Parameters.AddWithValue("FileName", If(m_NomeFile, ""))
-            Sql = "Tbl_NewFluidi_SFluids"
-            da.Fill(ds, Sql)
-            dt = ds.Tables(Sql)
+            sTabella = "Tbl_NewFluidi_SFluids"
+            da.Fill(ds, sTabella)
+            dt = ds.Tables(sTabella)
             If dt.Rows.Count > 0 Then
                 dt.Rows(0).Delete()
             End If
             Dim com As OleDbCommandBuilder = New OleDbCommandBuilder(da)
-            da.Update(ds, Sql)
+            da.Update(ds, sTabella)
 
             ' The match ignores case, so "ARIA.fgsm" and "ARIA.FGSM" both give "ARIA.MIX". Each of
             ' the three files is deleted only if it exists.
@@ -575,7 +575,7 @@ Partial Public Class CDriverFluidi
             Dim ds As New DataSet
             Dim dt As DataTable
             Dim dr As DataRow
-            Dim Sql As String
+            Dim sTabella As String
             Dim MaxID As Integer
 
             '********* controllo db
@@ -602,9 +602,9 @@ Partial Public Class CDriverFluidi
 
             Dim da As New OleDbDataAdapter("SELECT * From Tbl_NewFluidi_SFluids WHERE FileName=?", DB.Connessione)
             da.SelectCommand.Parameters.AddWithValue("FileName", If(m_NomeFile, ""))
-            Sql = "Tbl_NewFluidi_SFluids"
-            da.Fill(ds, Sql)
-            dt = ds.Tables(Sql)
+            sTabella = "Tbl_NewFluidi_SFluids"
+            da.Fill(ds, sTabella)
+            dt = ds.Tables(sTabella)
             If dt.Rows.Count > 0 Then
                 dr = dt.Rows(0)
             Else
@@ -627,7 +627,7 @@ Partial Public Class CDriverFluidi
             dr("RequiredPressure") = 0
             dr("TipoPercentuali") = CInt(m_TipoPercentuali)
             Dim com As OleDbCommandBuilder = New OleDbCommandBuilder(da)
-            da.Update(ds, Sql)
+            da.Update(ds, sTabella)
 
             dr = Nothing
             dt = Nothing

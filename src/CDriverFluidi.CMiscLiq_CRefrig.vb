@@ -461,7 +461,7 @@ Partial Public Class CDriverFluidi
             Dim DB As CDatabaseMDB
             Dim dsFluidi As DataSet
             Dim daFluidi As OleDb.OleDbDataAdapter
-            Dim dtrFluidi As DataTable
+            Dim dtFluidi As DataTable
             Dim cbFluidi As OleDb.OleDbCommandBuilder
             Dim nome As String
             DB = TrovaDB(Me.c_CategoriaDB, IndexDB, "")
@@ -472,8 +472,8 @@ Partial Public Class CDriverFluidi
             daFluidi = New OleDb.OleDbDataAdapter("SELECT * From Tbl_NewFluidi_Fluids WHERE FileName=?", DB.Connessione)
             daFluidi.SelectCommand.Parameters.AddWithValue("FileName", "" & m_NomeFile)
             daFluidi.Fill(dsFluidi, "Tbl_NewFluidi_SFluids")
-            dtrFluidi = dsFluidi.Tables("Tbl_NewFluidi_SFluids")
-            If dtrFluidi.Rows.Count > 0 Then dtrFluidi.Rows(0).Delete()
+            dtFluidi = dsFluidi.Tables("Tbl_NewFluidi_SFluids")
+            If dtFluidi.Rows.Count > 0 Then dtFluidi.Rows(0).Delete()
             ' The command builder must exist before Update so that the adapter gets a
             ' DeleteCommand.
             cbFluidi = New OleDb.OleDbCommandBuilder(daFluidi) 'Genera eventuali comandi DeleteCommand
@@ -489,7 +489,7 @@ Partial Public Class CDriverFluidi
             Dim DB As CDatabaseMDB
             Dim dsFluidi As DataSet
             Dim daFluidi As OleDb.OleDbDataAdapter
-            Dim dtrFluidi As DataTable
+            Dim dtFluidi As DataTable
             Dim drwFluidi As DataRow
             Dim dtrT As OleDb.OleDbDataReader
             Dim cbFluidi As OleDb.OleDbCommandBuilder
@@ -515,14 +515,14 @@ Partial Public Class CDriverFluidi
             daFluidi = New OleDb.OleDbDataAdapter("SELECT * From Tbl_NewFluidi_Fluids WHERE FileName=?", DB.Connessione)
             daFluidi.SelectCommand.Parameters.AddWithValue("FileName", "" & m_NomeFile)
             daFluidi.Fill(dsFluidi, "Tbl_NewFluidi_Fluids")
-            dtrFluidi = dsFluidi.Tables("Tbl_NewFluidi_Fluids")
-            If dtrFluidi.Rows.Count > 0 Then
-                drwFluidi = dtrFluidi.Rows(0)
+            dtFluidi = dsFluidi.Tables("Tbl_NewFluidi_Fluids")
+            If dtFluidi.Rows.Count > 0 Then
+                drwFluidi = dtFluidi.Rows(0)
             Else
                 ' A new row gets ID and OrderID equal, the default flags and the 100/400/200 flow
                 ' defaults. An existing row keeps these and has only Fast, DescriptionID, Mix and
                 ' Attivo updated.
-                drwFluidi = dtrFluidi.NewRow
+                drwFluidi = dtFluidi.NewRow
                 drwFluidi("ID") = id
                 drwFluidi("OrderID") = id
                 drwFluidi("FileName") = m_NomeFile
@@ -534,7 +534,7 @@ Partial Public Class CDriverFluidi
                 drwFluidi("PortataSpecifica_Ok") = 200
                 drwFluidi("Teltavel") = False
                 m_IdFluido = id
-                dtrFluidi.Rows.Add(drwFluidi)
+                dtFluidi.Rows.Add(drwFluidi)
             End If
             drwFluidi("Fast") = m_FluidoFast
             drwFluidi("DescriptionID") = m_IdDescrizione

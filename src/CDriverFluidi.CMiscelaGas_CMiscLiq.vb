@@ -28,15 +28,15 @@ Partial Public Class CDriverFluidi
         ''' matches its structure type.
         ''' </summary>
         Public Function Carica() As Boolean Implements Common.IDriverFluidi.IFluido.Carica
-            Dim FF As CDatabaseMDB = TrovaDB(c_CategoriaDB, Me.IndexDB, "")
+            Dim DB As CDatabaseMDB = TrovaDB(c_CategoriaDB, Me.IndexDB, "")
             Dim Rs As OleDbDataReader
 
-            If FF Is Nothing Then Return False
-            If FF.Connessione Is Nothing Then Return False
+            If DB Is Nothing Then Return False
+            If DB.Connessione Is Nothing Then Return False
 
             ' Single quotes in the name are doubled so that the SQL literal matches names
             ' containing apostrophes.
-            Rs = UtilityDB.OpenDataReader(FF.Connessione, "SELECT * From Tbl_NewFluidi_SFluids WHERE FileName='" & Replace(m_NomeFile, "'", "''") & "'")
+            Rs = UtilityDB.OpenDataReader(DB.Connessione, "SELECT * From Tbl_NewFluidi_SFluids WHERE FileName='" & Replace(m_NomeFile, "'", "''") & "'")
 
             If Not Rs.Read() Then Rs.Close() : Return False
 
@@ -218,7 +218,7 @@ Partial Public Class CDriverFluidi
 
             LineeContenenti = Split(StrFileContenuti, vbCrLf)
 
-            Dim tipoStr As Boolean
+            Dim IsMix As Boolean
 
             m_NFluidi = 0
 
@@ -238,17 +238,17 @@ Partial Public Class CDriverFluidi
                     ' wins when a line holds both.
                     If InStr(LineeContenenti(i), ".FLD", CompareMethod.Text) > 0 Then
                         StrEstratta = Split(LineeContenenti(i), ".FLD", 2)
-                        tipoStr = False
+                        IsMix = False
                     ElseIf InStr(LineeContenenti(i), ".MIX", CompareMethod.Text) > 0 Then
                         StrEstratta = Split(LineeContenenti(i), ".MIX", 2)
-                        tipoStr = True
+                        IsMix = True
                     End If
                     m_NFluidi = m_NFluidi + 1
                     ReDim Preserve m_ListaFluidi(m_NFluidi)
                     ReDim Preserve m_ListaPercentuali(m_NFluidi)
 
                     On Error Resume Next
-                    m_ListaFluidi(m_NFluidi) = Trim(StrEstratta(0)) & IIf(tipoStr, ".MIX", ".FLD")
+                    m_ListaFluidi(m_NFluidi) = Trim(StrEstratta(0)) & IIf(IsMix, ".MIX", ".FLD")
                     ' The file uses a dot as decimal separator. It is turned back into a comma
                     ' before Vals, the reverse of the comma-to-dot step in CreaFileTemporaneoMix.
                     m_ListaPercentuali(m_NFluidi) = Vals(Replace(Trim(StrEstratta(1)), ".", ","))
@@ -549,20 +549,20 @@ Partial Public Class CDriverFluidi
         ''' Cancella il file SFluids corrente.
         ''' </summary>
         Public Function Elimina() As Boolean Implements IDriverFluidi.IFluido.Elimina
-            Dim FF As CDatabaseMDB = TrovaDB(c_CategoriaDB, Me.IndexDB, "")
+            Dim DB As CDatabaseMDB = TrovaDB(c_CategoriaDB, Me.IndexDB, "")
             Dim DS As New DataSet
             Dim DT As DataTable
             Dim DR As DataRow
             Dim StrNomefile As String
 
-            If FF Is Nothing Then Return False
-            If FF.Connessione Is Nothing Then Return False
+            If DB Is Nothing Then Return False
+            If DB.Connessione Is Nothing Then Return False
 
             ' This covers the whole method. A failed database step does not stop the file
             ' deletions; it only makes the result False. Err.Clear at the end keeps the error from
             ' reaching the caller.
             On Error Resume Next
-            Dim DA As New OleDb.OleDbDataAdapter("SELECT * From Tbl_NewFluidi_SFluids WHERE FileName='" & Replace(m_NomeFile, "'", "''") & "'", FF.Connessione)
+            Dim DA As New OleDb.OleDbDataAdapter("SELECT * From Tbl_NewFluidi_SFluids WHERE FileName='" & Replace(m_NomeFile, "'", "''") & "'", DB.Connessione)
             Dim TTable As String = "Tbl_NewFluidi_SFluids"
             DA.Fill(DS, TTable)
 
@@ -598,17 +598,17 @@ Partial Public Class CDriverFluidi
         ''' ATTENZIONE PROPRIETA' DA GESTIRE NEI SORGENTI CLIENT!!!: ID e OrderID e Mostra
         ''' </summary>
         Public Function Salva() As Boolean Implements IDriverFluidi.IFluido.Salva
-            Dim FF As CDatabaseMDB = TrovaDB(c_CategoriaDB, Me.IndexDB, "")
+            Dim DB As CDatabaseMDB = TrovaDB(c_CategoriaDB, Me.IndexDB, "")
             Dim Rs As OleDbDataReader
             Dim DS As New DataSet
             Dim DR As DataRow
             Dim IdNewFld As Integer
             Dim DT As DataTable
             Dim strTTable As String
-            If FF Is Nothing Then Return False
-            If FF.Connessione Is Nothing Then Return False
+            If DB Is Nothing Then Return False
+            If DB.Connessione Is Nothing Then Return False
 
-            Rs = UtilityDB.OpenDataReader(FF.Connessione, "SELECT MAX(ID) AS M From Tbl_NewFluidi_SFluids")
+            Rs = UtilityDB.OpenDataReader(DB.Connessione, "SELECT MAX(ID) AS M From Tbl_NewFluidi_SFluids")
             Rs.Read()
 
             ' MAX(ID) on an empty table is NULL, which becomes "" here, so the first ID is 1.
@@ -631,7 +631,7 @@ Partial Public Class CDriverFluidi
                 m_NomeFile = Replace(m_NomeFile, ".FLSM", ".F8SM", 1, -1, CompareMethod.Binary)
             End If
 
-            Dim DA As New OleDb.OleDbDataAdapter("SELECT * From Tbl_NewFluidi_SFluids WHERE FileName='" & Replace(m_NomeFile, "'", "''") & "'", FF.Connessione)
+            Dim DA As New OleDb.OleDbDataAdapter("SELECT * From Tbl_NewFluidi_SFluids WHERE FileName='" & Replace(m_NomeFile, "'", "''") & "'", DB.Connessione)
 
             strTTable = "Tbl_NewFluidi_SFluids"
 

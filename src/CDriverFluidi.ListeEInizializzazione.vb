@@ -168,7 +168,7 @@ Partial Public Class CDriverFluidi
         ' The command builder derives the INSERT and UPDATE commands from the adapter's SELECT and
         ' must exist before Update is called. The selected table needs a primary key or unique
         ' column for it to work.
-        Dim cmdBulder As New OleDb.OleDbCommandBuilder(Adapter)
+        Dim cmdBuilder As New OleDb.OleDbCommandBuilder(Adapter)
         Adapter.Update(ds, sTabella)
     End Sub
 
@@ -226,7 +226,7 @@ Partial Public Class CDriverFluidi
         ' existing record.
         Row("Fast") = 0
         Row("RequiredPressure") = 0
-        Dim cmdBulder As New OleDb.OleDbCommandBuilder(Adapter)
+        Dim cmdBuilder As New OleDb.OleDbCommandBuilder(Adapter)
         Adapter.Update(ds, sTabella)
     End Sub
 

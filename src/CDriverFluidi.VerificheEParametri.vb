@@ -380,21 +380,21 @@ Partial Public Class CDriverFluidi
     ''' the other liquid 0.3. No range check is made, so values above 100 make the water share
     ''' negative.
     ''' </summary>
-    Private Function GetMiscela(ByVal TmpRel As Integer, ByVal Concentrazione As Double, ByVal cn As OleDb.OleDbConnection)
+    Private Function GetMiscela(ByVal IdLiquido As Integer, ByVal Concentrazione As Double, ByVal cn As OleDb.OleDbConnection)
         Dim Liq As New CLiquido
         Liq.m_nComponenti = 2
         ' The array is sized 0 to 2 and only indices 1 and 2 are used.
         ReDim Liq.m_Miscela(Liq.m_nComponenti)
         Liq.m_Miscela(1).m_Fluido = GetLiquidoPuro(1, cn)
         Liq.m_Miscela(1).m_Perc = 1 - Concentrazione / 100
-        Liq.m_Miscela(2).m_Fluido = GetLiquidoPuro(TmpRel, cn)
+        Liq.m_Miscela(2).m_Fluido = GetLiquidoPuro(IdLiquido, cn)
         Liq.m_Miscela(2).m_Perc = Concentrazione / 100
         ' m_Loaded is set even when GetLiquidoPuro returned Nothing for either component.
         Liq.m_Loaded = True
         Return Liq
     End Function
 
-    Private Function GetLiquidoPuro(ByVal TmpRel As Integer, ByVal cn As OleDb.OleDbConnection) As CLiquido
+    Private Function GetLiquidoPuro(ByVal IdLiquido As Integer, ByVal cn As OleDb.OleDbConnection) As CLiquido
         Dim i As Long, j As Long
         Dim Dt As DataTable
         Dim Dtm As DataTable
@@ -402,11 +402,11 @@ Partial Public Class CDriverFluidi
 
 
         Dt = GetFilledTable("SELECT * From Tbl_LiquidiPuri WHERE " & _
-                        "(IdLiquido=" & CStr(TmpRel) & ");", cn)
+                        "(IdLiquido=" & CStr(IdLiquido) & ");", cn)
         ' No matching row returns Nothing.
         If Dt IsNot Nothing AndAlso Dt.Rows.Count > 0 Then
             Liq = New CLiquido
-            Liq.m_IdLiquido = TmpRel
+            Liq.m_IdLiquido = IdLiquido
             Liq.m_Pm = Dt.Rows(0).Item("Pm1")
             ' Ten tabulated points are read from columns T1..T10, D1..D10, Cs1..Cs10, Vs1..Vs10
             ' and C1..C10 into m_dbPropTF(1..10).

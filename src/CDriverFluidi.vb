@@ -159,7 +159,7 @@ Partial Public Class CDriverFluidi
                 r("RequiredPressure") = bReqPressure
                 r("TipoStruttura") = mTipoStruttura
                 r("Attivo") = -1
-                Dim cbrelcutter As New OleDbCommandBuilder(da)
+                Dim cmdBuilder As New OleDbCommandBuilder(da)
                 da.Update(ds, "Tbl_NewFluidi_SFluids")
             End If
         End With
@@ -214,7 +214,7 @@ Partial Public Class CDriverFluidi
                 r("Enabled") = -1
                 r("Attivo") = -1
 
-                Dim cbrelcutter As New System.Data.OleDb.OleDbCommandBuilder(da)
+                Dim cmdBuilder As New System.Data.OleDb.OleDbCommandBuilder(da)
                 da.Update(ds, "Tbl_NewFluidi_Fluids")
 
             End If
@@ -249,7 +249,7 @@ Partial Public Class CDriverFluidi
             ' UPDATE statement from the SELECT. It can only do that if the table has a primary key
             ' or a unique column. Update also runs when nothing changed, in which case it writes
             ' nothing.
-            Dim cbrelcutter As New System.Data.OleDb.OleDbCommandBuilder(da)
+            Dim cmdBuilder As New System.Data.OleDb.OleDbCommandBuilder(da)
             da.Update(ds, "Tbl_NewFluidi_SFluids")
         End With
 

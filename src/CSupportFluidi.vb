@@ -88,15 +88,15 @@ Public Class CSupportFluidi
             If blnReadFluidi = False Then
 
                 Dim i As Integer
-                Dim arrFields() As String = {"fluids", "sfluids"}
+                Dim arrTabelle() As String = {"fluids", "sfluids"}
                 Dim myRec As OleDbDataReader
                 ' j runs across both tables, so sfluids rows are appended after the fluids rows.
                 Dim j As Integer = 0
 
                 'Carica il fluido
-                For i = LBound(arrFields) To UBound(arrFields)
+                For i = LBound(arrTabelle) To UBound(arrTabelle)
 
-                    myRec = ModGenerale.UtilityDB.OpenDataReader(m_Conn, "SELECT * From Tbl_NewFluidi_" & arrFields(i))
+                    myRec = ModGenerale.UtilityDB.OpenDataReader(m_Conn, "SELECT * From Tbl_NewFluidi_" & arrTabelle(i))
 
                     Do While myRec.Read()
 
@@ -106,7 +106,7 @@ Public Class CSupportFluidi
                         arrFluidi(j).Filename = myRec("FileName")
                         arrFluidi(j).DescriptionID = myRec("DescriptionID")
 
-                        arrFluidi(j).Key = arrFields(i)
+                        arrFluidi(j).Key = arrTabelle(i)
 
                         ' The phase and pressure columns are read only for the fluids table, so on
                         ' sfluids rows these flags stay False.
