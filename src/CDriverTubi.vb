@@ -6,6 +6,7 @@ Imports Utility
 <ComClass(CDriverTubi.ClassId, CDriverTubi.InterfaceId, CDriverTubi.EventsId)> _
 <TeltavelObject("Driver Tubi 'All In One'", 1000, Revisori.Nessuno)> _
 Partial Public Class CDriverTubi
+    Implements IDriverTubi
 
     ''' <summary>
     ''' These GUIDs fix the COM identity of the class, its interface and its events. Registered COM

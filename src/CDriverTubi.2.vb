@@ -1,6 +1,0 @@
-Imports Common
-
-Partial Public Class CDriverTubi
-    Implements IDriverTubi
-
-End Class
