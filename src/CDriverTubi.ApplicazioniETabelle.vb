@@ -11,9 +11,9 @@ Partial Public Class CDriverTubi
     ''' </summary>
     Private Function GetIndexdb_byGUID_IdApp_IdModo_IndiceCalcolo(tube_guid As String, id_app As Integer, id_modo As Integer, indice_calcolo As Integer) As Integer
         Dim mIndexDB As Integer = 0
-        Dim mTxt As String = "Tbl_Applicazioni_Modalita_Tubo"
+        Dim mTab As String = "Tbl_Applicazioni_Modalita_Tubo"
 
-        If mTxt = "" Then Return -1
+        If mTab = "" Then Return -1
 
         While (True)
             Dim mDB As CDatabaseMDB = TrovaDB(c_CategoriaDB, mIndexDB, "")
@@ -21,7 +21,7 @@ Partial Public Class CDriverTubi
             If mDB.Connessione Is Nothing Then Return -1
 
             ' Start the Data Reader
-            Dim mRS As OleDbDataReader = ApriDataReader(mDB.Connessione, "SELECT * From  " & mTxt & " WHERE GUIDTubo=? AND IdApplicazione=" & id_app & " AND IdModalita=" & id_modo & " AND IdIndiceCalcolo=" & indice_calcolo & ";", tube_guid)
+            Dim mRS As OleDbDataReader = ApriDataReader(mDB.Connessione, "SELECT * From  " & mTab & " WHERE GUIDTubo=? AND IdApplicazione=" & id_app & " AND IdModalita=" & id_modo & " AND IdIndiceCalcolo=" & indice_calcolo & ";", tube_guid)
             If mRS.Read = True Then
                 mRS.Close()
                 Return mIndexDB
@@ -236,11 +236,11 @@ Partial Public Class CDriverTubi
             mRiga3 = ""
             For i = 0 To 19
                 If i = 0 Then
-                    mRiga2 = SmartFORmat(.Parametro(0, i))
-                    mRiga3 = SmartFORmat(.Parametro(1, i))
+                    mRiga2 = FormattaNumeroFile(.Parametro(0, i))
+                    mRiga3 = FormattaNumeroFile(.Parametro(1, i))
                 Else
-                    mRiga2 = mRiga2 & "," & SmartFORmat(.Parametro(0, i))
-                    mRiga3 = mRiga3 & "," & SmartFORmat(.Parametro(1, i))
+                    mRiga2 = mRiga2 & "," & FormattaNumeroFile(.Parametro(0, i))
+                    mRiga3 = mRiga3 & "," & FormattaNumeroFile(.Parametro(1, i))
                 End If
             Next
         End With
@@ -252,11 +252,11 @@ Partial Public Class CDriverTubi
     ''' CStr follows the current culture, so 1.5 may become "1,5". The replacement gives "1.5",
     ''' which Val can read back. Zero is written as "0.".
     ''' </summary>
-    Private Function SmartFORmat(ByVal p1 As Double) As String
-        If p1 = 0 Then
+    Private Function FormattaNumeroFile(ByVal valore As Double) As String
+        If valore = 0 Then
             Return "0."
         Else
-            Return Replace(CStr(p1), ",", ".")
+            Return Replace(CStr(valore), ",", ".")
         End If
     End Function
 
@@ -555,7 +555,7 @@ Partial Public Class CDriverTubi
         Dim mOleDbDataReader As OleDbDataReader
         Dim mDB As CDatabaseMDB
         Dim strQuery As String
-        Dim mStringa As String
+        Dim mNomeTabella As String
         Tabella = ""
 
         mDB = TrovaDB(c_CategoriaDB, 0, "")
@@ -564,18 +564,18 @@ Partial Public Class CDriverTubi
 
         mOleDbDataReader = UtilityDB.OpenDataReader(mDB.Connessione, "SELECT * From Tbl_SottoTipologie WHERE IdSottoTipologia=" & Id_SottoTipologia)
         If mOleDbDataReader.Read() = True Then
-            mStringa = mOleDbDataReader.Item("Tabella")
+            mNomeTabella = mOleDbDataReader.Item("Tabella")
             tipotubo_enumerato = mOleDbDataReader.Item("IndiceEnumerato")
             tipologia = mOleDbDataReader.Item("IdTipologia")
         Else
-            mStringa = ""
+            mNomeTabella = ""
             tipotubo_enumerato = Nothing
             tipologia = -1
         End If
         mOleDbDataReader.Close()
         mOleDbDataReader = Nothing
 
-        Return mStringa
+        Return mNomeTabella
 
     End Function
 
@@ -696,8 +696,8 @@ Partial Public Class CDriverTubi
 
         ' Creo una copia temporanea
         Dim mDataSet As New DataSet
-        Dim mDB As OleDb.OleDbDataAdapter = New OleDbDataAdapter("SELECT * FROM Tbl_TubiParametri WHERE IdTipologia=" & IdTipologia & " AND IdParametro=" & IdParametro, Connessione)
-        mDB.Fill(mDataSet, "Tbl_TubiParametri")
+        Dim mAdp As OleDb.OleDbDataAdapter = New OleDbDataAdapter("SELECT * FROM Tbl_TubiParametri WHERE IdTipologia=" & IdTipologia & " AND IdParametro=" & IdParametro, Connessione)
+        mAdp.Fill(mDataSet, "Tbl_TubiParametri")
         Dim mTable As DataTable = mDataSet.Tables("Tbl_TubiParametri")
         Dim mNewRow As DataRow
         ' cerco il record nel DB
@@ -719,8 +719,8 @@ Partial Public Class CDriverTubi
         If mTable.Rows.Count = 0 Then mTable.Rows.Add(mNewRow)
 
         ' Lo salvo
-        Dim mCom As New OleDbCommandBuilder(mDB)
-        mDB.Update(mDataSet, "Tbl_TubiParametri")
+        Dim mCom As New OleDbCommandBuilder(mAdp)
+        mAdp.Update(mDataSet, "Tbl_TubiParametri")
 
     End Sub
 
