@@ -370,7 +370,6 @@ Partial Public Class CDriverTubi
     Public Function Applicazione_Modalita_Richiede2Fase(ByVal index_db As Integer, ByVal id_app As Integer, ByVal id_modo As Integer) As Boolean Implements IDriverTubi.Applicazione_Modalita_Richiede2Fase
         Dim mRs As OleDbDataReader
         Dim mDB As CDatabaseMDB
-        Dim mCxList As New CUniList
 
         mDB = TrovaDB(c_CategoriaDB, index_db, "")
         If mDB Is Nothing Then Return False
@@ -391,7 +390,6 @@ Partial Public Class CDriverTubi
     Public Function IndiceCalcolo_Richiede2Fase(ByVal index_db As Integer, ByVal id_app As Integer, ByVal id_indicecalcolo As Integer) As Boolean Implements IDriverTubi.IndiceCalcolo_Richiede2Fase
         Dim mRs As OleDbDataReader
         Dim mDB As CDatabaseMDB
-        Dim mCxList As New CUniList
 
         mDB = TrovaDB(c_CategoriaDB, index_db, "")
         If mDB Is Nothing Then Return False
@@ -554,7 +552,6 @@ Partial Public Class CDriverTubi
 
         Dim mOleDbDataReader As OleDbDataReader
         Dim mDB As CDatabaseMDB
-        Dim strQuery As String
         Dim mNomeTabella As String
         Tabella = ""
 
@@ -586,7 +583,6 @@ Partial Public Class CDriverTubi
     Public Function GetTipoTubo(index_db As Integer, Id_SottoTipologia As Integer) As ETipoTubo
         Dim mDB As CDatabaseMDB
         Dim mRs As OleDbDataReader
-        Dim mCxList As CUniList
         Dim mTipo As ETipoTubo
 
 

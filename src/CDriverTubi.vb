@@ -680,9 +680,6 @@ Partial Public Class CDriverTubi
     Public Function TipologiaSpessori(id_sottotipologia As Integer) As Boolean
         Dim mRS As OleDbDataReader
         Dim mDB As CDatabaseMDB
-        Dim mType As ETipoTubo
-        Dim mNameTable As String
-        Dim mCxList As CUniList
 
         mDB = TrovaDB(c_CategoriaDB, 0, "")
         If mDB Is Nothing Then Return True
