@@ -6,6 +6,7 @@ Imports Utility
 <ComClass(CDriverTubi.ClassId, CDriverTubi.InterfaceId, CDriverTubi.EventsId)> _
 <TeltavelObject("Driver Tubi 'All In One'", 1000, Revisori.Nessuno)> _
 Partial Public Class CDriverTubi
+    Implements IDriverTubi
 
     ''' <summary>
     ''' These GUIDs fix the COM identity of the class, its interface and its events. Registered COM
@@ -679,9 +680,6 @@ Partial Public Class CDriverTubi
     Public Function TipologiaSpessori(id_sottotipologia As Integer) As Boolean
         Dim mRS As OleDbDataReader
         Dim mDB As CDatabaseMDB
-        Dim mType As ETipoTubo
-        Dim mNameTable As String
-        Dim mCxList As CUniList
 
         mDB = TrovaDB(c_CategoriaDB, 0, "")
         If mDB Is Nothing Then Return True
