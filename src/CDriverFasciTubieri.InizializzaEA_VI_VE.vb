@@ -11,7 +11,7 @@ Partial Public Class CDriverFasciTubieri
 
         Dim scambiatore As CFascioTubiero
         Dim rec As OleDb.OleDbDataReader
-        Dim myDB As CDatabaseMDB = TrovaDB(Tipi.CategorieDiDatabase.DB_up, index_db, "")
+        Dim myDB As CDatabaseMDB = TrovaDB(Tipi.CategorieDiDatabase.ScambiatoreCalore, index_db, "")
         ' Without a database or an open connection, no query is attempted and the caller gets
         ' Nothing.
         If myDB Is Nothing Then Return Nothing
@@ -101,7 +101,7 @@ Partial Public Class CDriverFasciTubieri
 
         Dim scambiatore As CFascioTubiero
         Dim rec As OleDb.OleDbDataReader = Nothing
-        Dim myDB As CDatabaseMDB = TrovaDB(Tipi.CategorieDiDatabase.DB_up, index_db, "")
+        Dim myDB As CDatabaseMDB = TrovaDB(Tipi.CategorieDiDatabase.ScambiatoreCalore, index_db, "")
         If myDB Is Nothing Then Return Nothing
         If myDB.Connessione Is Nothing Then Return Nothing
         rec = UtilityDB.OpenDataReader(myDB.Connessione, "SELECT * From  Tbl_Exch_cond_steam_int WHERE ExchangerUID = '" & Replace(GUID_scambiatore, "'", "''") & "'")
@@ -169,7 +169,7 @@ Partial Public Class CDriverFasciTubieri
 
         Dim scambiatore As CFascioTubiero
         Dim rec As OleDb.OleDbDataReader = Nothing
-        Dim myDB As CDatabaseMDB = TrovaDB(Tipi.CategorieDiDatabase.DB_up, index_db, "")
+        Dim myDB As CDatabaseMDB = TrovaDB(Tipi.CategorieDiDatabase.ScambiatoreCalore, index_db, "")
         If myDB Is Nothing Then Return Nothing
         If myDB.Connessione Is Nothing Then Return Nothing
         rec = UtilityDB.OpenDataReader(myDB.Connessione, "SELECT * From  Tbl_Exch_Cond_Steam_est WHERE ExchangerUID = '" & Replace(GUID_scambiatore, "'", "''") & "'")

@@ -10,7 +10,7 @@ Partial Public Class CDriverFasciTubieri
     ''' connection is missing, or when no row has this ExchangerUID.
     ''' </summary>
     Private Function InizializzaScambiatore_EV(ByVal index_db As Integer, ByVal GUID_scambiatore As String) As CFascioTubiero
-        Dim db As CDatabaseMDB = TrovaDB(Tipi.CategorieDiDatabase.Scambiatori_Evaporatori, index_db, "")
+        Dim db As CDatabaseMDB = TrovaDB(Tipi.CategorieDiDatabase.ScambiatoreCalore, index_db, "")
         If db Is Nothing Then Return Nothing
         If db.Connessione Is Nothing Then Return Nothing
 
@@ -103,11 +103,11 @@ Partial Public Class CDriverFasciTubieri
     End Function
 
     ''' <summary>
-    ''' Same mapping as the evaporator, read from Tbl_Exch_Cond_refr_int in the condenser database.
+    ''' Same mapping as the evaporator, read from Tbl_Exch_Cond_refr_int in the same database.
     ''' Returns Nothing on the same conditions.
     ''' </summary>
     Private Function InizializzaScambiatore_CI(ByVal index_db As Integer, ByVal GUID_scambiatore As String) As CFascioTubiero
-        Dim db As CDatabaseMDB = TrovaDB(Tipi.CategorieDiDatabase.Scambiatori_Condensatori, index_db, "")
+        Dim db As CDatabaseMDB = TrovaDB(Tipi.CategorieDiDatabase.ScambiatoreCalore, index_db, "")
         If db Is Nothing Then Return Nothing
         If db.Connessione Is Nothing Then Return Nothing
 
@@ -174,10 +174,10 @@ Partial Public Class CDriverFasciTubieri
     End Function
     ''' <summary>
     ''' Same mapping again for external condensers, read from Tbl_Exch_Cond_refr_est in the
-    ''' Scambiatori_piastra_tubiera_CE database. Only the tube plate mode differs.
+    ''' same database. Only the tube plate mode differs.
     ''' </summary>
     Private Function InizializzaScambiatore_CE(ByVal index_db As Integer, ByVal GUID_scambiatore As String) As CFascioTubiero
-        Dim db As CDatabaseMDB = TrovaDB(Tipi.CategorieDiDatabase.Scambiatori_piastra_tubiera_CE, index_db, "")
+        Dim db As CDatabaseMDB = TrovaDB(Tipi.CategorieDiDatabase.ScambiatoreCalore, index_db, "")
         If db Is Nothing Then Return Nothing
         If db.Connessione Is Nothing Then Return Nothing
 

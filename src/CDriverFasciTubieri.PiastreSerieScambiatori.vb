@@ -17,7 +17,7 @@ Partial Public Class CDriverFasciTubieri
         Dim res As Boolean
 
         'apre il database
-        Dim db As CDatabaseMDB = DBDriverMDB.TrovaDB(CategorieDiDatabase.Scambiatori, index_db, "")
+        Dim db As CDatabaseMDB = DBDriverMDB.TrovaDB(CategorieDiDatabase.ScambiatoreCalore, index_db, "")
 
         'esce se c'è un errore
         If db IsNot Nothing AndAlso db.Connessione IsNot Nothing Then
@@ -48,7 +48,7 @@ Partial Public Class CDriverFasciTubieri
     Sub RimuoviSerie(ByVal index_db As Integer, ByVal IdSerie As Long) Implements IDriverFasciTubieri.RimuoviSerie
 
         'apro il database
-        Dim db As CDatabaseMDB = DBDriverMDB.TrovaDB(CategorieDiDatabase.Scambiatori, index_db, "")
+        Dim db As CDatabaseMDB = DBDriverMDB.TrovaDB(CategorieDiDatabase.ScambiatoreCalore, index_db, "")
 
 
         'esce se c'è un errore
@@ -80,7 +80,7 @@ Partial Public Class CDriverFasciTubieri
         Dim res As Boolean
 
         'apre il database
-        Dim db As CDatabaseMDB = DBDriverMDB.TrovaDB(CategorieDiDatabase.Scambiatori, index_db, "")
+        Dim db As CDatabaseMDB = DBDriverMDB.TrovaDB(CategorieDiDatabase.ScambiatoreCalore, index_db, "")
 
         'esce se c'è un errore
         If db IsNot Nothing AndAlso db.Connessione IsNot Nothing Then
@@ -124,7 +124,7 @@ Partial Public Class CDriverFasciTubieri
         If index_db = -1 Then index_db = GetIndexDB_ByGUID(eTipoOggetto.etoPiastra, GUID, 0)
 
         'apro il database
-        Dim db As CDatabaseMDB = DBDriverMDB.TrovaDB(CategorieDiDatabase.Scambiatori, index_db, "")
+        Dim db As CDatabaseMDB = DBDriverMDB.TrovaDB(CategorieDiDatabase.ScambiatoreCalore, index_db, "")
 
         'esce se c'è un errore
         If db Is Nothing Then Return Nothing
@@ -230,7 +230,7 @@ Partial Public Class CDriverFasciTubieri
         If index_db = -1 Then index_db = GetIndexDB_ByGUID(eTipoOggetto.etoScambiatore, GUID_scambiatore, tipo_scambiatore)
 
         'apro il database
-        Dim db As CDatabaseMDB = DBDriverMDB.TrovaDB(CategorieDiDatabase.Scambiatori, index_db, "")
+        Dim db As CDatabaseMDB = DBDriverMDB.TrovaDB(CategorieDiDatabase.ScambiatoreCalore, index_db, "")
 
 
         'esce se c'è un errore
@@ -278,7 +278,7 @@ Partial Public Class CDriverFasciTubieri
         Dim IDSerie As Integer
 
         'apro il database
-        Dim db As CDatabaseMDB = DBDriverMDB.TrovaDB(CategorieDiDatabase.Scambiatori, index_db, "")
+        Dim db As CDatabaseMDB = DBDriverMDB.TrovaDB(CategorieDiDatabase.ScambiatoreCalore, index_db, "")
 
         'esce se c'è un errore
         If db Is Nothing Then Exit Function
@@ -342,7 +342,7 @@ Partial Public Class CDriverFasciTubieri
         Dim IDSerie As Integer
 
         'apro il database
-        Dim db As CDatabaseMDB = DBDriverMDB.TrovaDB(CategorieDiDatabase.Scambiatori, index_db, "")
+        Dim db As CDatabaseMDB = DBDriverMDB.TrovaDB(CategorieDiDatabase.ScambiatoreCalore, index_db, "")
 
         'esce se c'è un errore
         If db Is Nothing Then Exit Function
@@ -395,7 +395,7 @@ Partial Public Class CDriverFasciTubieri
         Dim GUID As String
 
         'apro il database
-        Dim db As CDatabaseMDB = DBDriverMDB.TrovaDB(CategorieDiDatabase.Scambiatori, index_db, "")
+        Dim db As CDatabaseMDB = DBDriverMDB.TrovaDB(CategorieDiDatabase.ScambiatoreCalore, index_db, "")
 
         'esce se c'è un errore
         If db Is Nothing Then Return Nothing
@@ -493,7 +493,7 @@ Partial Public Class CDriverFasciTubieri
         Dim GUID As String
 
         'apro il database
-        Dim db As CDatabaseMDB = DBDriverMDB.TrovaDB(CategorieDiDatabase.Scambiatori, index_db, "")
+        Dim db As CDatabaseMDB = DBDriverMDB.TrovaDB(CategorieDiDatabase.ScambiatoreCalore, index_db, "")
 
         'esce se c'è un errore
         If db Is Nothing Then Return Nothing
@@ -560,7 +560,7 @@ Partial Public Class CDriverFasciTubieri
     Function CaricaDatiProfilo(ByVal index_db As Integer, ByVal tipo_scambiatore As fTipoFascio, Optional ByVal modo_progetto As eModoProgettoFascioTubiero = 0) As CUniList Implements IDriverFasciTubieri.CaricaDatiProfilo
 
         'apro il database
-        Dim db As CDatabaseMDB = DBDriverMDB.TrovaDB(CategorieDiDatabase.Scambiatori, index_db, "")
+        Dim db As CDatabaseMDB = DBDriverMDB.TrovaDB(CategorieDiDatabase.ScambiatoreCalore, index_db, "")
 
 
         '****** INIZIALIZZA_SCAMBIATORE *************
@@ -631,7 +631,7 @@ Partial Public Class CDriverFasciTubieri
     Private Sub Sistema_Ordine_SerieScambiatori(ByVal index_db As Integer)
 
         'apro il database
-        Dim db As CDatabaseMDB = DBDriverMDB.TrovaDB(CategorieDiDatabase.Scambiatori, index_db, "")
+        Dim db As CDatabaseMDB = DBDriverMDB.TrovaDB(CategorieDiDatabase.ScambiatoreCalore, index_db, "")
 
         'esce se c'è un errore
         If db Is Nothing Then Exit Sub
@@ -689,7 +689,7 @@ Partial Public Class CDriverFasciTubieri
 
 
         'apro il database
-        Dim db As CDatabaseMDB = DBDriverMDB.TrovaDB(CategorieDiDatabase.Scambiatori, index_db, "")
+        Dim db As CDatabaseMDB = DBDriverMDB.TrovaDB(CategorieDiDatabase.ScambiatoreCalore, index_db, "")
 
         'esce se c'è un errore
         If db Is Nothing Then Exit Sub

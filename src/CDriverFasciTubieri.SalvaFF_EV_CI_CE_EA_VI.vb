@@ -19,11 +19,11 @@ Partial Public Class CDriverFasciTubieri
 
 
         ' Both checks come first because every later step reads the connection of this database.
-        If TrovaDB(Tipi.CategorieDiDatabase.FasciTubieri, index_db) Is Nothing Then Return Nothing
-        If TrovaDB(Tipi.CategorieDiDatabase.FasciTubieri, index_db).Connessione Is Nothing Then Return Nothing
+        If TrovaDB(Tipi.CategorieDiDatabase.ScambiatoreCalore, index_db) Is Nothing Then Return Nothing
+        If TrovaDB(Tipi.CategorieDiDatabase.ScambiatoreCalore, index_db).Connessione Is Nothing Then Return Nothing
 
         Dim ds As New DataSet
-        Dim Adapter As New OleDbDataAdapter("SELECT * From  Tbl_Exch_FluidFluid WHERE ExchangerUID = ?", TrovaDB(Tipi.CategorieDiDatabase.FasciTubieri, index_db).Connessione)
+        Dim Adapter As New OleDbDataAdapter("SELECT * From  Tbl_Exch_FluidFluid WHERE ExchangerUID = ?", TrovaDB(Tipi.CategorieDiDatabase.ScambiatoreCalore, index_db).Connessione)
         ' A null GUID is sent as an empty string so the parameter always carries a value. OLE DB
         ' binds "?" placeholders by position, so the name given here is not used for matching.
         Adapter.SelectCommand.Parameters.AddWithValue("@ExchangerUID", If(scambiatore.GUID, ""))
@@ -45,7 +45,7 @@ Partial Public Class CDriverFasciTubieri
             row_fascio_tubiero("ExchangerUID") = UtilityDB.CreateGUID()
             ' NewId queries the table on its own before this row is saved, so the ID is fixed at
             ' this point.
-            row_fascio_tubiero("ExchangerID") = UtilityDB.NewId(TrovaDB(Tipi.CategorieDiDatabase.FasciTubieri, index_db).Connessione, "Tbl_Exch_FluidFluid", "ExchangerID")
+            row_fascio_tubiero("ExchangerID") = UtilityDB.NewId(TrovaDB(Tipi.CategorieDiDatabase.ScambiatoreCalore, index_db).Connessione, "Tbl_Exch_FluidFluid", "ExchangerID")
             dt.Rows.Add(row_fascio_tubiero)
         End If
 
@@ -146,11 +146,11 @@ Partial Public Class CDriverFasciTubieri
     Private Function SalvaScambiatore_EV(ByVal index_db As Integer, ByVal scambiatore As Common.CFascioTubiero) As String
 
 
-        If TrovaDB(Tipi.CategorieDiDatabase.FasciTubieri, index_db) Is Nothing Then Return Nothing
-        If TrovaDB(Tipi.CategorieDiDatabase.FasciTubieri, index_db).Connessione Is Nothing Then Return Nothing
+        If TrovaDB(Tipi.CategorieDiDatabase.ScambiatoreCalore, index_db) Is Nothing Then Return Nothing
+        If TrovaDB(Tipi.CategorieDiDatabase.ScambiatoreCalore, index_db).Connessione Is Nothing Then Return Nothing
 
         Dim ds As New DataSet
-        Dim Adapter As New OleDbDataAdapter("SELECT * From  Tbl_Exch_Evap_refr_int WHERE ExchangerUID = ?", TrovaDB(Tipi.CategorieDiDatabase.FasciTubieri, index_db).Connessione)
+        Dim Adapter As New OleDbDataAdapter("SELECT * From  Tbl_Exch_Evap_refr_int WHERE ExchangerUID = ?", TrovaDB(Tipi.CategorieDiDatabase.ScambiatoreCalore, index_db).Connessione)
         ' A null GUID is sent as an empty string so the parameter always has a value.
         Adapter.SelectCommand.Parameters.AddWithValue("@ExchangerUID", If(scambiatore.GUID, ""))
         Adapter.Fill(ds, "Tbl_Exch_Evap_refr_int")
@@ -167,7 +167,7 @@ Partial Public Class CDriverFasciTubieri
             ' A new row gets a new UID that differs from scambiatore.GUID, so the caller must keep
             ' the returned value.
             row_fascio_tubiero("ExchangerUID") = UtilityDB.CreateGUID()
-            row_fascio_tubiero("ExchangerID") = UtilityDB.NewId(TrovaDB(Tipi.CategorieDiDatabase.FasciTubieri, index_db).Connessione, "Tbl_Exch_Evap_refr_int", "ExchangerID")
+            row_fascio_tubiero("ExchangerID") = UtilityDB.NewId(TrovaDB(Tipi.CategorieDiDatabase.ScambiatoreCalore, index_db).Connessione, "Tbl_Exch_Evap_refr_int", "ExchangerID")
             dt.Rows.Add(row_fascio_tubiero)
         End If
 
@@ -252,11 +252,11 @@ Partial Public Class CDriverFasciTubieri
     Private Function SalvaScambiatore_CI(ByVal index_db As Integer, ByVal scambiatore As Common.CFascioTubiero) As String
 
 
-        If TrovaDB(Tipi.CategorieDiDatabase.FasciTubieri, index_db) Is Nothing Then Return Nothing
-        If TrovaDB(Tipi.CategorieDiDatabase.FasciTubieri, index_db).Connessione Is Nothing Then Return Nothing
+        If TrovaDB(Tipi.CategorieDiDatabase.ScambiatoreCalore, index_db) Is Nothing Then Return Nothing
+        If TrovaDB(Tipi.CategorieDiDatabase.ScambiatoreCalore, index_db).Connessione Is Nothing Then Return Nothing
 
         Dim ds As New DataSet
-        Dim Adapter As New OleDbDataAdapter("SELECT * From  Tbl_Exch_Cond_refr_int WHERE ExchangerUID = ?", TrovaDB(Tipi.CategorieDiDatabase.FasciTubieri, index_db).Connessione)
+        Dim Adapter As New OleDbDataAdapter("SELECT * From  Tbl_Exch_Cond_refr_int WHERE ExchangerUID = ?", TrovaDB(Tipi.CategorieDiDatabase.ScambiatoreCalore, index_db).Connessione)
         ' A null GUID is sent as an empty string so the parameter always has a value.
         Adapter.SelectCommand.Parameters.AddWithValue("@ExchangerUID", If(scambiatore.GUID, ""))
         Adapter.Fill(ds, "Tbl_Exch_Cond_refr_int")
@@ -272,7 +272,7 @@ Partial Public Class CDriverFasciTubieri
             row_fascio_tubiero = dt.NewRow
             ' A new row gets a new UID, which the caller receives as the return value.
             row_fascio_tubiero("ExchangerUID") = UtilityDB.CreateGUID()
-            row_fascio_tubiero("ExchangerID") = UtilityDB.NewId(TrovaDB(Tipi.CategorieDiDatabase.FasciTubieri, index_db).Connessione, "Tbl_Exch_Cond_refr_int", "ExchangerID")
+            row_fascio_tubiero("ExchangerID") = UtilityDB.NewId(TrovaDB(Tipi.CategorieDiDatabase.ScambiatoreCalore, index_db).Connessione, "Tbl_Exch_Cond_refr_int", "ExchangerID")
             dt.Rows.Add(row_fascio_tubiero)
         End If
 
@@ -355,11 +355,11 @@ Partial Public Class CDriverFasciTubieri
     Private Function SalvaScambiatore_CE(ByVal index_db As Integer, ByVal scambiatore As Common.CFascioTubiero) As String
 
 
-        If TrovaDB(Tipi.CategorieDiDatabase.FasciTubieri, index_db) Is Nothing Then Return Nothing
-        If TrovaDB(Tipi.CategorieDiDatabase.FasciTubieri, index_db).Connessione Is Nothing Then Return Nothing
+        If TrovaDB(Tipi.CategorieDiDatabase.ScambiatoreCalore, index_db) Is Nothing Then Return Nothing
+        If TrovaDB(Tipi.CategorieDiDatabase.ScambiatoreCalore, index_db).Connessione Is Nothing Then Return Nothing
 
         Dim ds As New DataSet
-        Dim Adapter As New OleDbDataAdapter("SELECT * From  Tbl_Exch_Cond_refr_est WHERE ExchangerUID = ?", TrovaDB(Tipi.CategorieDiDatabase.FasciTubieri, index_db).Connessione)
+        Dim Adapter As New OleDbDataAdapter("SELECT * From  Tbl_Exch_Cond_refr_est WHERE ExchangerUID = ?", TrovaDB(Tipi.CategorieDiDatabase.ScambiatoreCalore, index_db).Connessione)
         ' A null GUID is sent as an empty string so the parameter always has a value.
         Adapter.SelectCommand.Parameters.AddWithValue("@ExchangerUID", If(scambiatore.GUID, ""))
         Adapter.Fill(ds, "Tbl_Exch_Cond_refr_est")
@@ -375,7 +375,7 @@ Partial Public Class CDriverFasciTubieri
             row_fascio_tubiero = dt.NewRow
             ' A new row gets a new UID, which the caller receives as the return value.
             row_fascio_tubiero("ExchangerUID") = UtilityDB.CreateGUID()
-            row_fascio_tubiero("ExchangerID") = UtilityDB.NewId(TrovaDB(Tipi.CategorieDiDatabase.FasciTubieri, index_db).Connessione, "Tbl_Exch_Cond_refr_est", "ExchangerID")
+            row_fascio_tubiero("ExchangerID") = UtilityDB.NewId(TrovaDB(Tipi.CategorieDiDatabase.ScambiatoreCalore, index_db).Connessione, "Tbl_Exch_Cond_refr_est", "ExchangerID")
             dt.Rows.Add(row_fascio_tubiero)
         End If
 
@@ -458,11 +458,11 @@ Partial Public Class CDriverFasciTubieri
     Private Function SalvaScambiatore_EA(ByVal index_db As Integer, ByVal scambiatore As Common.CFascioTubiero) As String
 
 
-        If TrovaDB(Tipi.CategorieDiDatabase.FasciTubieri, index_db) Is Nothing Then Return Nothing
-        If TrovaDB(Tipi.CategorieDiDatabase.FasciTubieri, index_db).Connessione Is Nothing Then Return Nothing
+        If TrovaDB(Tipi.CategorieDiDatabase.ScambiatoreCalore, index_db) Is Nothing Then Return Nothing
+        If TrovaDB(Tipi.CategorieDiDatabase.ScambiatoreCalore, index_db).Connessione Is Nothing Then Return Nothing
 
         Dim ds As New DataSet
-        Dim Adapter As New OleDbDataAdapter("SELECT * From  Tbl_Exch_Evap_Flooded WHERE ExchangerUID = ?", TrovaDB(Tipi.CategorieDiDatabase.FasciTubieri, index_db).Connessione)
+        Dim Adapter As New OleDbDataAdapter("SELECT * From  Tbl_Exch_Evap_Flooded WHERE ExchangerUID = ?", TrovaDB(Tipi.CategorieDiDatabase.ScambiatoreCalore, index_db).Connessione)
         ' A null GUID is sent as an empty string so the parameter always has a value.
         Adapter.SelectCommand.Parameters.AddWithValue("@ExchangerUID", If(scambiatore.GUID, ""))
         Adapter.Fill(ds, "Tbl_Exch_Evap_Flooded")
@@ -478,7 +478,7 @@ Partial Public Class CDriverFasciTubieri
             row_fascio_tubiero = dt.NewRow
             ' A new row gets a new UID, which the caller receives as the return value.
             row_fascio_tubiero("ExchangerUID") = UtilityDB.CreateGUID()
-            row_fascio_tubiero("ExchangerID") = UtilityDB.NewId(TrovaDB(Tipi.CategorieDiDatabase.FasciTubieri, index_db).Connessione, "Tbl_Exch_Evap_Flooded", "ExchangerID")
+            row_fascio_tubiero("ExchangerID") = UtilityDB.NewId(TrovaDB(Tipi.CategorieDiDatabase.ScambiatoreCalore, index_db).Connessione, "Tbl_Exch_Evap_Flooded", "ExchangerID")
             dt.Rows.Add(row_fascio_tubiero)
         End If
 
@@ -562,11 +562,11 @@ Partial Public Class CDriverFasciTubieri
     Private Function SalvaScambiatore_VI(ByVal index_db As Integer, ByVal scambiatore As Common.CFascioTubiero) As String
 
 
-        If TrovaDB(Tipi.CategorieDiDatabase.FasciTubieri, index_db) Is Nothing Then Return Nothing
-        If TrovaDB(Tipi.CategorieDiDatabase.FasciTubieri, index_db).Connessione Is Nothing Then Return Nothing
+        If TrovaDB(Tipi.CategorieDiDatabase.ScambiatoreCalore, index_db) Is Nothing Then Return Nothing
+        If TrovaDB(Tipi.CategorieDiDatabase.ScambiatoreCalore, index_db).Connessione Is Nothing Then Return Nothing
 
         Dim ds As New DataSet
-        Dim Adapter As New OleDbDataAdapter("SELECT * From  Tbl_Exch_cond_steam_int WHERE ExchangerUID = ?", TrovaDB(Tipi.CategorieDiDatabase.FasciTubieri, index_db).Connessione)
+        Dim Adapter As New OleDbDataAdapter("SELECT * From  Tbl_Exch_cond_steam_int WHERE ExchangerUID = ?", TrovaDB(Tipi.CategorieDiDatabase.ScambiatoreCalore, index_db).Connessione)
         ' A null GUID is sent as an empty string so the parameter always has a value.
         Adapter.SelectCommand.Parameters.AddWithValue("@ExchangerUID", If(scambiatore.GUID, ""))
         Adapter.Fill(ds, "Tbl_Exch_cond_steam_int")
@@ -582,7 +582,7 @@ Partial Public Class CDriverFasciTubieri
             row_fascio_tubiero = dt.NewRow
             ' A new row gets a new UID, which the caller receives as the return value.
             row_fascio_tubiero("ExchangerUID") = UtilityDB.CreateGUID()
-            row_fascio_tubiero("ExchangerID") = UtilityDB.NewId(TrovaDB(Tipi.CategorieDiDatabase.FasciTubieri, index_db).Connessione, "Tbl_Exch_cond_steam_int", "ExchangerID")
+            row_fascio_tubiero("ExchangerID") = UtilityDB.NewId(TrovaDB(Tipi.CategorieDiDatabase.ScambiatoreCalore, index_db).Connessione, "Tbl_Exch_cond_steam_int", "ExchangerID")
             dt.Rows.Add(row_fascio_tubiero)
         End If
 

@@ -35,7 +35,7 @@ Partial Public Class CDriverFasciTubieri
         Dim ad As OleDbDataAdapter
 
 
-        database = TrovaDB(CategorieDiDatabase.cdFasciTubieriESuoiComponeneti, index_db, "")
+        database = TrovaDB(CategorieDiDatabase.ScambiatoreCalore, index_db, "")
         If database Is Nothing Then Return Nothing
         If database.Connessione Is Nothing Then Return Nothing
         cn = database.Connessione
@@ -148,7 +148,7 @@ Partial Public Class CDriverFasciTubieri
         Dim ls As New CUniList, rst As OleDbDataReader, database As CDatabaseMDB, Ok As Boolean
 
         'carica il database e la connessione correspondente
-        database = TrovaDB(CategorieDiDatabase.cdFasciTubieriESuoiComponeneti, index_db, "")
+        database = TrovaDB(CategorieDiDatabase.ScambiatoreCalore, index_db, "")
         If database Is Nothing Then Return Nothing
         If database.Connessione Is Nothing Then Return Nothing
 
@@ -185,7 +185,7 @@ Partial Public Class CDriverFasciTubieri
         Dim ls As New CUniList, rst As OleDbDataReader, database As CDatabaseMDB
 
         'carica il database e la connessione correspondente
-        database = TrovaDB(CategorieDiDatabase.cdFasciTubieriESuoiComponeneti, index_db, "")
+        database = TrovaDB(CategorieDiDatabase.ScambiatoreCalore, index_db, "")
         If database Is Nothing Then Return Nothing
         If database.Connessione Is Nothing Then Return Nothing
 
@@ -213,7 +213,7 @@ Partial Public Class CDriverFasciTubieri
         Dim tipo_fascio As String
 
         'carica il database e la connessione correspondente
-        database = TrovaDB(CategorieDiDatabase.cdFasciTubieriESuoiComponeneti, index_db, "")
+        database = TrovaDB(CategorieDiDatabase.ScambiatoreCalore, index_db, "")
         If database Is Nothing Then Return Nothing
         If database.Connessione Is Nothing Then Return Nothing
 
@@ -264,7 +264,7 @@ Partial Public Class CDriverFasciTubieri
         Dim rst As OleDbDataReader, database As CDatabaseMDB
 
         'carica il database e la connessione correspondente
-        database = TrovaDB(CategorieDiDatabase.cdFasciTubieriESuoiComponeneti, index_db, "")
+        database = TrovaDB(CategorieDiDatabase.ScambiatoreCalore, index_db, "")
         ' Nothing means the database or connection is missing. An empty string means no series
         ' matched.
         If database Is Nothing Then Return Nothing
@@ -295,7 +295,7 @@ Partial Public Class CDriverFasciTubieri
         Dim ls As CUniList, rst As OleDbDataReader, database As CDatabaseMDB
 
         'carica il database e la connessione correspondente
-        database = TrovaDB(CategorieDiDatabase.cdFasciTubieriESuoiComponeneti, 0, "")
+        database = TrovaDB(CategorieDiDatabase.ScambiatoreCalore, 0, "")
         If database Is Nothing Then Return Nothing
         If database.Connessione Is Nothing Then Return Nothing
 
@@ -324,7 +324,7 @@ Partial Public Class CDriverFasciTubieri
         Dim rst As OleDbDataReader, database As CDatabaseMDB
 
         'carica il database e la connessione correspondente
-        database = TrovaDB(CategorieDiDatabase.cdFasciTubieriESuoiComponeneti, 0, "")
+        database = TrovaDB(CategorieDiDatabase.ScambiatoreCalore, 0, "")
         If database Is Nothing Then Return Nothing
         If database.Connessione Is Nothing Then Return Nothing
 

@@ -6,9 +6,9 @@ Partial Public Class CDriverFasciTubieri
 
     ' gestione piastre tubiere
     Private Sub Sistema_Ordine_Scambiatori(ByVal index_db As Integer, ByVal Tipologia As fTipoFascio)
-        ' Without an exchanger-type database at this index, or without an open connection, nothing
+        ' Without an exchanger database at this index, or without an open connection, nothing
         ' is renumbered.
-        Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.ExchangerType, index_db, "")
+        Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.ScambiatoreCalore, index_db, "")
         If db Is Nothing OrElse db.Connessione Is Nothing Then Return
 
         Dim myDataset As DataSet
@@ -64,7 +64,7 @@ Partial Public Class CDriverFasciTubieri
     ''' exchanger type. With OrderID 3 and direction -1, the series at 2 and 3 trade places.
     ''' </summary>
     Public Sub MoveSerie(ByVal index_db As Integer, ByVal IdSerie As Integer, ByVal direction As Integer) Implements IDriverFasciTubieri.MoveSerie
-        Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.ExchangerType, index_db, "")
+        Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.ScambiatoreCalore, index_db, "")
         If db Is Nothing OrElse db.Connessione Is Nothing Then Return
 
         Dim myDataset As DataSet
@@ -134,7 +134,7 @@ Partial Public Class CDriverFasciTubieri
     ''' table for this exchanger kind.
     ''' </summary>
     Private Sub MoveScambiatore(ByVal index_db As Integer, ByVal Tipologia As fTipoFascio, ByVal GUID As String, ByVal direction As Integer)
-        Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.ExchangerType, index_db, "")
+        Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.ScambiatoreCalore, index_db, "")
         If db Is Nothing OrElse db.Connessione Is Nothing Then Return
 
         Dim myDataset As DataSet
@@ -199,7 +199,7 @@ Partial Public Class CDriverFasciTubieri
     ''' Same swap as MoveSerie, but for tube plates inside one plate type, found by PlateGUID.
     ''' </summary>
     Private Sub Move(ByVal index_db As Integer, ByVal GUID As String, ByVal direction As Integer)
-        Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.ExchangerType, index_db, "")
+        Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.ScambiatoreCalore, index_db, "")
         If db Is Nothing OrElse db.Connessione Is Nothing Then Return
 
         Dim myDataset As DataSet
@@ -265,7 +265,7 @@ Partial Public Class CDriverFasciTubieri
         Dim reader As OleDb.OleDbDataReader
 
         If index_db <> -1 Then
-            db = TrovaDB(CategorieDiDatabase.ExchangerType, index_db, "")
+            db = TrovaDB(CategorieDiDatabase.ScambiatoreCalore, index_db, "")
             If db Is Nothing Then Return Nothing
             If db.Connessione Is Nothing Then Return Nothing
 
@@ -312,7 +312,7 @@ Partial Public Class CDriverFasciTubieri
     Public Function CaricaListaTipiPiastre(ByVal index_db As Integer, Optional ByVal b_specifictype As fTipoFascio = Nothing) As CUniList Implements IDriverFasciTubieri.CaricaListaTipiPiastre
         Dim db As CDatabaseMDB
 
-        db = TrovaDB(CategorieDiDatabase.ExchangerType, index_db, "")
+        db = TrovaDB(CategorieDiDatabase.ScambiatoreCalore, index_db, "")
         If db Is Nothing Then Return Nothing
         If db.Connessione Is Nothing Then Return Nothing
 
@@ -348,7 +348,7 @@ Partial Public Class CDriverFasciTubieri
         Dim reader As OleDb.OleDbDataReader
 
         If index_db <> -1 Then
-            db = TrovaDB(CategorieDiDatabase.ExchangerType, index_db, "")
+            db = TrovaDB(CategorieDiDatabase.ScambiatoreCalore, index_db, "")
             If db Is Nothing Then Return Nothing
             If db.Connessione Is Nothing Then Return Nothing
 
@@ -384,7 +384,7 @@ Partial Public Class CDriverFasciTubieri
     Public Function CaricaListaTipiScambiatori(ByVal index_db As Integer) As CUniList Implements IDriverFasciTubieri.CaricaListaTipiScambiatori
         Dim db As CDatabaseMDB
 
-        db = TrovaDB(CategorieDiDatabase.ExchangerType, index_db, "")
+        db = TrovaDB(CategorieDiDatabase.ScambiatoreCalore, index_db, "")
         If db Is Nothing Then Return Nothing
         If db.Connessione Is Nothing Then Return Nothing
 
@@ -404,7 +404,7 @@ Partial Public Class CDriverFasciTubieri
     End Function
 
     ''' <summary>
-    ''' Returns the index of the first exchanger-type database whose table holds the GUID. Returns
+    ''' Returns the index of the first exchanger database whose table holds the GUID. Returns
     ''' -1 when no database holds it or when the exchanger kind has no table. Other object types
     ''' return 0 without any query.
     ''' </summary>
@@ -440,7 +440,7 @@ Partial Public Class CDriverFasciTubieri
         ' The loop ends only through one of its Returns. A missing database or one with no
         ' connection ends the search with -1.
         Do
-            db = TrovaDB(CategorieDiDatabase.ExchangerType, db_index, "")
+            db = TrovaDB(CategorieDiDatabase.ScambiatoreCalore, db_index, "")
             If db Is Nothing Then Return -1
             If db.Connessione Is Nothing Then Return -1
 
@@ -470,7 +470,7 @@ Partial Public Class CDriverFasciTubieri
     ''' millimetres. Returns Nothing when the GUID is not found or the database is not available.
     ''' </summary>
     Private Function InizializzaScambiatore_FF(ByVal index_db As Integer, ByVal GUID_scambiatore As String) As CFascioTubiero
-        Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.ExchangerType, index_db, "")
+        Dim db As CDatabaseMDB = TrovaDB(CategorieDiDatabase.ScambiatoreCalore, index_db, "")
         If db Is Nothing OrElse db.Connessione Is Nothing Then Return Nothing
 
         Dim reader As OleDb.OleDbDataReader

@@ -17,10 +17,10 @@ Partial Public Class CDriverFasciTubieri
     Friend m_LoaderMateriali As CDriverMateriali
 
     ''' <summary>
-    ''' Every method here reads this database category. ControllaDatabase names Rights2 directly,
+    ''' Every method here reads this database category. ControllaDatabase names ScambiatoreCalore directly,
     ''' which is the same value.
     ''' </summary>
-    Private Const c_CategoriaDB As CategorieDiDatabase = CategorieDiDatabase.Rights2
+    Private Const c_CategoriaDB As CategorieDiDatabase = CategorieDiDatabase.ScambiatoreCalore
 
     Public Sub New(ByVal DriverConnessioni As IDriverConnessioni)
         m_DriverConnessioni = DriverConnessioni
@@ -296,7 +296,7 @@ Partial Public Class CDriverFasciTubieri
         Dim db As CDatabaseMDB
         Dim cn2 As OleDb.OleDbConnection
 
-        db = TrovaDB(CategorieDiDatabase.Rights2, index_db, "")
+        db = TrovaDB(CategorieDiDatabase.ScambiatoreCalore, index_db, "")
         If db Is Nothing Then Return False
         cn2 = db.Connessione
         If cn2 Is Nothing Then Return False

@@ -21,7 +21,7 @@ Public Class CDriverFasciTubieriElettrici
     ''' <summary>
     ''' Every method in this class opens databases of this category only.
     ''' </summary>
-    Const c_CategoriaDB As CategorieDiDatabase = CategorieDiDatabase.cdGeometrieFasciTubieriElettrici
+    Const c_CategoriaDB As CategorieDiDatabase = CategorieDiDatabase.FascioTubieroElettrico
 #End Region
 
     ' Una classe COM creabile deve avere un costruttore pubblico senza parametri
