@@ -919,13 +919,13 @@ Public Class CDriverFasciTubieriTT
 
 		Dim DsScambiatori As New DataSet
 
-		Dim TipoTabella As String = TabellaScambiatori(Tipologia)
+		Dim NomeTabella As String = TabellaScambiatori(Tipologia)
 		' An exchanger kind without a table is skipped, leaving nothing renumbered.
-		If TipoTabella <> "" Then
-			Dim DaScambiatori As New OleDbDataAdapter("SELECT * From  " & TipoTabella & " ORDER BY IdSerie, OrderID;", DB.Connessione)
-			DaScambiatori.Fill(DsScambiatori, TipoTabella)
+		If NomeTabella <> "" Then
+			Dim DaScambiatori As New OleDbDataAdapter("SELECT * From  " & NomeTabella & " ORDER BY IdSerie, OrderID;", DB.Connessione)
+			DaScambiatori.Fill(DsScambiatori, NomeTabella)
 
-			Dim Dtb As DataTable = DsScambiatori.Tables(TipoTabella)
+			Dim Dtb As DataTable = DsScambiatori.Tables(NomeTabella)
 			Dim RP As DataRow
 
 			Dim j As Long
@@ -945,7 +945,7 @@ Public Class CDriverFasciTubieriTT
 			Next j
 
 			Dim comb As New OleDbCommandBuilder(DaScambiatori)
-			DaScambiatori.Update(DsScambiatori, TipoTabella)
+			DaScambiatori.Update(DsScambiatori, NomeTabella)
 			DsScambiatori = Nothing
 			DaScambiatori = Nothing
 		End If
@@ -968,10 +968,10 @@ Public Class CDriverFasciTubieriTT
 		Sistema_Ordine_SerieScambiatori(index_db)
 
         Dim Rs As OleDbDataReader = UtilityDB.OpenDataReader(DB.Connessione, "SELECT * From  Tbl_Series WHERE IdSerie=" & IdSerie & ";")
-		Dim IdTipoTubo As Integer, OrderID As Integer
+		Dim IdTipoScambiatore As Integer, OrderID As Integer
 
 		If Rs.Read() Then
-			IdTipoTubo = Rs("IdTipoScambiatore")
+			IdTipoScambiatore = Rs("IdTipoScambiatore")
 			OrderID = Rs("OrderID")
 		Else
 			Rs.Close()
@@ -985,7 +985,7 @@ Public Class CDriverFasciTubieriTT
 		' The neighbour is looked for only among series of the same exchanger type, because
 		' OrderID restarts at 1 for each type. For example, OrderID 3 with direction -1 selects
 		' the rows at 3 and 2.
-		Dim DaSerie As New OleDbDataAdapter("SELECT * From  Tbl_Series WHERE IdTipoScambiatore=" & IdTipoTubo & " AND (OrderID =" & OrderID & " OR OrderID =" & (OrderID + direction) & ");", DB.Connessione)
+		Dim DaSerie As New OleDbDataAdapter("SELECT * From  Tbl_Series WHERE IdTipoScambiatore=" & IdTipoScambiatore & " AND (OrderID =" & OrderID & " OR OrderID =" & (OrderID + direction) & ");", DB.Connessione)
 		DaSerie.Fill(TbS, "Tbl_Series")
 
 		Dim Dtb As DataTable = TbS.Tables("Tbl_Series")
@@ -1033,10 +1033,10 @@ Public Class CDriverFasciTubieriTT
 		' at OrderID + direction.
 		Sistema_Ordine_Scambiatori(index_db, Tipologia)
 
-		Dim TipoTabella As String = TabellaScambiatori(Tipologia)
-		If TipoTabella <> "" Then
+		Dim NomeTabella As String = TabellaScambiatori(Tipologia)
+		If NomeTabella <> "" Then
 
-            Dim Rs As OleDbDataReader = UtilityDB.OpenDataReader(DB.Connessione, "SELECT * From  " & TipoTabella & " WHERE ExchangerUID='" & Replace(GUID, "'", "''") & "'")
+            Dim Rs As OleDbDataReader = UtilityDB.OpenDataReader(DB.Connessione, "SELECT * From  " & NomeTabella & " WHERE ExchangerUID='" & Replace(GUID, "'", "''") & "'")
 
 			Dim IdSerie As Integer, OrderID As Integer
 
@@ -1054,10 +1054,10 @@ Public Class CDriverFasciTubieriTT
 			Dim TbS As New DataSet
 			' Exchangers are reordered only inside their own series (IdSerie), the same grouping
 			' the renumbering uses.
-			Dim DaSerie As New OleDbDataAdapter("SELECT * From  " & TipoTabella & " WHERE IdSerie=" & IdSerie & " AND (OrderID =" & OrderID & " OR OrderID =" & (OrderID + direction) & ");", DB.Connessione)
-			DaSerie.Fill(TbS, TipoTabella)
+			Dim DaScambiatori As New OleDbDataAdapter("SELECT * From  " & NomeTabella & " WHERE IdSerie=" & IdSerie & " AND (OrderID =" & OrderID & " OR OrderID =" & (OrderID + direction) & ");", DB.Connessione)
+			DaScambiatori.Fill(TbS, NomeTabella)
 
-			Dim Dtb As DataTable = TbS.Tables(TipoTabella)
+			Dim Dtb As DataTable = TbS.Tables(NomeTabella)
 			' Only a pair is swapped, as in MoveSerie. At either end of the series one row comes
 			' back and the order is left as it is.
 			If Dtb.Rows.Count = 2 Then
@@ -1077,8 +1077,8 @@ Public Class CDriverFasciTubieriTT
 					RP("OrderID") = OrderID + direction
 				End If
 			End If
-			Dim comb As New OleDbCommandBuilder(DaSerie)
-			DaSerie.Update(TbS, TipoTabella)
+			Dim comb As New OleDbCommandBuilder(DaScambiatori)
+			DaScambiatori.Update(TbS, NomeTabella)
 			TbS = Nothing
 		End If
 	End Sub
@@ -1234,7 +1234,7 @@ Public Class CDriverFasciTubieriTT
 	''' <param name="guid_oggetto">GUID dell'oggetto ricercato.</param>
 	''' <returns></returns>
 	''' <remarks>Ricerca dell'index del database in cui è presente un determinato oggetto</remarks>
-	Private Function GetIndexDB_ByGUID(ByVal tipo_oggetto As eTipoOggetto, ByVal guid_oggetto As String, Optional ByVal tipo_scambiatore As Common.Tipi.fTipoFascio = 0) As Integer
+	Private Function GetIndexDB_ByGUID(ByVal tipo_oggetto As eTipoOggetto, ByVal guid_oggetto As String, Optional ByVal tipo_scambiatore As Common.Tipi.fTipoFascio = Common.Tipi.fTipoFascio.nessuno) As Integer
 		' Returns the zero-based index of the database that holds the object, or -1 when nothing
 		' matched. tipo_scambiatore only matters for etoScambiatore, where it picks which
 		' exchanger table is searched.
