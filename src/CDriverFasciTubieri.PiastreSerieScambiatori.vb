@@ -1,7 +1,6 @@
 Imports System.Data
 Imports System.Data.OleDb
 Imports Common
-Imports Common.CLng
 Imports Common.Tipi
 Imports Utility
 
@@ -62,7 +61,7 @@ Partial Public Class CDriverFasciTubieri
         Dim comando As New System.Data.OleDb.OleDbCommand(cmd_text, db.Connessione)
 
         'esegue il comando
-        Dim num_rows As Integer = comando.ExecuteNonQuery
+        comando.ExecuteNonQuery()
 
 
         'ora il riordino
@@ -92,7 +91,7 @@ Partial Public Class CDriverFasciTubieri
             Dim tabella As String
             ' Each n is passed as a type to TabellaScambiatori. Values it does not map give "",
             ' which VB treats as equal to Nothing, so those tables are skipped.
-            For n As Integer = 1 To 7
+            For n As Integer = fTipoFascio.FF To fTipoFascio.VE
                 tabella = Nothing
                 tabella = TabellaScambiatori(n)
                 If tabella <> Nothing Then
@@ -121,7 +120,7 @@ Partial Public Class CDriverFasciTubieri
 
         ' An index of -1 means the caller does not know the database, so it is found from the
         ' plate GUID.
-        If index_db = -1 Then index_db = GetIndexDB_ByGUID(eTipoOggetto.etoPiastra, GUID, 0)
+        If index_db = -1 Then index_db = GetIndexDB_ByGUID(eTipoOggetto.etoPiastra, GUID, fTipoFascio.nessuno)
 
         'apro il database
         Dim db As CDatabaseMDB = DBDriverMDB.TrovaDB(CategorieDiDatabase.ScambiatoreCalore, index_db, "")
@@ -490,7 +489,6 @@ Partial Public Class CDriverFasciTubieri
     ''' Dispatches on type. nessuno and unknown types return Nothing without writing anything.
     ''' </summary>
     Function SalvaScambiatore(ByVal index_db As Integer, ByVal tipo_scambiatore As fTipoFascio, ByVal Scambiatore As CFascioTubiero) As String Implements IDriverFasciTubieri.SalvaScambiatore
-        Dim GUID As String
 
         'apro il database
         Dim db As CDatabaseMDB = DBDriverMDB.TrovaDB(CategorieDiDatabase.ScambiatoreCalore, index_db, "")

@@ -215,7 +215,6 @@ Partial Public Class CDriverFasciTubieri
     ''' </summary>
     Public Function GetFreonValidiBySerieGUID(ByVal SERIE_GUID As String) As String Implements IDriverFasciTubieri.GetFreonValidiBySerieGUID
         Dim db As CDatabaseMDB
-        Dim rec As OleDb.OleDbDataReader
         Dim SqlString As String
         Dim index_db As Integer
 
