@@ -1051,13 +1051,13 @@ Public Class CDriverFasciTubieriTT
 			Rs.Close()
 			Rs = Nothing
 
-			Dim TbS As New DataSet
+			Dim DsScambiatori As New DataSet
 			' Exchangers are reordered only inside their own series (IdSerie), the same grouping
 			' the renumbering uses.
 			Dim DaScambiatori As New OleDbDataAdapter("SELECT * From  " & NomeTabella & " WHERE IdSerie=" & IdSerie & " AND (OrderID =" & OrderID & " OR OrderID =" & (OrderID + direction) & ");", DB.Connessione)
-			DaScambiatori.Fill(TbS, NomeTabella)
+			DaScambiatori.Fill(DsScambiatori, NomeTabella)
 
-			Dim Dtb As DataTable = TbS.Tables(NomeTabella)
+			Dim Dtb As DataTable = DsScambiatori.Tables(NomeTabella)
 			' Only a pair is swapped, as in MoveSerie. At either end of the series one row comes
 			' back and the order is left as it is.
 			If Dtb.Rows.Count = 2 Then
@@ -1078,8 +1078,8 @@ Public Class CDriverFasciTubieriTT
 				End If
 			End If
 			Dim comb As New OleDbCommandBuilder(DaScambiatori)
-			DaScambiatori.Update(TbS, NomeTabella)
-			TbS = Nothing
+			DaScambiatori.Update(DsScambiatori, NomeTabella)
+			DsScambiatori = Nothing
 		End If
 	End Sub
 
@@ -1114,13 +1114,13 @@ Public Class CDriverFasciTubieriTT
         Rs.Close()
         Rs = Nothing
 
-        Dim TbS As New DataSet
+        Dim DsPiastre As New DataSet
         ' The neighbour is searched only among plates of the same IdTipoPiastra, because OrderID
         ' restarts at 1 for each plate type.
         Dim DaPiastre As New OleDbDataAdapter("SELECT * From  Tbl_Plates WHERE IdTipoPiastra=" & IdTipoPiastra & " AND (OrderID =" & OrderID & " OR OrderID =" & (OrderID + direction) & ");", DB.Connessione)
-        DaPiastre.Fill(TbS, "Tbl_Plates")
+        DaPiastre.Fill(DsPiastre, "Tbl_Plates")
 
-        Dim Dtb As DataTable = TbS.Tables("Tbl_Plates")
+        Dim Dtb As DataTable = DsPiastre.Tables("Tbl_Plates")
         ' A swap needs both rows. For the first plate going up, or the last going down, only one
         ' row is found and nothing changes.
         If Dtb.Rows.Count = 2 Then
@@ -1141,8 +1141,8 @@ Public Class CDriverFasciTubieriTT
             End If
         End If
         Dim comb As New OleDbCommandBuilder(DaPiastre)
-        DaPiastre.Update(TbS, "Tbl_Plates")
-        TbS = Nothing
+        DaPiastre.Update(DsPiastre, "Tbl_Plates")
+        DsPiastre = Nothing
     End Sub
 
     ''' <summary>
