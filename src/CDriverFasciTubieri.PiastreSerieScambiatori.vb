@@ -1,7 +1,6 @@
 Imports System.Data
 Imports System.Data.OleDb
 Imports Common
-Imports Common.CLng
 Imports Common.Tipi
 Imports Utility
 
@@ -17,7 +16,7 @@ Partial Public Class CDriverFasciTubieri
         Dim res As Boolean
 
         'apre il database
-        Dim db As CDatabaseMDB = DBDriverMDB.TrovaDB(CategorieDiDatabase.Scambiatori, index_db, "")
+        Dim db As CDatabaseMDB = DBDriverMDB.TrovaDB(CategorieDiDatabase.ScambiatoreCalore, index_db, "")
 
         'esce se c'è un errore
         If db IsNot Nothing AndAlso db.Connessione IsNot Nothing Then
@@ -48,7 +47,7 @@ Partial Public Class CDriverFasciTubieri
     Sub RimuoviSerie(ByVal index_db As Integer, ByVal IdSerie As Long) Implements IDriverFasciTubieri.RimuoviSerie
 
         'apro il database
-        Dim db As CDatabaseMDB = DBDriverMDB.TrovaDB(CategorieDiDatabase.Scambiatori, index_db, "")
+        Dim db As CDatabaseMDB = DBDriverMDB.TrovaDB(CategorieDiDatabase.ScambiatoreCalore, index_db, "")
 
 
         'esce se c'è un errore
@@ -62,7 +61,7 @@ Partial Public Class CDriverFasciTubieri
         Dim comando As New System.Data.OleDb.OleDbCommand(cmd_text, db.Connessione)
 
         'esegue il comando
-        Dim num_rows As Integer = comando.ExecuteNonQuery
+        comando.ExecuteNonQuery()
 
 
         'ora il riordino
@@ -80,7 +79,7 @@ Partial Public Class CDriverFasciTubieri
         Dim res As Boolean
 
         'apre il database
-        Dim db As CDatabaseMDB = DBDriverMDB.TrovaDB(CategorieDiDatabase.Scambiatori, index_db, "")
+        Dim db As CDatabaseMDB = DBDriverMDB.TrovaDB(CategorieDiDatabase.ScambiatoreCalore, index_db, "")
 
         'esce se c'è un errore
         If db IsNot Nothing AndAlso db.Connessione IsNot Nothing Then
@@ -92,7 +91,7 @@ Partial Public Class CDriverFasciTubieri
             Dim tabella As String
             ' Each n is passed as a type to TabellaScambiatori. Values it does not map give "",
             ' which VB treats as equal to Nothing, so those tables are skipped.
-            For n As Integer = 1 To 7
+            For n As Integer = fTipoFascio.FF To fTipoFascio.VE
                 tabella = Nothing
                 tabella = TabellaScambiatori(n)
                 If tabella <> Nothing Then
@@ -121,10 +120,10 @@ Partial Public Class CDriverFasciTubieri
 
         ' An index of -1 means the caller does not know the database, so it is found from the
         ' plate GUID.
-        If index_db = -1 Then index_db = GetIndexDB_ByGUID(eTipoOggetto.etoPiastra, GUID, 0)
+        If index_db = -1 Then index_db = GetIndexDB_ByGUID(eTipoOggetto.etoPiastra, GUID, fTipoFascio.nessuno)
 
         'apro il database
-        Dim db As CDatabaseMDB = DBDriverMDB.TrovaDB(CategorieDiDatabase.Scambiatori, index_db, "")
+        Dim db As CDatabaseMDB = DBDriverMDB.TrovaDB(CategorieDiDatabase.ScambiatoreCalore, index_db, "")
 
         'esce se c'è un errore
         If db Is Nothing Then Return Nothing
@@ -230,7 +229,7 @@ Partial Public Class CDriverFasciTubieri
         If index_db = -1 Then index_db = GetIndexDB_ByGUID(eTipoOggetto.etoScambiatore, GUID_scambiatore, tipo_scambiatore)
 
         'apro il database
-        Dim db As CDatabaseMDB = DBDriverMDB.TrovaDB(CategorieDiDatabase.Scambiatori, index_db, "")
+        Dim db As CDatabaseMDB = DBDriverMDB.TrovaDB(CategorieDiDatabase.ScambiatoreCalore, index_db, "")
 
 
         'esce se c'è un errore
@@ -278,7 +277,7 @@ Partial Public Class CDriverFasciTubieri
         Dim IDSerie As Integer
 
         'apro il database
-        Dim db As CDatabaseMDB = DBDriverMDB.TrovaDB(CategorieDiDatabase.Scambiatori, index_db, "")
+        Dim db As CDatabaseMDB = DBDriverMDB.TrovaDB(CategorieDiDatabase.ScambiatoreCalore, index_db, "")
 
         'esce se c'è un errore
         If db Is Nothing Then Exit Function
@@ -342,7 +341,7 @@ Partial Public Class CDriverFasciTubieri
         Dim IDSerie As Integer
 
         'apro il database
-        Dim db As CDatabaseMDB = DBDriverMDB.TrovaDB(CategorieDiDatabase.Scambiatori, index_db, "")
+        Dim db As CDatabaseMDB = DBDriverMDB.TrovaDB(CategorieDiDatabase.ScambiatoreCalore, index_db, "")
 
         'esce se c'è un errore
         If db Is Nothing Then Exit Function
@@ -395,7 +394,7 @@ Partial Public Class CDriverFasciTubieri
         Dim GUID As String
 
         'apro il database
-        Dim db As CDatabaseMDB = DBDriverMDB.TrovaDB(CategorieDiDatabase.Scambiatori, index_db, "")
+        Dim db As CDatabaseMDB = DBDriverMDB.TrovaDB(CategorieDiDatabase.ScambiatoreCalore, index_db, "")
 
         'esce se c'è un errore
         If db Is Nothing Then Return Nothing
@@ -490,10 +489,9 @@ Partial Public Class CDriverFasciTubieri
     ''' Dispatches on type. nessuno and unknown types return Nothing without writing anything.
     ''' </summary>
     Function SalvaScambiatore(ByVal index_db As Integer, ByVal tipo_scambiatore As fTipoFascio, ByVal Scambiatore As CFascioTubiero) As String Implements IDriverFasciTubieri.SalvaScambiatore
-        Dim GUID As String
 
         'apro il database
-        Dim db As CDatabaseMDB = DBDriverMDB.TrovaDB(CategorieDiDatabase.Scambiatori, index_db, "")
+        Dim db As CDatabaseMDB = DBDriverMDB.TrovaDB(CategorieDiDatabase.ScambiatoreCalore, index_db, "")
 
         'esce se c'è un errore
         If db Is Nothing Then Return Nothing
@@ -560,7 +558,7 @@ Partial Public Class CDriverFasciTubieri
     Function CaricaDatiProfilo(ByVal index_db As Integer, ByVal tipo_scambiatore As fTipoFascio, Optional ByVal modo_progetto As eModoProgettoFascioTubiero = 0) As CUniList Implements IDriverFasciTubieri.CaricaDatiProfilo
 
         'apro il database
-        Dim db As CDatabaseMDB = DBDriverMDB.TrovaDB(CategorieDiDatabase.Scambiatori, index_db, "")
+        Dim db As CDatabaseMDB = DBDriverMDB.TrovaDB(CategorieDiDatabase.ScambiatoreCalore, index_db, "")
 
 
         '****** INIZIALIZZA_SCAMBIATORE *************
@@ -631,7 +629,7 @@ Partial Public Class CDriverFasciTubieri
     Private Sub Sistema_Ordine_SerieScambiatori(ByVal index_db As Integer)
 
         'apro il database
-        Dim db As CDatabaseMDB = DBDriverMDB.TrovaDB(CategorieDiDatabase.Scambiatori, index_db, "")
+        Dim db As CDatabaseMDB = DBDriverMDB.TrovaDB(CategorieDiDatabase.ScambiatoreCalore, index_db, "")
 
         'esce se c'è un errore
         If db Is Nothing Then Exit Sub
@@ -689,7 +687,7 @@ Partial Public Class CDriverFasciTubieri
 
 
         'apro il database
-        Dim db As CDatabaseMDB = DBDriverMDB.TrovaDB(CategorieDiDatabase.Scambiatori, index_db, "")
+        Dim db As CDatabaseMDB = DBDriverMDB.TrovaDB(CategorieDiDatabase.ScambiatoreCalore, index_db, "")
 
         'esce se c'è un errore
         If db Is Nothing Then Exit Sub
