@@ -12,7 +12,7 @@ Public Class CDriverClienti
     Implements IDriverClienti
 
     Private tGDPR As CUniGDPR
-    Friend c_CategoriaDB As CategorieDiDatabase = CategorieDiDatabase.DB_CLIENTI
+    Friend c_CategoriaDB As CategorieDiDatabase = CategorieDiDatabase.Clienti
 
     Public Property OrdineElementi As String = "" Implements IDriverClienti.OrdineElementi
 

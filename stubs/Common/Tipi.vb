@@ -1,6 +1,6 @@
 ' Stand-in for the enums of the outside Common assembly (its module Tipi), written from the
 ' callers in src/. The numbers of CategorieDiDatabase are the slots of the registry (0-24), in the
-' order of CGestDatabase.ListaCategorieDB; every other name the drivers use is an alias of a slot.
+' order of CGestDatabase.ListaCategorieDB.
 Namespace Global.Common
 
     Public Module Tipi
@@ -31,25 +31,6 @@ Namespace Global.Common
             BatterieElettriche = 22
             BatterieSmoothElettriche = 23
             VaporizzatoriElettrici = 24
-
-            DB_MDB = Batterie
-            DB_CLIENTI = Clienti
-            dbMicrodoseimetro = Connessioni
-            Disegni = Drawings
-            Rights2 = ScambiatoreCalore
-            Scambiatori = ScambiatoreCalore
-            ExchangerType = ScambiatoreCalore
-            Scambiatori_Evaporatori = ScambiatoreCalore
-            Scambiatori_Condensatori = ScambiatoreCalore
-            Scambiatori_piastra_tubiera_CE = ScambiatoreCalore
-            DB_up = ScambiatoreCalore
-            FasciTubieri = ScambiatoreCalore
-            cdFasciTubieriESuoiComponeneti = ScambiatoreCalore
-            cdGeometrieFasciTubieriElettrici = FascioTubieroElettrico
-            LISTE_RIFERIMENTO_INTERNO = Fluidi
-            CategoriaDB_Fluidi = Fluidi
-            CatDB_Heatpipe = HeatPipe
-            DB_Materiali = Materiali
         End Enum
 
         ' The numbers go into SQL and into Tipologia, and are compared with those of the nested
@@ -75,9 +56,6 @@ Namespace Global.Common
             Classica = 1
             ConDescrizioneFissa = 2
             DerivatoProp8 = 3
-            STR_PUNTI = Classica
-            STR_POLTFUN = ConDescrizioneFissa
-            STR_PROP8 = DerivatoProp8
             UserDefined_PropSingle = DerivatoProp8
         End Enum
 

@@ -45,7 +45,7 @@ Public Class CGestDatabaseTests
     Public Sub EtichetteComprendonoINonImpostati()
         Dim g = Gestore()
         Assert.Equal("Fluidi", g.ListaCategorieDB(Tipi.CategorieDiDatabase.Fluidi))
-        Assert.Equal("Fascio Tubiero", g.ListaCategorieDB(Tipi.CategorieDiDatabase.FasciTubieri))
+        Assert.Equal("Fascio Tubiero", g.ListaCategorieDB(Tipi.CategorieDiDatabase.ScambiatoreCalore))
         Assert.Equal("Non Impostato", g.ListaCategorieDB(Tipi.CategorieDiDatabase.NonImpostata))
         Assert.Equal("Relativo Cartella Utente", g.ListaTipoPercorso(CDatabaseMDB.ETipoDiPercorso.Relativo_CartellaUtente))
         Assert.Equal("Non impostato", g.ListaTipoPercorso(CDatabaseMDB.ETipoDiPercorso.NonImpostato))
